@@ -1,0 +1,4 @@
+Public Enum ScheduleType
+    Burst
+    Sustained
+End Enum

@@ -1,0 +1,19 @@
+''' <summary>
+''' The stages a source goes through, from fetching its input to displaying it.
+''' </summary>
+Public Enum SourceComponent
+    Input
+    Transform
+    Display
+End Enum
+
+''' <summary>
+''' Per-stage status. Unknown is the last member, not the default (0).
+''' </summary>
+Public Enum SourceComponentStatus
+    Waiting
+    Updating
+    Success
+    Failed
+    Unknown
+End Enum

@@ -1,0 +1,4 @@
+Namespace View
+	Partial Friend Class TaskSchedulePage
+	End Class
+End Namespace

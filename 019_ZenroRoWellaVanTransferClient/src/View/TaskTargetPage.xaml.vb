@@ -1,0 +1,4 @@
+Namespace View
+	Partial Friend Class TaskTargetPage
+	End Class
+End Namespace
