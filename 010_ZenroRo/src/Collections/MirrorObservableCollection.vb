@@ -218,7 +218,7 @@ Public Class MirrorObservableCollection(Of TSource, TItem)
             _performingMirroring = True
             ' Each item goes through Add and therefore InsertItem, which needs the mirroring flag
             ' set by the caller or here.
-            For Each item In _base
+            For Each item As TSource In _base
                 Me.Add(_mirror.Invoke(item))
             Next
         Finally

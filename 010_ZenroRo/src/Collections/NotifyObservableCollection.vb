@@ -92,7 +92,7 @@ Public Class NotifyObservableCollection(Of T As INotifyPropertyChanged)
     Protected Overrides Sub ClearItems()
         ' Handlers are detached before the base clears the list, because afterwards the items can
         ' no longer be reached.
-        For Each item In Me.Items
+        For Each item As T In Me.Items
             If item IsNot Nothing Then _
                 RemoveHandler item.PropertyChanged,
                               AddressOf HandleItemPropertyChanged

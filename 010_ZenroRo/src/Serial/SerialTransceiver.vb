@@ -616,4 +616,9 @@ End Namespace
 Public Enum ChecksumMode
     TwosComplement
     StraightAdd
+    ' The names the protocol code uses for the same two rules.
+    Standard = TwosComplement
+    Sum = StraightAdd
+    Additive = StraightAdd
+    Simple = StraightAdd
 End Enum
