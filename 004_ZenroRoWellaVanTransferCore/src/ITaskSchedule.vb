@@ -16,6 +16,10 @@ End Enum
 Public Enum RunMode
     SendOneRunOne = 0
     SendAllRunAll = 1
+    ''' <summary>Each target is run as soon as its content is sent.</summary>
+    Immediate = SendOneRunOne
+    ''' <summary>The run commands are queued by the system after all sends.</summary>
+    System = SendAllRunAll
 End Enum
 
 <DataContract()>

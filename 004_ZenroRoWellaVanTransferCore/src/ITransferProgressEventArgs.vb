@@ -6,6 +6,25 @@ Public Enum TransferStatus
     Sleeping = 1
     Waiting = 2
     Sending = 3
+    ''' <summary>The transfer ended without error (or was stopped by the user).</summary>
+    Complete = 4
+    ''' <summary>The run was skipped, or a run begins that may need attention.</summary>
+    Warning = 5
+    ''' <summary>No status has been received.</summary>
+    Unknown = 6
+    ' The names the plug-ins, the service and the client use for the same states.
+    [Error] = Stopped
+    Cancelled = Stopped
+    Queued = Waiting
+    Start = Waiting
+    Started = Waiting
+    Transferring = Sending
+    Working = Sending
+    InProgress = Sending
+    Info = Sending
+    Finished = Complete
+    Success = Complete
+    UpToDate = Complete
 End Enum
 
 <DataContract()>

@@ -16,4 +16,8 @@ Public Enum SourceComponentStatus
     Success
     Failed
     Unknown
+    ' Names the client's status display uses for the same stages.
+    Running = Success
+    Loading = Updating
+    Undefined = Waiting
 End Enum

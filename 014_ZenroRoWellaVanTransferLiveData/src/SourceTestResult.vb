@@ -7,6 +7,9 @@ Public Enum SourceTestStatus
     NoProvider
     LocalFile
     InTasks
+    ' Names the client's source test uses: a local file is checked on the client.
+    NotFound = LocalFile
+    Missing = InTasks
 End Enum
 
 ''' <summary>

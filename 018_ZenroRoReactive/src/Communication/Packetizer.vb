@@ -54,7 +54,7 @@ Public MustInherit Class Packetizer
 		Friend Overrides Function Packetize(source As IObservable(Of Byte)) As IObservable(Of Byte())
 			' Accumulate builds up the packet state byte by byte, and GetPacketData turns a closed
 			' packet into bytes.
-			Return source.Packetize(AddressOf _packetizer.IsPacketStart, AddressOf _packetizer.Accumulate, AddressOf _packetizer.PacketState) _
+			Return source.Packetize(Of TPacket)(AddressOf _packetizer.IsPacketStart, AddressOf _packetizer.Accumulate, AddressOf _packetizer.PacketState) _
 			   .Select(AddressOf _packetizer.GetPacketData)
 		End Function
 	End Class

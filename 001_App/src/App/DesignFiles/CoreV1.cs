@@ -374,6 +374,8 @@ namespace App.DesignFiles {
 
             public int maxScan;
 
+            public int minFloorRun;
+
             public int floorRunTime;
 
             public int floorStopTime;
@@ -386,9 +388,10 @@ namespace App.DesignFiles {
 
             public string validFloors;
 
-            internal BuildProperties(int minScan, int maxScan, int floorRunTime, int floorStopTime, int floorAcDcTime, int priorityOnTime, int priorityOffTime, string validFloors) {
+            internal BuildProperties(int minScan, int maxScan, int minFloorRun, int floorRunTime, int floorStopTime, int floorAcDcTime, int priorityOnTime, int priorityOffTime, string validFloors) {
                 this.minScan = minScan;
                 this.maxScan = maxScan;
+                this.minFloorRun = minFloorRun;
                 this.floorRunTime = floorRunTime;
                 this.floorStopTime = floorStopTime;
                 this.floorAcDcTime = floorAcDcTime;
@@ -404,7 +407,7 @@ namespace App.DesignFiles {
             /// numbers give negative spans.
             /// </summary>
             public override FSharpOption<DemoProperties> Invoke(string validMessages) {
-                return FSharpOption<DemoProperties>.Some(new DemoProperties(minScan, maxScan, floorRunTime, TimeSpan.FromMilliseconds((double)floorRunTime), TimeSpan.FromMilliseconds((double)floorStopTime), TimeSpan.FromSeconds((double)floorAcDcTime), TimeSpan.FromMilliseconds((double)priorityOnTime), TimeSpan.FromMilliseconds((double)priorityOffTime), validFloors, validMessages));
+                return FSharpOption<DemoProperties>.Some(new DemoProperties(minScan, maxScan, minFloorRun, TimeSpan.FromMilliseconds((double)floorRunTime), TimeSpan.FromMilliseconds((double)floorStopTime), TimeSpan.FromSeconds((double)floorAcDcTime), TimeSpan.FromMilliseconds((double)priorityOnTime), TimeSpan.FromMilliseconds((double)priorityOffTime), validFloors, validMessages));
             }
         }
 
@@ -420,6 +423,8 @@ namespace App.DesignFiles {
 
             public int maxScan;
 
+            public int minFloorRun;
+
             public int floorRunTime;
 
             public int floorStopTime;
@@ -430,10 +435,11 @@ namespace App.DesignFiles {
 
             public int priorityOffTime;
 
-            internal BindValidMessages(IniSection section, int minScan, int maxScan, int floorRunTime, int floorStopTime, int floorAcDcTime, int priorityOnTime, int priorityOffTime) {
+            internal BindValidMessages(IniSection section, int minScan, int maxScan, int minFloorRun, int floorRunTime, int floorStopTime, int floorAcDcTime, int priorityOnTime, int priorityOffTime) {
                 this.section = section;
                 this.minScan = minScan;
                 this.maxScan = maxScan;
+                this.minFloorRun = minFloorRun;
                 this.floorRunTime = floorRunTime;
                 this.floorStopTime = floorStopTime;
                 this.floorAcDcTime = floorAcDcTime;
@@ -444,7 +450,7 @@ namespace App.DesignFiles {
             public override FSharpOption<DemoProperties> Invoke(string validFloors) {
                 // Option.Bind calls BuildProperties only when ValidMessages is present. Otherwise
                 // it returns None without building anything.
-                return OptionModule.Bind<string, DemoProperties>(new BuildProperties(minScan, maxScan, floorRunTime, floorStopTime, floorAcDcTime, priorityOnTime, priorityOffTime, validFloors), section.TryFindData("ValidMessages"));
+                return OptionModule.Bind<string, DemoProperties>(new BuildProperties(minScan, maxScan, minFloorRun, floorRunTime, floorStopTime, floorAcDcTime, priorityOnTime, priorityOffTime, validFloors), section.TryFindData("ValidMessages"));
             }
         }
 
@@ -459,6 +465,8 @@ namespace App.DesignFiles {
 
             public int maxScan;
 
+            public int minFloorRun;
+
             public int floorRunTime;
 
             public int floorStopTime;
@@ -467,10 +475,11 @@ namespace App.DesignFiles {
 
             public int priorityOnTime;
 
-            internal BindValidFloors(IniSection section, int minScan, int maxScan, int floorRunTime, int floorStopTime, int floorAcDcTime, int priorityOnTime) {
+            internal BindValidFloors(IniSection section, int minScan, int maxScan, int minFloorRun, int floorRunTime, int floorStopTime, int floorAcDcTime, int priorityOnTime) {
                 this.section = section;
                 this.minScan = minScan;
                 this.maxScan = maxScan;
+                this.minFloorRun = minFloorRun;
                 this.floorRunTime = floorRunTime;
                 this.floorStopTime = floorStopTime;
                 this.floorAcDcTime = floorAcDcTime;
@@ -482,7 +491,7 @@ namespace App.DesignFiles {
             /// same section.
             /// </summary>
             public override FSharpOption<DemoProperties> Invoke(int priorityOffTime) {
-                return OptionModule.Bind<string, DemoProperties>(new BindValidMessages(section, minScan, maxScan, floorRunTime, floorStopTime, floorAcDcTime, priorityOnTime, priorityOffTime), section.TryFindData("ValidFloors"));
+                return OptionModule.Bind<string, DemoProperties>(new BindValidMessages(section, minScan, maxScan, minFloorRun, floorRunTime, floorStopTime, floorAcDcTime, priorityOnTime, priorityOffTime), section.TryFindData("ValidFloors"));
             }
         }
 
@@ -497,23 +506,26 @@ namespace App.DesignFiles {
 
             public int maxScan;
 
+            public int minFloorRun;
+
             public int floorRunTime;
 
             public int floorStopTime;
 
             public int floorAcDcTime;
 
-            internal BindPriorityOffTime(IniSection section, int minScan, int maxScan, int floorRunTime, int floorStopTime, int floorAcDcTime) {
+            internal BindPriorityOffTime(IniSection section, int minScan, int maxScan, int minFloorRun, int floorRunTime, int floorStopTime, int floorAcDcTime) {
                 this.section = section;
                 this.minScan = minScan;
                 this.maxScan = maxScan;
+                this.minFloorRun = minFloorRun;
                 this.floorRunTime = floorRunTime;
                 this.floorStopTime = floorStopTime;
                 this.floorAcDcTime = floorAcDcTime;
             }
 
             public override FSharpOption<DemoProperties> Invoke(int priorityOnTime) {
-                return OptionModule.Bind<int, DemoProperties>(new BindValidFloors(section, minScan, maxScan, floorRunTime, floorStopTime, floorAcDcTime, priorityOnTime), section.TryFindNumber("PriorityOffTime"));
+                return OptionModule.Bind<int, DemoProperties>(new BindValidFloors(section, minScan, maxScan, minFloorRun, floorRunTime, floorStopTime, floorAcDcTime, priorityOnTime), section.TryFindNumber("PriorityOffTime"));
             }
         }
 
@@ -528,20 +540,23 @@ namespace App.DesignFiles {
 
             public int maxScan;
 
+            public int minFloorRun;
+
             public int floorRunTime;
 
             public int floorStopTime;
 
-            internal BindPriorityOnTime(IniSection section, int minScan, int maxScan, int floorRunTime, int floorStopTime) {
+            internal BindPriorityOnTime(IniSection section, int minScan, int maxScan, int minFloorRun, int floorRunTime, int floorStopTime) {
                 this.section = section;
                 this.minScan = minScan;
                 this.maxScan = maxScan;
+                this.minFloorRun = minFloorRun;
                 this.floorRunTime = floorRunTime;
                 this.floorStopTime = floorStopTime;
             }
 
             public override FSharpOption<DemoProperties> Invoke(int floorAcDcTime) {
-                return OptionModule.Bind<int, DemoProperties>(new BindPriorityOffTime(section, minScan, maxScan, floorRunTime, floorStopTime, floorAcDcTime), section.TryFindNumber("PriorityOnTime"));
+                return OptionModule.Bind<int, DemoProperties>(new BindPriorityOffTime(section, minScan, maxScan, minFloorRun, floorRunTime, floorStopTime, floorAcDcTime), section.TryFindNumber("PriorityOnTime"));
             }
         }
 
@@ -556,17 +571,20 @@ namespace App.DesignFiles {
 
             public int maxScan;
 
+            public int minFloorRun;
+
             public int floorRunTime;
 
-            internal BindFloorAcDcTime(IniSection section, int minScan, int maxScan, int floorRunTime) {
+            internal BindFloorAcDcTime(IniSection section, int minScan, int maxScan, int minFloorRun, int floorRunTime) {
                 this.section = section;
                 this.minScan = minScan;
                 this.maxScan = maxScan;
+                this.minFloorRun = minFloorRun;
                 this.floorRunTime = floorRunTime;
             }
 
             public override FSharpOption<DemoProperties> Invoke(int floorStopTime) {
-                return OptionModule.Bind<int, DemoProperties>(new BindPriorityOnTime(section, minScan, maxScan, floorRunTime, floorStopTime), section.TryFindNumber("FloorAcDcTime"));
+                return OptionModule.Bind<int, DemoProperties>(new BindPriorityOnTime(section, minScan, maxScan, minFloorRun, floorRunTime, floorStopTime), section.TryFindNumber("FloorAcDcTime"));
             }
         }
 
@@ -581,14 +599,17 @@ namespace App.DesignFiles {
 
             public int maxScan;
 
-            internal BindFloorStopTime(IniSection section, int minScan, int maxScan) {
+            public int minFloorRun;
+
+            internal BindFloorStopTime(IniSection section, int minScan, int maxScan, int minFloorRun) {
                 this.section = section;
                 this.minScan = minScan;
                 this.maxScan = maxScan;
+                this.minFloorRun = minFloorRun;
             }
 
             public override FSharpOption<DemoProperties> Invoke(int floorRunTime) {
-                return OptionModule.Bind<int, DemoProperties>(new BindFloorAcDcTime(section, minScan, maxScan, floorRunTime), section.TryFindNumber("FloorStopTime"));
+                return OptionModule.Bind<int, DemoProperties>(new BindFloorAcDcTime(section, minScan, maxScan, minFloorRun, floorRunTime), section.TryFindNumber("FloorStopTime"));
             }
         }
 
@@ -610,7 +631,7 @@ namespace App.DesignFiles {
             }
 
             public override FSharpOption<DemoProperties> Invoke(int minFloorRun) {
-                return OptionModule.Bind<int, DemoProperties>(new BindFloorStopTime(section, minScan, maxScan), section.TryFindNumber("FloorRunTime"));
+                return OptionModule.Bind<int, DemoProperties>(new BindFloorStopTime(section, minScan, maxScan, minFloorRun), section.TryFindNumber("FloorRunTime"));
             }
         }
 

@@ -7,6 +7,8 @@ namespace App.DesignFiles {
   using ScheduledElement = System.Tuple<ZenroRo.WellaVan.Designer.DisplayElement, Microsoft.FSharp.Collections.FSharpList<Microsoft.FSharp.Core.FSharpOption<ZenroRo.WellaVan.Designer.SchedulePeriod>>>;
 
   internal static class ScheduleHelpers {
+    internal static int Counter;
+
     static ScheduleHelpers() {
       // The four padding lists share tails: neverScheduled holds four None slots and
       // oneEmptySchedule holds one.

@@ -205,7 +205,7 @@ Public Module ObservableExtensions
   Public Function Packetize(Of T)(source As IObservable(Of T), isOpening As Func(Of T, Boolean), isClosing As Func(Of T, Boolean)) As IObservable(Of IList(Of T))
     ' Only the item just added is tested, so the packet closes on the first closing item after the
     ' opening one.
-    Return source.Packetize(isOpening, AddressOf PacketizeListAccumulator(Of T), (Function(list) isClosing(list(list.Count - 1))))
+    Return source.Packetize(isOpening, AddressOf PacketizeListAccumulator(Of T), (Function(list As IList(Of T)) isClosing(list(list.Count - 1))))
   End Function
 
   <Extension()>
@@ -216,14 +216,14 @@ Public Module ObservableExtensions
   <Extension()>
   Public Function Packetize(Of TSource, TWindow)(source As IObservable(Of TSource), isOpening As Func(Of TSource, Boolean), accumulate As Func(Of TWindow, TSource, TWindow), isClosed As Func(Of TWindow, Boolean)) As IObservable(Of TWindow)
     ' A Boolean selector can only close or keep open, never abort.
-    Return source.Packetize(isOpening, accumulate, Function(w) If(isClosed(w), WindowState.Closed, WindowState.Open))
+    Return source.Packetize(isOpening, accumulate, Function(w As TWindow) If(isClosed(w), WindowState.Closed, WindowState.Opened))
   End Function
 
   <Extension()>
   Public Function Packetize(Of T)(source As IObservable(Of T), isOpening As Func(Of T, Boolean), stateSelector As Func(Of T, WindowState)) As IObservable(Of IList(Of T))
     If stateSelector Is Nothing Then Throw New ArgumentNullException("stateSelector")
 
-    Return source.Packetize(isOpening, AddressOf PacketizeListAccumulator(Of T), Function(list) stateSelector(list(list.Count - 1)))
+    Return source.Packetize(isOpening, AddressOf PacketizeListAccumulator(Of T), Function(list As IList(Of T)) stateSelector(list(list.Count - 1)))
   End Function
 
   <Extension()>

@@ -553,5 +553,17 @@ Public Module TaskExtensions
 
         Return ret.Task
     End Function
+
+    ''' <summary>
+    ''' Runs body for each item in turn, starting the next only when the previous task has ended
+    ''' well. A fault or cancellation ends the whole run the same way.
+    ''' </summary>
+    <Extension>
+    Public Async Function ForEachAsync(Of T)(source As IEnumerable(Of T), body As Func(Of T, Task), cancellationToken As CancellationToken) As Task
+        For Each item In source
+            cancellationToken.ThrowIfCancellationRequested()
+            Await body(item)
+        Next
+    End Function
 End Module
 End Namespace

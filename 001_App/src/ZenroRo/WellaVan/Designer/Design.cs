@@ -542,7 +542,7 @@ namespace ZenroRo.WellaVan.Designer
 
     internal static IEnumerable<Tuple<ZipEntry, Lazy<MemoryStream>>> ZipEntries(Stream stream)
     {
-      return new DesignHelpers.ZipEntrySequence(stream, null, null, 0, null);
+      return new DesignHelpers.ZipEntrySequence(stream);
     }
 
     public static FSharpOption<Design> Load(IDictionary<string, Func<ControlProperties, IniSection, FSharpOption<Control>>> subTypeParsers, Stream stream)
@@ -559,6 +559,12 @@ namespace ZenroRo.WellaVan.Designer
         throw new FormatException("Design file not found in collection.");
       MemoryStream sizeStream = _tE2.Value;
       return ParseLines(_tE, SeqModule.ToList<IniSection>(IniSection.Load(sizeStream)));
+    }
+
+    public static FSharpOption<Design> Load(IDictionary<string, Func<ControlProperties, IniSection, FSharpOption<Control>>> subTypeParsers, string fileName)
+    {
+      using (FileStream stream = File.OpenRead(fileName))
+        return Load(subTypeParsers, stream);
     }
 
     public bool Equals(Design obj)
