@@ -91,7 +91,7 @@ Public Class ConverterTests
 
             Assert.Equal("Maintenance Task", tasks("Clock").<Type>.Value)
             Assert.Equal("Set Clock", tasks("Clock")...<FileName>.Value)
-            Assert.Equal("03/04/2011 23:00:00", tasks("Clock")...<SendTime>.Value)
+            Assert.Equal("04/03/2011 23:00:00", tasks("Clock")...<SendTime>.Value)
         End Using
         File.Delete(zip)
     End Sub
