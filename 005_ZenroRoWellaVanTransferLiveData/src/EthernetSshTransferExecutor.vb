@@ -78,7 +78,7 @@ Public NotInheritable Class EthernetSshTransferExecutor
             ' Nothing is sent until subscription, and each subscription builds a new operation
             ' over the same command list.
             Return Observable.Create(Of TargetProgressEventArgs)(Function(observer)
-                                                                     Dim mainToken = New Reactive.Disposables.CancellationDisposable()
+                                                                     Dim mainToken = New System.Reactive.Disposables.CancellationDisposable()
                                                                      ' Timeout is set on this transceiver on every
                                                                      ' subscription, before the operation starts.
                                                                      Timeout = 1500
@@ -87,7 +87,7 @@ Public NotInheritable Class EthernetSshTransferExecutor
                                                                      PerformAsyncOperation(packetOperation)
                                                                      ' Disposing the subscription cancels the token and
                                                                      ' disposes the operation together.
-                                                                     Return New Reactive.Disposables.CompositeDisposable(mainToken, packetOperation)
+                                                                     Return New System.Reactive.Disposables.CompositeDisposable(mainToken, packetOperation)
                                                                  End Function)
         End Function
 

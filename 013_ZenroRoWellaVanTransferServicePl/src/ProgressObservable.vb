@@ -48,6 +48,7 @@ Public Module ProgressObservable
     ''' Each Either value goes to exactly one of OnProgress or OnResult. Errors and completion pass
     ''' straight through.
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension>
     Public Function Subscribe(Of TProgress, TResult)(source As IProgressObservable(Of TProgress, TResult), observer As IProgressObserver(Of TProgress, TResult)) As IDisposable
         If source Is Nothing Then Throw New ArgumentNullException("source")
         If observer Is Nothing Then Throw New ArgumentNullException("observer")
@@ -62,6 +63,7 @@ Public Module ProgressObservable
     ''' Without an onError handler, an error is thrown again from inside the OnError call instead of
     ''' being ignored.
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension>
     Public Function Subscribe(Of TProgress, TResult)(source As IProgressObservable(Of TProgress, TResult), onProgress As Action(Of TProgress)) As IDisposable
         Return Subscribe(Of TProgress, TResult)(source, onProgress,
             Sub(r As TResult)
@@ -73,6 +75,7 @@ Public Module ProgressObservable
             End Sub)
     End Function
 
+    <System.Runtime.CompilerServices.Extension>
     Public Function Subscribe(Of TProgress, TResult)(source As IProgressObservable(Of TProgress, TResult), onResult As Action(Of TResult)) As IDisposable
         Return Subscribe(Of TProgress, TResult)(source,
             Sub(p As TProgress)
@@ -85,6 +88,7 @@ Public Module ProgressObservable
             End Sub)
     End Function
 
+    <System.Runtime.CompilerServices.Extension>
     Public Function Subscribe(Of TProgress, TResult)(source As IProgressObservable(Of TProgress, TResult), onProgress As Action(Of TProgress), onResult As Action(Of TResult)) As IDisposable
         Return Subscribe(Of TProgress, TResult)(source, onProgress, onResult,
             Sub(ex As Exception)
@@ -98,12 +102,14 @@ Public Module ProgressObservable
     ''' This overload and the next one differ only in the type of the last delegate, Action(Of
     ''' Exception) or Action.
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension>
     Public Function Subscribe(Of TProgress, TResult)(source As IProgressObservable(Of TProgress, TResult), onProgress As Action(Of TProgress), onResult As Action(Of TResult), onError As Action(Of Exception)) As IDisposable
         Return Subscribe(Of TProgress, TResult)(source, onProgress, onResult, onError,
             Sub()
             End Sub)
     End Function
 
+    <System.Runtime.CompilerServices.Extension>
     Public Function Subscribe(Of TProgress, TResult)(source As IProgressObservable(Of TProgress, TResult), onProgress As Action(Of TProgress), onResult As Action(Of TResult), onCompleted As Action) As IDisposable
         Return Subscribe(Of TProgress, TResult)(source, onProgress, onResult,
             Sub(ex As Exception)
@@ -116,6 +122,7 @@ Public Module ProgressObservable
     ''' Every handler is required, and a null one throws before anything subscribes. The shorter
     ''' overloads supply no-op or rethrowing defaults.
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension>
     Public Function Subscribe(Of TProgress, TResult)(source As IProgressObservable(Of TProgress, TResult), onProgress As Action(Of TProgress), onResult As Action(Of TResult), onError As Action(Of Exception), onCompleted As Action) As IDisposable
         If source Is Nothing Then Throw New ArgumentNullException("source")
         If onProgress Is Nothing Then Throw New ArgumentNullException("onProgress")
@@ -125,6 +132,7 @@ Public Module ProgressObservable
         Return Subscribe(Of TProgress, TResult)(source, New AnonymousProgressObserver(Of TProgress, TResult)(onProgress, onResult, onError, onCompleted))
     End Function
 
+    <System.Runtime.CompilerServices.Extension>
     Public Function AsProgress(Of TProgress, TResult)(source As IObservable(Of Either(Of TProgress, TResult))) As IProgressObservable(Of TProgress, TResult)
         If source Is Nothing Then Throw New ArgumentNullException("source")
         Return New ProgressAlias(Of TProgress, TResult)(source)
@@ -146,18 +154,21 @@ Public Module ProgressObservable
     ''' Only progress values are mapped. Results, errors and completion pass through unchanged, e.g.
     ''' progress 42 with selector p.ToString() becomes "42".
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension>
     Public Function SelectProgress(Of TProgress, TResult, T)(source As IProgressObservable(Of TProgress, TResult), selector As Func(Of TProgress, T)) As IProgressObservable(Of T, TResult)
         Return AsProgress(Of T, TResult)(Observable.Select(Of Either(Of TProgress, TResult), Either(Of T, TResult))(
             source, Function(e As Either(Of TProgress, TResult)) e.Switch(Of Either(Of T, TResult))(Function(p) Either(Of T, TResult).InProgress(selector(p)), Function(r) Either(Of T, TResult).Result(r))
         ))
     End Function
 
+    <System.Runtime.CompilerServices.Extension>
     Public Function [DoProgress](Of TProgress, TResult)(source As IProgressObservable(Of TProgress, TResult), progressAction As Action(Of TProgress)) As IProgressObservable(Of TProgress, TResult)
         Return [Do](Of TProgress, TResult)(source, progressAction,
             Sub(r As TResult)
             End Sub)
     End Function
 
+    <System.Runtime.CompilerServices.Extension>
     Public Function [DoResult](Of TProgress, TResult)(source As IProgressObservable(Of TProgress, TResult), resultAction As Action(Of TResult)) As IProgressObservable(Of TProgress, TResult)
         Return [Do](Of TProgress, TResult)(source,
             Sub(p As TProgress)
@@ -169,6 +180,7 @@ Public Module ProgressObservable
     ''' The actions run for each value before it is forwarded. Rx's Do sends an exception thrown by
     ''' an action to OnError.
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension>
     Public Function [Do](Of TProgress, TResult)(source As IProgressObservable(Of TProgress, TResult), progressAction As Action(Of TProgress), resultAction As Action(Of TResult)) As IProgressObservable(Of TProgress, TResult)
         If source Is Nothing Then Throw New ArgumentNullException("source")
         If progressAction Is Nothing Then Throw New ArgumentNullException("progressAction")
@@ -183,6 +195,7 @@ Public Module ProgressObservable
     ''' <summary>
     ''' Results always pass, and only progress values are filtered.
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension>
     Public Function WhereProgressOrAnyResult(Of TProgress, TResult)(source As IProgressObservable(Of TProgress, TResult), progressPredicate As Func(Of TProgress, Boolean)) As IProgressObservable(Of TProgress, TResult)
         Return Where(Of TProgress, TResult)(source, progressPredicate, Function(r As TResult) True)
     End Function
@@ -190,6 +203,7 @@ Public Module ProgressObservable
     ''' <summary>
     ''' Progress values always pass, and only results are filtered.
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension>
     Public Function WhereResultOrAnyProgress(Of TProgress, TResult)(source As IProgressObservable(Of TProgress, TResult), resultPredicate As Func(Of TResult, Boolean)) As IProgressObservable(Of TProgress, TResult)
         Return Where(Of TProgress, TResult)(source, Function(p As TProgress) True, resultPredicate)
     End Function
@@ -197,6 +211,7 @@ Public Module ProgressObservable
     ''' <summary>
     ''' A dropped value is simply skipped. Errors and completion are never filtered.
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension>
     Public Function Where(Of TProgress, TResult)(source As IProgressObservable(Of TProgress, TResult), progressPredicate As Func(Of TProgress, Boolean), resultPredicate As Func(Of TResult, Boolean)) As IProgressObservable(Of TProgress, TResult)
         If source Is Nothing Then Throw New ArgumentNullException("source")
         If progressPredicate Is Nothing Then Throw New ArgumentNullException("progressPredicate")

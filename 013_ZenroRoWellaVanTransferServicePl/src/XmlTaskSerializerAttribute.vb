@@ -11,6 +11,13 @@ Imports ZenroRo.WellaVan.Transfer.Core.Plugins
 Public NotInheritable Class XmlTaskSerializerAttribute
     Inherits TransferItemMetadataAttribute
 
+    ''' <summary>
+    ''' A task type given alone is a burst task.
+    ''' </summary>
+    Public Sub New(type As String)
+        Me.New(type, ScheduleType.Burst)
+    End Sub
+
     Public Sub New(type As String, schedule As ScheduleType)
         MyBase.New(GetType(IXmlItemSerializer(Of Task)), type)
         _schedule = schedule
