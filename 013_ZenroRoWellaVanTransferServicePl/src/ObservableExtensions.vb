@@ -10,7 +10,7 @@ Public Module ObservableExtensions
     <System.Runtime.CompilerServices.Extension()>
     Public Sub SubscribeAndWait(Of T)(source As IObservable(Of T),
                                      onNext As Action(Of T),
-                                     cancel As Threading.CancellationToken)
+                                     cancel As System.Threading.CancellationToken)
 
         If source Is Nothing Then Throw New ArgumentNullException("source")
         If onNext Is Nothing Then Throw New ArgumentNullException("onNext")
@@ -20,7 +20,7 @@ Public Module ObservableExtensions
     <Runtime.CompilerServices.Extension()>
     Public Sub SubscribeAndWait(Of T)(source As IObservable(Of T),
                                      observer As IObserver(Of T),
-                                     cancel As Threading.CancellationToken)
+                                     cancel As System.Threading.CancellationToken)
 
         If source Is Nothing Then Throw New ArgumentNullException("source")
         If observer Is Nothing Then Throw New ArgumentNullException("observer")

@@ -31,7 +31,7 @@ Public MustInherit Class XmlItemSerializer(Of TItem As TransferItem, TInfo As Cl
 
     Public Function Deserialize(data As XElement) As Object Implements IXmlItemSerializer(Of TItem).Deserialize
         If data Is Nothing Then Throw New ArgumentNullException("data")
-        Dim version = If(data.Attribute("version") Is Nothing, New Version(1, 0), Version.Parse(data.Attribute("version").Value))
+        Dim version As Version = If(data.Attribute("version") Is Nothing, New Version(1, 0), System.Version.Parse(data.Attribute("version").Value))
         Return DeserializeSpecific(data, version)
     End Function
 

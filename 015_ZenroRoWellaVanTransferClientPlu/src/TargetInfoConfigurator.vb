@@ -1,6 +1,7 @@
 Imports System.ComponentModel.Composition
 Imports System.Windows.Controls
 Imports ZenroRo.WellaVan.Transfer.Core
+Imports ZenroRo.WellaVan.Transfer.Core.Plugins
 
 ''' <summary>
 ''' Base of the target configurators of the client plug-ins; the client imports each one with the
@@ -66,20 +67,11 @@ End Class
 <MetadataAttribute>
 <AttributeUsage(AttributeTargets.Class, AllowMultiple:=False, Inherited:=False)>
 Public NotInheritable Class TargetInfoConfiguratorAttribute
-	Inherits ExportAttribute
-
-	Private ReadOnly _type As String
+	Inherits TransferItemMetadataAttribute
 
 	Public Sub New(type As String)
-		MyBase.New(GetType(ITargetInfoConfigurator))
-		_type = type
+		MyBase.New(GetType(ITargetInfoConfigurator), type)
 	End Sub
-
-	Public ReadOnly Property Type As String
-		Get
-			Return _type
-		End Get
-	End Property
 End Class
 
 ''' <summary>

@@ -2,6 +2,7 @@ Imports System.ComponentModel.Composition
 Imports System.Windows.Controls
 Imports System.Windows.Media
 Imports ZenroRo.WellaVan.Transfer.Core
+Imports ZenroRo.WellaVan.Transfer.Core.Plugins
 
 ''' <summary>
 ''' Base of the task configurators of the client plug-ins; the client imports each one with the
@@ -58,18 +59,9 @@ End Class
 <MetadataAttribute>
 <AttributeUsage(AttributeTargets.Class, AllowMultiple:=False, Inherited:=False)>
 Public NotInheritable Class TaskInfoConfiguratorAttribute
-	Inherits ExportAttribute
-
-	Private ReadOnly _type As String
+	Inherits TransferItemMetadataAttribute
 
 	Public Sub New(type As String)
-		MyBase.New(GetType(ITaskInfoConfigurator))
-		_type = type
+		MyBase.New(GetType(ITaskInfoConfigurator), type)
 	End Sub
-
-	Public ReadOnly Property Type As String
-		Get
-			Return _type
-		End Get
-	End Property
 End Class

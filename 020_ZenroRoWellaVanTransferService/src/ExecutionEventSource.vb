@@ -30,7 +30,7 @@ Friend NotInheritable Class ExecutionEventSource : Inherits EventSource(Of IExec
         Return
     End Sub
     ''' <summary>Subscribes the client to the execution event feed.</summary>
-    Public Sub Subscribe() Implements IExecutionEventSource.Subscribe
+    Public Overloads Sub Subscribe() Implements IExecutionEventSource.Subscribe
         ' Subscription state is kept on the single shared instance, so it outlasts this individual
         ' call.
         AddContextSubscription()

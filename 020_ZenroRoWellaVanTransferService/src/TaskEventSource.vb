@@ -46,7 +46,7 @@ Friend NotInheritable Class TaskEventSource
     ''' Subscribe and Unsubscribe take no arguments. The calling client is identified through the
     ''' service context.
     ''' </summary>
-    Public Sub Subscribe() Implements ITaskEventSource.Subscribe
+    Public Overloads Sub Subscribe() Implements ITaskEventSource.Subscribe
         AddContextSubscription()
     End Sub
 

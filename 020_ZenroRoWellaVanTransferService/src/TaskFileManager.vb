@@ -27,7 +27,7 @@ Friend NotInheritable Class TaskFileManager
         _baseDirectory = baseDirectory
     End Sub
 
-    Public Function Resolve(task As Task, file As TaskFile) As String Implements ITaskFileManager.Resolve
+    Public Function Resolve(task As Task, file As TaskFile) As String
         If task Is Nothing Then
             Throw New ArgumentNullException("task")
         End If

@@ -10,5 +10,15 @@ Namespace Services
 
         <OperationContract(IsOneWay:=True)>
         Sub Unsubscribe()
+
+        ''' <summary>
+        ''' Publishes a task status to the subscribers; the service calls it, clients don't.
+        ''' </summary>
+        Sub OnTaskStatusUpdated(ByVal e As TaskStatusEventArgs)
+
+        ''' <summary>
+        ''' Publishes transfer progress to the subscribers; the service calls it, clients don't.
+        ''' </summary>
+        Sub OnTransferProgressUpdated(ByVal e As TransferProgressEventArgs)
     End Interface
 End Namespace

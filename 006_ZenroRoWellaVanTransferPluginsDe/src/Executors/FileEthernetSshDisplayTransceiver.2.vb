@@ -16,6 +16,10 @@ Partial Friend NotInheritable Class FileEthernetSshDisplayTransceiver
     Partial Private NotInheritable Class FileProtocolDisplayOperation
         Inherits EthernetSshDisplayOperation(Of FileEthernetSshDisplayTransceiver)
 
+        Private ReadOnly _cancel As CancellationToken
+        Private ReadOnly _operation As Action(Of IEthernetSshTransferProtocol)
+        Private _haveExecutedOperation As Boolean
+
         Public Sub New(owner As FileEthernetSshDisplayTransceiver, target As SshNetTargetInfo, cancel As CancellationToken, progress As IObserver(Of TargetProgressEventArgs), operation As Action(Of IEthernetSshTransferProtocol))
             MyBase.New(target, owner, cancel, progress)
 

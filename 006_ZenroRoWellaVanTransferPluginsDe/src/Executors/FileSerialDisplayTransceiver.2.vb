@@ -16,6 +16,10 @@ Partial Friend NotInheritable Class FileSerialDisplayTransceiver
     Partial Private NotInheritable Class FileProtocolDisplayOperation
         Inherits SerialDisplayOperation(Of FileSerialDisplayTransceiver)
 
+        Private ReadOnly _cancel As CancellationToken
+        Private ReadOnly _operation As Action(Of ISerialTransferProtocol)
+        Private _haveExecutedOperation As Boolean
+
         Public Sub New(owner As FileSerialDisplayTransceiver, target As SerialTargetInfo, cancel As CancellationToken, progress As IObserver(Of TargetProgressEventArgs), operation As Action(Of ISerialTransferProtocol))
             MyBase.New(target, owner, cancel, progress)
 

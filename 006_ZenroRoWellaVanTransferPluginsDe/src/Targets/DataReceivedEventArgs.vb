@@ -3,7 +3,7 @@ Namespace Targets
 ''' <summary>
 ''' Count is the number of bytes a receiver discarded; zero is allowed, negatives are rejected.
 ''' </summary>
-Friend NotInheritable Class DataReceivedEventArgs
+Public NotInheritable Class DataReceivedEventArgs
     Inherits EventArgs
 
     Public Sub New(count As Integer)

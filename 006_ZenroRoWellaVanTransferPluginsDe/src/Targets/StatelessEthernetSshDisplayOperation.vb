@@ -13,6 +13,8 @@ Namespace Targets
 Partial Public NotInheritable Class StatelessEthernetSshDisplayOperation
     Inherits EthernetSshDisplayOperation(Of EthernetSshDisplayTransceiver)
 
+    Private ReadOnly _commandEnumerator As IEnumerator(Of OperationCommand)
+
     Public Sub New(target As SshNetTargetInfo, owner As EthernetSshDisplayTransceiver, cancel As CancellationToken, progress As IObserver(Of TargetProgressEventArgs), commands As IEnumerable(Of OperationCommand))
         MyBase.New(target, owner, cancel, progress)
 

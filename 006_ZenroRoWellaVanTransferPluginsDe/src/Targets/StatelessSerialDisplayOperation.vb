@@ -12,6 +12,8 @@ Namespace Targets
 Partial Public NotInheritable Class StatelessSerialDisplayOperation
     Inherits SerialDisplayOperation(Of SerialDisplayTransceiver)
 
+    Private ReadOnly _commandEnumerator As IEnumerator(Of OperationCommand)
+
     Public Sub New(target As SerialTargetInfo, owner As SerialDisplayTransceiver, cancel As CancellationToken, progress As IObserver(Of TargetProgressEventArgs), commands As IEnumerable(Of OperationCommand))
         MyBase.New(target, owner, cancel, progress)
 

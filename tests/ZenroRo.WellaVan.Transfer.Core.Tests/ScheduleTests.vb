@@ -1,0 +1,50 @@
+Imports ZenroRo.Common
+Imports Xunit
+
+Public Class ScheduleTests
+    <Fact>
+    Public Sub BurstRunsOnceAtSendTimeOrAtRunTimeWhenWaiting()
+        Dim s As New BurstSchedule() With {.SendTime = #3/4/2011 11:00:00 PM#, .RunTime = #3/5/2011 1:30:00 AM#}
+        Assert.Equal({#3/4/2011 11:00:00 PM#}, s.RunTimes())
+        s.WaitToRun = True
+        Assert.Equal({#3/5/2011 1:30:00 AM#}, s.RunTimes())
+    End Sub
+
+    <Fact>
+    Public Sub BurstRecurrenceGivesTheDaysAndSendTimeTheTime()
+        Dim s As New BurstSchedule() With {.SendTime = #1/1/2020 3:15:00 PM#, .RunTime = #1/1/2020 3:15:00 PM#}
+        s.Recurrence = Recurrence.Daily(2)
+        s.Recurrence.StartDate = #6/1/2020 9:00:00 AM#
+        s.Recurrence.MaxOccurrences = 3
+        Assert.Equal({#6/1/2020 3:15:00 PM#, #6/3/2020 3:15:00 PM#, #6/5/2020 3:15:00 PM#}, s.RunTimes())
+
+        ' Monday and Wednesday, up to the end date.
+        s.Recurrence = Recurrence.Weekly(1, False, True, False, True, False, False, False)
+        s.Recurrence.StartDate = #6/1/2020 9:00:00 AM#
+        s.Recurrence.EndDate = #6/11/2020#
+        Assert.Equal({#6/1/2020 3:15:00 PM#, #6/3/2020 3:15:00 PM#, #6/8/2020 3:15:00 PM#, #6/10/2020 3:15:00 PM#}, s.RunTimes())
+    End Sub
+
+    <Fact>
+    Public Sub SustainedStepsByUpdateFrequencyAndSkipsInactivePeriods()
+        Dim s As New SustainedSchedule(False) With {.DisplayUpdateFrequency = TimeSpan.FromHours(1)}
+        Dim before = Date.Now
+        Dim times = s.RunTimes().Take(2).ToList()
+        Assert.InRange(times(0), before.AddHours(1), Date.Now.AddHours(1))
+        Assert.Equal(times(0).AddHours(1), times(1))
+
+        s.InactivePeriods.Add(New Range(Of Date)(before, before.AddHours(3.5)))
+        Assert.InRange(s.RunTimes().First(), before.AddHours(4), Date.Now.AddHours(4))
+    End Sub
+
+    <Fact>
+    Public Sub SustainedStartsAtTheNextActivePeriodAndWrapsToNextWeek()
+        Dim day = Date.Today.AddDays(2)
+        Dim s As New SustainedSchedule(False) With {.DisplayUpdateFrequency = TimeSpan.FromMinutes(30)}
+        s.ActivePeriods.Clear()
+        s.ActivePeriods.Add(New Range(Of TimeOfWeek)(New TimeOfWeek(day.DayOfWeek, TimeSpan.FromHours(10)),
+                                                     New TimeOfWeek(day.DayOfWeek, TimeSpan.FromHours(11))))
+        Dim ten = day.AddHours(10)
+        Assert.Equal({ten, ten.AddMinutes(30), ten.AddDays(7)}, s.RunTimes().Take(3))
+    End Sub
+End Class
