@@ -217,6 +217,8 @@ Public NotInheritable Class SustainedSchedule
                 Do
                     value = Me.MoveNextActive()
                     If Not value.HasValue Then Return False
+                    ' Skipped points advance the search too, else the same point comes back.
+                    Me._current = value.Value
 
                     ' If the point is covered by the current inactive period, move to the next point.
                     If Not Me._afterAllInactive AndAlso Me._inactive.Current.Contains(value.Value) Then Continue Do
@@ -229,9 +231,7 @@ Public NotInheritable Class SustainedSchedule
                     ' If the current inactive period covers the point, the point is not active and we move to the next point.
                 Loop Until Me._afterAllInactive OrElse Not Me._inactive.Current.Contains(value.Value)
 
-                ' _current advances only when a time is returned, and the next search starts
-                ' from it.
-                Me._current = value.Value
+                ' The next search starts from the returned time.
                 Return True
             End Function
             ''' <summary>
@@ -255,6 +255,12 @@ Public NotInheritable Class SustainedSchedule
                 End If
 
                 Dim candidate = Me._current + Me._owner._owner._displayUpdateFrequency
+                ' A candidate past the end of the week is searched for from the first range again.
+                If TimeOfWeek.FromDateTime(candidate) < TimeOfWeek.FromDateTime(Me._current) Then
+                    Me._active.Dispose()
+                    Me._active = Me._owner._owner.ActivePeriods.GetEnumerator()
+                    If Not Me._active.MoveNext() Then Return Nothing
+                End If
                 Do
                     ' If the next candidate (_current + _owner._displayUpdateFrequency) falls within the current range, simply return it.
                     If Me._active.Current.Contains(candidate) Then Return candidate

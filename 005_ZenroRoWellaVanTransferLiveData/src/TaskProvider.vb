@@ -37,11 +37,11 @@ Public NotInheritable Class TaskProvider
 
             Dim cuts = _
                 From f In Directory.EnumerateFiles(baseDirectory, location, SearchOption.AllDirectories)
-                Select f, localPath = f.Substring(baseDirectory.Length).TrimStart("\"c)
+                Select f, localPath = f.Substring(baseDirectory.Length).TrimStart(Path.DirectorySeparatorChar)
 
             Dim info = _
                 From d In cuts
-                Select d, guidEnd = d.localPath.IndexOf("\"c)
+                Select d, guidEnd = d.localPath.IndexOf(Path.DirectorySeparatorChar)
 
             Dim paths = _
                 From p In info

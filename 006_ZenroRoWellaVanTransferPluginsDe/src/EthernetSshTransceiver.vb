@@ -137,7 +137,7 @@ Public MustInherit Class EthernetSshTransceiver
 
                     AddHandler _client.TransferProgressChanged, sftptransferprogresschangedeventargs
                     _client.GetFileAsync(remoteFileName, localFileName, Nothing).ContinueWith(
-                        Sub(t As Task)
+                        Sub(t As System.Threading.Tasks.Task)
                             detach()
                             If t.IsFaulted Then
                                 For Each exc In t.Exception.InnerExceptions
@@ -192,7 +192,7 @@ Public MustInherit Class EthernetSshTransceiver
                         AndAlso Not _client.DirectoryExists(filedirectory) Then _client.CreateDirectory(filedirectory)
 
                     _client.PutFileAsync(localFileName, remoteFileName, Nothing).ContinueWith(
-                        Sub(t As Task)
+                        Sub(t As System.Threading.Tasks.Task)
                             detach()
                             If t.IsFaulted Then
                                 For Each exc In t.Exception.InnerExceptions

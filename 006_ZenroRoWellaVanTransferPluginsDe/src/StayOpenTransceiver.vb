@@ -54,7 +54,23 @@ Public MustInherit Class StayOpenTransceiver
         _handleReceive = handleReceive
         If handleReceive Then
             AddHandler _port.DataReceived, AddressOf ReceiveData
+            ' Mono does not raise DataReceived on Linux, so there the port is polled.
+            If Type.GetType("Mono.Runtime") IsNot Nothing Then
+                Dim poller As New Thread(AddressOf PollPort) With {.IsBackground = True}
+                poller.Start()
+            End If
         End If
+    End Sub
+
+    Private Sub PollPort()
+        While disposedValue = 0
+            Try
+                ReceiveData(_port, Nothing)
+            Catch ex As InvalidOperationException
+            Catch ex As IO.IOException
+            End Try
+            Thread.Sleep(5)
+        End While
     End Sub
 
     Protected Overridable Sub Dispose(disposing As Boolean)
@@ -222,9 +238,9 @@ Public MustInherit Class StayOpenTransceiver
     Private Sub ReceiveData(sender As Object, e As SerialDataReceivedEventArgs)
         Dim result As Byte()
         Dim cleared As Boolean
-        ' Only Chars events are read; Eof events are ignored. Bytes are read under the port
+        ' Only Chars events, or a poll passing none, are read; Eof events are ignored. Bytes are read under the port
         ' lock so a read cannot interleave with a write.
-        If e.EventType = SerialData.Chars AndAlso disposedValue = 0 Then
+        If (e Is Nothing OrElse e.EventType = SerialData.Chars) AndAlso disposedValue = 0 Then
             SyncLock (_portLock)
                 If Not _port.IsOpen OrElse _port.BytesToRead = 0 Then
                     Return

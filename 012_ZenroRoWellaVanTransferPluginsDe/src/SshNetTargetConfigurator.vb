@@ -184,7 +184,7 @@ Public NotInheritable Class SshNetTargetConfigurator
             Next
 
             ' Deletions run after all updates, each on the service before the local list.
-            For Each net In networkWindow.DeletedNetworks
+            For Each net As SshNetwork In networkWindow.DeletedNetworks
                 _client.DeleteNetwork(net.Id)
                 _networks.Remove(net)
             Next

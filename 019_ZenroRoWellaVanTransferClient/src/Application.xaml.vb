@@ -31,7 +31,7 @@ Partial Friend Class Application
     Private ReadOnly _errorLog As ErrorLogger
     Private ReadOnly _tasks As New ObservableCollection(Of Core.Task)
     Private ReadOnly _targets As New ObservableCollection(Of Target)
-    Private Const DefaultPort As Integer = 9020
+    Private Const DefaultPort As Integer = 9010
 
     Private _settings As New ApplicationSettings
     Private _targetManager As TargetManager
@@ -158,7 +158,7 @@ Partial Friend Class Application
         End If
 
         If _taskConfigurators IsNot Nothing Then
-            For Each task In _taskConfigurators
+            For Each task As Lazy(Of ITaskInfoConfigurator, ITransferItemMetadata) In _taskConfigurators
                 ' Only configurators already created are disposed, so shutdown does not
                 ' instantiate unused plugins.
                 If task.IsValueCreated Then
@@ -534,7 +534,7 @@ Partial Friend Class Application
             Else
                 Dim index = _targets.IndexOf(t)
                 _targets(index) = e.Item
-                For Each l In _taskConfigurators
+                For Each l In _targetConfigurators
                     Dim monitor = TryCast(l.Value, IItemMonitor(Of Target))
                     If monitor IsNot Nothing Then
                         monitor.ItemReplaced(t, e.Item)

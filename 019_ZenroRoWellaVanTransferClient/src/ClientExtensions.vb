@@ -6,6 +6,7 @@ Friend Module ClientExtensions
    ''' Closes the client or aborts it in case it is faulted.
    ''' </summary>
    ''' <param name="client">The client.</param>
+   <Runtime.CompilerServices.Extension>
    Public Sub AbortOrClose(ByVal client As ICommunicationObject)
       If client Is Nothing Then Throw New ArgumentNullException("client")
       ' Close on a faulted channel throws, so Abort is used to tear it down.

@@ -9,7 +9,7 @@ Imports ZenroRo.WellaVan.Transfer.Client.Plugins
 Friend NotInheritable Class GroupedTargetDisplay
     Private ReadOnly _name As String
     Private ReadOnly _control As ItemsControl
-    Private ReadOnly _actions As Collections.ObjectModel.ReadOnlyCollection(Of Button)
+    Private ReadOnly _actions As System.Collections.ObjectModel.ReadOnlyCollection(Of Button)
     Private ReadOnly _targets As IEnumerable(Of EditingTarget)
 
     Public Sub New(name As String, configurator As ITargetInfoConfigurator, targets As IEnumerable(Of EditingTarget))

@@ -352,7 +352,7 @@ Friend NotInheritable Class ExecutionManager
     Public Sub Deserialize(data As XElement, session As XElement) Implements IXmlConfigurable.Deserialize
         ' The fallback of 2 matches the field initializer. The invariant culture matches the
         ' one Serialize writes with.
-        _transferRetryCount = data.Elements("TransferRetryCount").ParseOrDefault(Function(s) Integer.Parse(s, CultureInfo.InvariantCulture), 2)
+        _transferRetryCount = data.Elements("TransferRetryCount").ParseOrDefault(Function(s As String) Integer.Parse(s, CultureInfo.InvariantCulture), 2)
     End Sub
 
     Public Function Serialize(session As XElement) As XElement Implements IXmlConfigurable.Serialize

@@ -238,7 +238,7 @@ Friend NotInheritable Class TargetManager
                     Publish()
 
                 ' Wrap the subjects in a progress observable
-                Me._discovery = _discoverySubject.AsProgress(Of String, Target)()
+                Me._discovery = _discoverySubject.AsProgress()
 
 
                 ' This subscription adds each discovered target to the list. On error or

@@ -4,7 +4,6 @@ Imports System.Runtime.CompilerServices
 Imports System.IO
 Imports System.Windows.Threading
 Imports Essential.Diagnostics
-Imports System.Configuration
 Imports System.Timers
 Imports System.ComponentModel.Composition
 

@@ -197,7 +197,7 @@ Friend NotInheritable Class XmlManagerSerializer
                     If execution IsNot Nothing Then
                         With execution
                             ' 2 is the default value handed to ParseOrDefault.
-                            .TransferRetryCount = settingsData.Elements("TransferRetryCount").ParseOrDefault(Function(s) Integer.Parse(s, CultureInfo.InvariantCulture), 2)
+                            .TransferRetryCount = settingsData.Elements("TransferRetryCount").ParseOrDefault(Function(s As String) Integer.Parse(s, CultureInfo.InvariantCulture), 2)
                         End With
                     Else
                         _trace.TraceEvent(TraceEventType.Warning, 0, "Execution manager was not found in configurables.")
@@ -339,10 +339,10 @@ Friend NotInheritable Class XmlManagerSerializer
                 task.Name = xmlTask.Elements("Name").Value
                 ' Written with invariant ToString, which carries no DateTimeKind, so the value
                 ' comes back as Unspecified.
-                task.LastRunCompletion = xmlTask.Elements("LastRunCompletion").ParseOrDefault(Function(s) Date.Parse(s, CultureInfo.InvariantCulture), Date.MinValue)
+                task.LastRunCompletion = xmlTask.Elements("LastRunCompletion").ParseOrDefault(Function(s As String) Date.Parse(s, CultureInfo.InvariantCulture), Date.MinValue)
                 ' The format is "#AARRGGBB", as written by Export. For example, "#80FF0000"
                 ' gives A=128, R=255, G=0, B=0.
-                task.UIBackgroundColor = xmlTask.Elements("UIBackgroundColor").ParseOrDefault(Function(s)
+                task.UIBackgroundColor = xmlTask.Elements("UIBackgroundColor").ParseOrDefault(Function(s As String)
                                                                                                                       Dim a = Byte.Parse(s.Substring(1, 2), NumberStyles.AllowHexSpecifier, CultureInfo.InvariantCulture)
                                                                                                                       Dim r = Byte.Parse(s.Substring(3, 2), NumberStyles.AllowHexSpecifier, CultureInfo.InvariantCulture)
                                                                                                                       Dim g = Byte.Parse(s.Substring(5, 2), NumberStyles.AllowHexSpecifier, CultureInfo.InvariantCulture)

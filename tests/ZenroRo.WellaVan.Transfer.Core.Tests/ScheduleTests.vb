@@ -38,7 +38,7 @@ Public Class ScheduleTests
     End Sub
 
     <Fact>
-    Public Sub SustainedStartsAtTheNextActivePeriodAndWrapsToNextWeek()
+    Public Sub SustainedStartsAtTheNextActivePeriodAndRunsAcrossTheWeekEnd()
         Dim day = Date.Today.AddDays(2)
         Dim s As New SustainedSchedule(False) With {.DisplayUpdateFrequency = TimeSpan.FromMinutes(30)}
         s.ActivePeriods.Clear()
@@ -46,5 +46,11 @@ Public Class ScheduleTests
                                                      New TimeOfWeek(day.DayOfWeek, TimeSpan.FromHours(11))))
         Dim ten = day.AddHours(10)
         Assert.Equal({ten, ten.AddMinutes(30), ten.AddDays(7)}, s.RunTimes().Take(3))
+
+        ' Saturday night runs on into Sunday morning, the start of the next week.
+        s.ActivePeriods.Clear()
+        s.ActivePeriods.Add(New Range(Of TimeOfWeek)(New TimeOfWeek(DayOfWeek.Sunday, TimeSpan.Zero), New TimeOfWeek(DayOfWeek.Sunday, TimeSpan.FromHours(1))))
+        s.ActivePeriods.Add(New Range(Of TimeOfWeek)(New TimeOfWeek(DayOfWeek.Saturday, TimeSpan.FromHours(23)), New TimeOfWeek(DayOfWeek.Saturday, TimeSpan.FromDays(1))))
+        Assert.Contains(s.RunTimes().Take(6), Function(d) d.DayOfWeek = DayOfWeek.Sunday)
     End Sub
 End Class

@@ -5,7 +5,6 @@ Imports System.IO
 Imports System.Reactive.Disposables
 Imports System.Reactive.Linq
 Imports System.Security.Cryptography
-Imports ZenroRo.Extensions
 Imports ZenroRo.WellaVan.Transfer.Core
 Imports ZenroRo.WellaVan.Transfer.Service.Plugins
 Imports ICSharpCode.SharpZipLib.Zip

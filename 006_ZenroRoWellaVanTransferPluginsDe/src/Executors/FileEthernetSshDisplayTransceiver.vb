@@ -31,7 +31,7 @@ Namespace Executors
 		''' <param name="operation">Operation.</param>
 		''' <param name="cancel">Cancellation.</param>
 		''' <param name="progress">Progress.</param>
-		Public Sub PerformAsyncOperation(operation As Action(Of IEthernetSshTransferProtocol), cancel As CancellationToken, progress As IObserver(Of TargetProgressEventArgs))
+		Public Overloads Sub PerformAsyncOperation(operation As Action(Of IEthernetSshTransferProtocol), cancel As CancellationToken, progress As IObserver(Of TargetProgressEventArgs))
 			' Fails fast on a disposed instance, before any argument is checked or any work is
 			' queued.
 			CheckDisposed()
@@ -54,7 +54,7 @@ Namespace Executors
 		''' Swaps in the command's own timeout for this one exchange, then puts the previous value
 		''' back so later commands keep the default.
 		''' </summary>
-		Private Function SendCommand(command As DefaultPlugin.Targets.CommandData) As Byte()
+		Private Overloads Function SendCommand(command As DefaultPlugin.Targets.CommandData) As Byte()
 			Dim temp = Timeout
 			Timeout = command.Timeout
 			Dim result = SendCommand(command.Data)

@@ -31,7 +31,7 @@ Namespace Executors
         ''' rejected on the caller's thread before anything is queued. The cancellation token is
         ''' passed through without being checked.
         ''' </summary>
-        Public Sub PerformAsyncOperation(operation As Action(Of ISerialTransferProtocol), cancel As CancellationToken, progress As IObserver(Of TargetProgressEventArgs))
+        Public Overloads Sub PerformAsyncOperation(operation As Action(Of ISerialTransferProtocol), cancel As CancellationToken, progress As IObserver(Of TargetProgressEventArgs))
             CheckDisposed()
             If operation Is Nothing Then Throw New ArgumentNullException("operation")
             If progress Is Nothing Then Throw New ArgumentNullException("progress")
@@ -53,7 +53,7 @@ Namespace Executors
         ''' Sends one command under that command's own timeout, then restores the previous timeout
         ''' so later requests keep the caller's setting.
         ''' </summary>
-        Private Function SendCommand(command As CommandData) As Byte()
+        Private Overloads Function SendCommand(command As CommandData) As Byte()
             Dim Oldtimeout = Timeout
             Timeout = command.Timeout
             Dim res = SendCommand(command.Data)
@@ -192,7 +192,7 @@ Namespace Executors
             End Function
 
 
-            Public Function GetCurrentParams() As DisplayParameters
+            Public Function GetCurrentParams() As DisplayParameters Implements ISerialTransferProtocol.GetCurrentParams
                 Dim result = SendCommand(Me._owner._builder.GetCurrentParams())
                 ' The payload layout is the same as for FindFiles. The text must hold at least one
                 ' ';', otherwise arr(1) throws IndexOutOfRangeException. Fields after the second

@@ -21,7 +21,7 @@ Public NotInheritable Class WebEmailSerialTargetMonitor
     Public Sub Deserialize(data As XElement, session As Xml.Linq.XElement) Implements IXmlConfigurable.Deserialize
         ' Invariant culture keeps the threshold independent of machine locale; 3 is the fallback
         ' passed when the element cannot be used.
-        ConsecutiveFailureThreshold = data.Elements("Threshold").ParseOrDefault(Function(s) Integer.Parse(s, System.Globalization.CultureInfo.InvariantCulture), 3)
+        ConsecutiveFailureThreshold = data.Elements("Threshold").ParseOrDefault(Function(s As String) Integer.Parse(s, System.Globalization.CultureInfo.InvariantCulture), 3)
     End Sub
 
     Public Function Serialize(session As Xml.Linq.XElement) As Xml.Linq.XElement Implements IXmlConfigurable.Serialize

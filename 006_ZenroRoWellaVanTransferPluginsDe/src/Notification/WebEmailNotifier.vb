@@ -40,7 +40,7 @@ Public NotInheritable Class WebEmailNotifier
                 parts.Add("cst", JobName)
             End If
 
-            Dim request = DirectCast(WebRequest.Create("http://notifications.example/plus/notify.php"), HttpWebRequest)
+            Dim request = DirectCast(WebRequest.Create(My.Settings.NotificationUrl), HttpWebRequest)
             request.UserAgent = "WellaVan Transfer Service"
             request.Method = "POST"
             request.ContentType = "application/x-www-form-urlencoded"
@@ -81,7 +81,7 @@ Public NotInheritable Class WebEmailNotifier
         SendMessage(parts)
     End Sub
 
-    Public Function SendTestMessage() As Exception
+    Public Function SendTestMessage() As Exception Implements INotifier.SendTestMessage
         Dim parts = New Dictionary(Of String, String) From {{"evt", "test"}}
         Return SendMessage(parts)
     End Function

@@ -326,7 +326,7 @@ Namespace Targets
 
                     ' Blocks the calling thread one second per rate switch, so a full sweep costs
                     ' at least one second per allowed rate.
-                    Threading.Thread.Sleep(1000)
+                    System.Threading.Thread.Sleep(1000)
                     _owner._port.Open()
                     ' Each new inner operation writes into _results, so its values set
                     ' _foundResult and stop the sweep.

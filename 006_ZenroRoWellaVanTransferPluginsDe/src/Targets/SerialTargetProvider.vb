@@ -240,7 +240,7 @@ Namespace Targets
             _eventSource.OnAdded(network)
         End Sub
 
-        Public Function GetSerialPorts() As IEnumerable(Of SerialPortInfo)
+        Public Function GetSerialPorts() As IEnumerable(Of SerialPortInfo) Implements ISerialTargetHost.GetSerialPorts
             ' This also refreshes the cache that IsValidSpecific checks.
             _ports = SerialPort.GetPortNames()
             Dim ports = _ports.Select(Function(p) New SerialPortInfo(p)).ToList()
@@ -269,7 +269,7 @@ Namespace Targets
         ''' Each port is opened and closed with default settings to test it. "Available" is set only
         ''' when both calls succeed. An IOException message becomes the status text.
         ''' </summary>
-        Public Function GetSerialPortsDetails() As IEnumerable(Of SerialPortInfo)
+        Public Function GetSerialPortsDetails() As IEnumerable(Of SerialPortInfo) Implements ISerialTargetHost.GetSerialPortsDetails
             _ports = SerialPort.GetPortNames()
             Dim ports = _ports.Select(Function(p) New SerialPortInfo(p)).ToList()
             Dim result = Parallel.ForEach(ports,

@@ -231,7 +231,7 @@ Namespace Targets
                 If e.Error IsNot Nothing Then
                     OnProgressChanged(New ProgressMessageEventArgs(New OperationStatus(SerialFlags.Alert, e.Error.Message), _ipPort))
                     ' Blocks the calling thread for 4 seconds before output completes.
-                    Threading.Thread.Sleep(4000)
+                    System.Threading.Thread.Sleep(4000)
                 End If
                 _output.OnCompleted()
             End Sub

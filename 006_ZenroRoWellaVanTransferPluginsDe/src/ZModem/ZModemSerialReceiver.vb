@@ -275,7 +275,7 @@ Namespace ZModem
                     ' LF is accepted with or without bit 7 set. ACK and FIN headers end at the LF,
                     ' while every other hex header needs a trailing XON, &H11.
                     If input = &H8A OrElse input = &HA Then
-                        If Me._command = Command.ACK OrElse Me._command = Command.FIN Then
+                        If Me._command = Command.Acknowledge OrElse Me._command = Command.FinishSession Then
                             Me.Reset()
                             Return True
                         Else

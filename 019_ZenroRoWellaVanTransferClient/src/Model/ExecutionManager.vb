@@ -96,13 +96,13 @@ NotInheritable Class ExecutionManager
 
     End Sub
 
-    Public ReadOnly Property TransferProgress As System.IObservable(Of ZenroRo.WellaVan.Transfer.Core.TransferProgressEventArgs) Implements ZenroRo.WellaVan.Transfer.Core.Services.IExecutionManager.TransferProgress
+    Public ReadOnly Property TransferProgress As System.IObservable(Of ZenroRo.WellaVan.Transfer.Core.TransferProgressEventArgs)
         Get
             Return _transferProgress
         End Get
     End Property
 
-    Public Function GetTaskStatus(task As Task) As TaskStatus Implements IExecutionManager.GetTaskStatus
+    Public Function GetTaskStatus(task As Task) As TaskStatus
 
 
         ' Creating the subject here lets later status events for this task be kept. Its buffer of
@@ -128,7 +128,7 @@ NotInheritable Class ExecutionManager
     End Function
 
 
-    Public Sub ClearStatus() Implements IExecutionManager.ClearStatus
+    Public Sub ClearStatus()
         _taskStatuses.Clear()
         _targetStatuses.Clear()
         ' Replacing the subject drops its replay buffer, so TaskStatus objects built after this
@@ -137,7 +137,7 @@ NotInheritable Class ExecutionManager
         _targetStatusAdditions = New ReplaySubject(Of Tuple(Of Guid, Guid, IObservable(Of TransferProgressEventArgs)))(20000)
     End Sub
 
-    Public Sub UpdateStatus() Implements IExecutionManager.UpdateStatus
+    Public Sub UpdateStatus()
         For Each status In _targetStatuses
 
             Dim task = _taskManager.GetItem(status.Key.Item1)

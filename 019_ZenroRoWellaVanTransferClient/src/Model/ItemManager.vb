@@ -45,7 +45,7 @@ Namespace Model
             RaiseEvent ItemAdded(Me, New TransferItemEventArgs(Of T)(item))
         End Sub
 
-        Public Function CheckUniqueName(name As String, currentId As Guid) As Boolean Implements IItemManager(Of T).CheckUniqueName
+        Public Function CheckUniqueName(name As String, currentId As Guid) As Boolean
             ' Names are compared ignoring case, so "Alpha" and "ALPHA" clash.
             Dim i = _items.Values.FirstOrDefault(Function(j) String.Equals(j.Name, name, StringComparison.OrdinalIgnoreCase))
             If i Is Nothing Then

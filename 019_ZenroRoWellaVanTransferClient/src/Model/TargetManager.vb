@@ -65,7 +65,7 @@ Friend NotInheritable Class TargetManager
         End Get
     End Property
 
-    Private Shared ReadOnly _trace As New Diagnostics.TraceSource("ZenroRo.WellaVan.Transfer.Client.Target")
+    Private Shared ReadOnly _trace As New TraceSource("ZenroRo.WellaVan.Transfer.Client.Target")
 #End Region
 
 #Region " ITargetDiscoveryClient "

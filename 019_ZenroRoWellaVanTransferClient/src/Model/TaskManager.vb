@@ -110,7 +110,7 @@ Friend NotInheritable Class TaskManager
     ''' <summary>
     ''' Holds one sink. A new registration replaces the old one, and Nothing stops forwarding.
     ''' </summary>
-    Public Sub RegisterITaskEventSink(taskEventSink As ITaskEventSink) Implements ITaskManager.RegisterITaskEventSink
+    Public Sub RegisterITaskEventSink(taskEventSink As ITaskEventSink)
         _itaskEventSink = taskEventSink
     End Sub
 

@@ -12,7 +12,7 @@ Namespace ServiceClients
     ''' method.
     ''' </summary>
     Friend NotInheritable Class NotificationManager
-        Inherits ClientBase(Of INotificationManager)
+        Inherits Model.ClientBase(Of INotificationManager)
         Implements INotificationManager
 
         Private Shared ReadOnly _trace As New TraceSource("ZenroRo.WellaVan.Transfer.Client")

@@ -46,11 +46,11 @@ Namespace ServiceClients
                 _observer = observer
             End Sub
 
-            Public Sub OnCompleted()
+            Public Sub OnCompleted() Implements ITargetTestCallback.OnCompleted
                 _observer.OnCompleted()
             End Sub
 
-            Public Sub OnError(ByVal [error] As Exception)
+            Public Sub OnError(ByVal [error] As Exception) Implements ITargetTestCallback.OnError
                 _observer.OnError([error])
             End Sub
 

@@ -20,7 +20,6 @@ Partial Class MainWindow
     Private Shared ReadOnly _trace As TraceSource = New TraceSource("ZenroRo.WellaVan.Transfer.Client")
     Private app As Application = CType(System.Windows.Application.Current, Application)
 	Public Property LogManager As IServiceLogManager
-    Friend WithEvents btnRefresh As Button
 	Private _inDownload As Integer
 
     Public Sub New()
@@ -51,11 +50,6 @@ Partial Class MainWindow
     End Sub
 
 #Region "App bar buttons"
-    Private WithEvents btnNewTask As Button
-    Private WithEvents btnDisplays As Button
-    Private WithEvents btnSettings As Button
-    Private WithEvents btnAbout As Button
-    Private WithEvents btnDownloadFromWeb As Button
 
     Private Sub btnNewTask_Click(sender As Object, e As RoutedEventArgs) Handles btnNewTask.Click
         Dim addTaskWindow As New AddTaskWindow() With {

@@ -77,7 +77,7 @@ Partial Class SettingsWindow
         }
         ' Each button keeps the view model captured when the popup was built. The popup stays open
         ' after an action runs.
-        AddHandler newButton.Click, (Sub() action.Item2(param))
+        AddHandler newButton.Click, (Sub() action.Item2.Invoke(param))
         Return newButton
     End Function
 

@@ -94,7 +94,7 @@ Namespace View
 			' Add selectors
 			Dim selStyle = DirectCast(FindResource("TimeSelector"), Style)
 
-			For day = 1 To 7
+			For day As Integer = 1 To 7
 				For slot = 1 To PeriodsPerHour * 24
 					Dim btn As ToggleButton = New ToggleButton With {.Style = selStyle}
 					AddHandler btn.PreviewMouseDown, AddressOf ToggleButtonMouseDown
@@ -311,7 +311,7 @@ Namespace View
 		''' </summary>
 		Private Function CalculatePeriods() As IEnumerable(Of Range(Of TimeOfWeek))
 			Dim periods As New List(Of Range(Of TimeOfWeek))
-			For day = 0 To Selections.Length - 1
+			For day As Integer = 0 To Selections.Length - 1
 				' Find start of the period
 				Dim start As Integer = -1
 				Dim dow As DayOfWeek = CType(day, DayOfWeek)

@@ -5,9 +5,6 @@ Imports ZenroRo.WellaVan.Transfer.Client.ViewModel
 Namespace View
 Friend Class TaskConfigPage
     Private Sub TaskConfigPage_Loaded(sender As Object, e As RoutedEventArgs) Handles MyBase.Loaded
-        ' Cleared before subscribing, so no handler sees this change, and the border stays empty
-        ' until a new configurator is set.
-        CType(DataContext, AddTaskViewModel).SelectedTypeConfigurator = Nothing
         AddHandler CType(DataContext, AddTaskViewModel).PropertyChanged, AddressOf ViewModelPropertyChanged
         UpdateConfigurator()
     End Sub

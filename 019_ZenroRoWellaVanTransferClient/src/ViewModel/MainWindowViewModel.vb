@@ -38,7 +38,7 @@ Namespace ViewModel
             _taskSource = tasks
             ' Each mapped status comes from the executor, then gets per-type display setup and any
             ' saved expansion state before it enters the mirror.
-            _tasks = MirrorObservableCollection.Create(tasks, Function(t)
+            _tasks = MirrorObservableCollection.Create(Of Task, TaskStatus, ObservableCollection(Of Task))(tasks, Function(t)
                                                                   Dim status As TaskStatus = executor.GetTaskStatus(t)
                                                                   ' If a configurator is registered for the type, assign selection / display configuration here
                                                                   If configurators.ContainsKey(t.Type) Then

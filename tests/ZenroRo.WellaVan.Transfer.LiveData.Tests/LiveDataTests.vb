@@ -1,0 +1,202 @@
+Imports System.ComponentModel.Composition
+Imports System.ComponentModel.Composition.Hosting
+Imports System.Configuration
+Imports System.IO
+Imports System.Threading
+Imports System.Xml.Linq
+Imports Xunit
+Imports ZenroRo.WellaVan.Transfer.Core
+Imports ZenroRo.WellaVan.Transfer.Core.Plugins
+Imports ZenroRo.WellaVan.Transfer.LiveData.Plugins
+Imports ZenroRo.WellaVan.Transfer.Service.Plugins
+
+''' <summary>
+''' Test transform, chosen for transform data holding &lt;upper/&gt;: upper-cases each line.
+''' </summary>
+<DataTransform("<upper\s*/>")>
+Public NotInheritable Class UpperTransform
+    Implements IDataTransform
+
+    Public Function Transform(inputData As String, transformData As String, additionalVariables As IEnumerable(Of Tuple(Of String, Object))) As String Implements IDataTransform.Transform
+        Dim data = XElement.Parse(inputData)
+        For Each line In data.Elements()
+            line.Value = line.Value.ToUpperInvariant()
+        Next
+        Return data.ToString()
+    End Function
+End Class
+
+''' <summary>
+''' The Live Data plug-in as the service composes it from its assembly.
+''' </summary>
+Public Class LiveDataTests
+    Implements IDisposable
+
+    Private Const TaskType = "Live Data"
+    Private Const DoNothing = "resource://Transforms/DoNothing.xsl"
+    Private ReadOnly _dir As String = Path.Combine(Path.GetTempPath(), "ldtest-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly _container As CompositionContainer
+    Private ReadOnly _web As New StandInHttpServer()
+
+    Public Sub New()
+        Directory.CreateDirectory(_dir)
+        _container = New CompositionContainer(New AggregateCatalog(New AssemblyCatalog(GetType(TaskProvider).Assembly), New TypeCatalog(GetType(UpperTransform))))
+        _container.ComposeExportedValue("TaskFileBaseDirectory", _dir)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _container.Dispose()
+        _web.Dispose()
+        Directory.Delete(_dir, True)
+    End Sub
+
+    Private Function Provider() As ITaskInfoProvider
+        Return _container.GetExports(Of ITaskInfoProvider, ITaskInfoProviderMetadata)().Single(Function(e) e.Metadata.Type = TaskType).Value
+    End Function
+
+    Private Shared Function Generic(input As MaybeFileAddress, transform As String) As GenericSource
+        Return New GenericSource() With {.Input = input, .Transform = MaybeFileAddress.FromAddress(transform)}
+    End Function
+
+    <Fact>
+    Public Sub TaskInfoIsCreatedUpdatedSavedAndLoadedInBothVersions()
+        Dim serializer = _container.GetExports(Of IXmlItemSerializer(Of Task), ITaskInfoSerializerMetadata)().Single(Function(e) e.Metadata.Type = TaskType).Value
+        Dim info = DirectCast(Provider().Create(), LiveDataTaskInfo)
+        info.Collection.Name = "design.zip"
+        info.CustomerId = "C1"
+        Dim dataFile As New TaskFile() With {.Name = "data.xml", .OriginalName = "/home/data.xml", .OriginalComputer = "PC", .Crc = &H1234, .LastWriteTimeUtc = New Date(2020, 1, 2, 3, 4, 5, DateTimeKind.Utc)}
+        info.Sources.Add(Generic(MaybeFileAddress.FromFile(dataFile), DoNothing))
+        info.Sources(0).UpdateFrequency = TimeSpan.FromSeconds(30)
+
+        Dim data = serializer.Serialize(info)
+        Assert.Equal("2.0", data.@version)
+        Dim loaded = DirectCast(serializer.Deserialize(data), LiveDataTaskInfo)
+        Assert.Equal({"design.zip", "C1"}, {loaded.Collection.Name, loaded.CustomerId})
+        Dim source = DirectCast(loaded.Sources.Single(), GenericSource)
+        Assert.Equal(TimeSpan.FromSeconds(30), source.UpdateFrequency)
+        Dim file = DirectCast(source.Input, MaybeFileAddress.FileAddress).File
+        Assert.Equal({"data.xml", "/home/data.xml", "PC"}, {file.Name, file.OriginalName, file.OriginalComputer})
+        Assert.Equal(dataFile.LastWriteTimeUtc, file.LastWriteTimeUtc)
+        Assert.Equal(&H1234, file.Crc)
+        Assert.Equal({DoNothing}, source.Transforms)
+
+        ' Version 1, as the database converter writes it: the collection as a path, unknown
+        ' source kinds dropped.
+        Dim v1 = DirectCast(serializer.Deserialize(
+            <LiveData>
+                <Collection>/old/design.zip</Collection>
+                <Sources>
+                    <Generic input="http://feed/a" transform="/old/a.xsl" updateFrequency="00:01:00"/>
+                    <Unknown/>
+                </Sources>
+            </LiveData>), LiveDataTaskInfo)
+        Assert.Equal({"design.zip", "/old/design.zip"}, {v1.Collection.Name, v1.Collection.OriginalName})
+        source = DirectCast(v1.Sources.Single(), GenericSource)
+        Assert.Equal({"http://feed/a"}, source.Inputs)
+        Assert.Equal({"/old/a.xsl"}, source.Transforms)
+        Assert.False(source.Input.IsFile)
+        Assert.Equal(TimeSpan.FromMinutes(1), source.UpdateFrequency)
+
+        ' An update keeps a source of the same kind and takes on the new settings and sources.
+        Dim kept = info.Sources(0)
+        Provider().Update(info, v1)
+        Assert.Same(kept, info.Sources.Single())
+        Assert.Equal({"http://feed/a"}, kept.Inputs)
+        Assert.Equal(TimeSpan.FromMinutes(1), kept.UpdateFrequency)
+        Assert.Equal("design.zip", info.Collection.Name)
+    End Sub
+
+    <Fact>
+    Public Sub TestSourceAnswersForEachKindOfAddress()
+        Dim host = DirectCast(Provider(), ILiveDataTaskHost)
+        Dim otherTask = Guid.NewGuid()
+        Directory.CreateDirectory(Path.Combine(_dir, otherTask.ToString()))
+        System.IO.File.WriteAllText(Path.Combine(_dir, otherTask.ToString(), "shared.xml"), "<a/>")
+        _web.Pages("/data") = "<LiveData/>"
+        _web.Pages("/empty") = ""
+
+        Assert.Same(SourceTestResult.Empty, host.TestSource(" "))
+        Assert.Same(SourceTestResult.LocalFile, host.TestSource(Path.Combine(_dir, "any.xml")))
+        Assert.Same(SourceTestResult.LocalFile, host.TestSource("nowhere.xml"))
+        Assert.Equal({otherTask}, host.TestSource("shared.xml").ContainingTasks)
+        Assert.Same(SourceTestResult.Success, host.TestSource(_web.Prefix & "data"))
+        Assert.Same(SourceTestResult.Success, host.TestSource(DoNothing))
+        Assert.Same(SourceTestResult.Empty, host.TestSource(_web.Prefix & "empty"))
+        Dim failed = host.TestSource(_web.Prefix & "missing")
+        Assert.Equal(SourceTestStatus.Failed, failed.Result)
+        Assert.Contains("404", failed.ErrorMessage)
+    End Sub
+
+    <Fact>
+    Public Sub RunningTaskPollsTheSourcesMergesThemAndReportsStatus()
+        ' The Stock feed's main address fails, so its backup is read.
+        PointFeedsAt(_web.Prefix & "main?", _web.Prefix & "backup?")
+        _web.Pages("/main") = Nothing
+        _web.Pages("/backup") = "<LiveData><Line3>stock</Line3></LiveData>"
+        _web.Pages("/lines2") = "<LiveData><Line2>web</Line2></LiveData>"
+        System.IO.File.WriteAllText(Path.Combine(_dir, "lines1.xml"), "<LiveData><Line1>file</Line1></LiveData>")
+        System.IO.File.WriteAllText(Path.Combine(_dir, "upper.xsl"), "<upper/>")
+
+        Dim info As New LiveDataTaskInfo()
+        info.Sources.Add(Generic(MaybeFileAddress.FromFile(New TaskFile() With {.Name = "lines1.xml"}), DoNothing))
+        info.Sources(0).UpdateFrequency = TimeSpan.FromMilliseconds(300)
+        info.Sources.Add(New GenericSource() With {.Input = MaybeFileAddress.FromAddress(_web.Prefix & "lines2"), .Transform = MaybeFileAddress.FromFile(New TaskFile() With {.Name = "upper.xsl"})})
+        info.Sources.Add(New StockSource() With {.CustomerId = "C1"})
+
+        Dim factory = _container.GetExports(Of Func(Of SustainedTask, Func(Of TaskFile, String), ITaskExecutor), ITransferItemMetadata)().Single(Function(e) e.Metadata.Type = TaskType).Value
+        Dim executor = factory(New SustainedTask(TaskType, info, False), Function(tf) Path.Combine(_dir, tf.Name))
+        Dim statuses As New List(Of LiveDataEventArgs)
+        Dim onStatus = Sub(s As TaskStatusEventArgs)
+                           SyncLock statuses
+                               statuses.Add(DirectCast(s, LiveDataEventArgs))
+                           End SyncLock
+                       End Sub
+        Dim updates As Integer
+        Using statusSubscription = executor.Status.Subscribe(onStatus), updateSubscription = executor.UpdateAvailable.Subscribe(Sub(u) Interlocked.Increment(updates))
+            executor.Start()
+            Assert.True(WaitFor(Function() Line(info, "Line1") = "file" AndAlso Line(info, "Line2") = "WEB" AndAlso Line(info, "Line3") = "stock"), info.DisplayData & String.Join(Environment.NewLine, statuses.Select(Function(x) x.Component & " " & x.Status & " " & x.Address & " " & x.Data & " " & If(x.Error Is Nothing, "", x.Error.ToString()))))
+
+            ' The file source is read again at its own frequency.
+            System.IO.File.WriteAllText(Path.Combine(_dir, "lines1.xml"), "<LiveData><Line1>changed</Line1></LiveData>")
+            Assert.True(WaitFor(Function() Line(info, "Line1") = "changed"), info.DisplayData)
+            executor.Stop()
+        End Using
+        DirectCast(executor, IDisposable).Dispose()
+
+        Assert.True(updates > 0)
+        SyncLock statuses
+            Assert.Contains(statuses, Function(s) s.Component = SourceComponent.Input AndAlso s.Status = SourceComponentStatus.Failed AndAlso s.Address.StartsWith(_web.Prefix & "main?"))
+            Assert.Contains(statuses, Function(s) s.Component = SourceComponent.Input AndAlso s.Status = SourceComponentStatus.Success AndAlso s.Address = _web.Prefix & "backup?qk=C1&fd=s1")
+            Assert.Contains(statuses, Function(s) s.Component = SourceComponent.Transform AndAlso s.Status = SourceComponentStatus.Success AndAlso s.Data = "<upper/>")
+            Assert.Contains(statuses, Function(s) s.Component = SourceComponent.Display AndAlso s.Status = SourceComponentStatus.Success AndAlso s.Address Is Nothing)
+        End SyncLock
+    End Sub
+
+    Private Shared Function Line(info As LiveDataTaskInfo, name As String) As String
+        If String.IsNullOrEmpty(info.DisplayData) Then Return Nothing
+        Return XElement.Parse(info.DisplayData).Element(name)?.Value
+    End Function
+
+    Private Shared Function WaitFor(condition As Func(Of Boolean)) As Boolean
+        Dim deadline = Date.Now.AddSeconds(15)
+        While Not condition() AndAlso Date.Now < deadline
+            Thread.Sleep(50)
+        End While
+        Return condition()
+    End Function
+
+    ''' <summary>
+    ''' Sets the feed addresses of the Stock and Weather sources in this run's configuration file.
+    ''' </summary>
+    Private Shared Sub PointFeedsAt(main As String, backup As String)
+        Dim map As New ExeConfigurationFileMap() With {.ExeConfigFilename = AppDomain.CurrentDomain.SetupInformation.ConfigurationFile}
+        Dim config = ConfigurationManager.OpenMappedExeConfiguration(map, ConfigurationUserLevel.None)
+        config.AppSettings.Settings.Remove("MainElitePlusUri")
+        config.AppSettings.Settings.Remove("BackupElitePlusUri")
+        config.AppSettings.Settings.Add("MainElitePlusUri", main)
+        config.AppSettings.Settings.Add("BackupElitePlusUri", backup)
+        config.Save(ConfigurationSaveMode.Modified)
+        ConfigurationManager.RefreshSection("appSettings")
+    End Sub
+
+End Class
