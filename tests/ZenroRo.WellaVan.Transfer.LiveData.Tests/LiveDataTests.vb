@@ -1,12 +1,13 @@
 Imports System.ComponentModel.Composition
 Imports System.ComponentModel.Composition.Hosting
-Imports System.Configuration
 Imports System.IO
+Imports System.ServiceModel
 Imports System.Threading
 Imports System.Xml.Linq
 Imports Xunit
 Imports ZenroRo.WellaVan.Transfer.Core
 Imports ZenroRo.WellaVan.Transfer.Core.Plugins
+Imports ZenroRo.WellaVan.Transfer.Core.Serialization
 Imports ZenroRo.WellaVan.Transfer.LiveData.Plugins
 Imports ZenroRo.WellaVan.Transfer.Service.Plugins
 
@@ -107,32 +108,45 @@ Public Class LiveDataTests
     End Sub
 
     <Fact>
-    Public Sub TestSourceAnswersForEachKindOfAddress()
-        Dim host = DirectCast(Provider(), ILiveDataTaskHost)
+    Public Sub TestSourceAnswersForEachKindOfAddressAtTheServiceAddress()
         Dim otherTask = Guid.NewGuid()
         Directory.CreateDirectory(Path.Combine(_dir, otherTask.ToString()))
         System.IO.File.WriteAllText(Path.Combine(_dir, otherTask.ToString(), "shared.xml"), "<a/>")
         _web.Pages("/data") = "<LiveData/>"
         _web.Pages("/empty") = ""
 
-        Assert.Same(SourceTestResult.Empty, host.TestSource(" "))
-        Assert.Same(SourceTestResult.LocalFile, host.TestSource(Path.Combine(_dir, "any.xml")))
-        Assert.Same(SourceTestResult.LocalFile, host.TestSource("nowhere.xml"))
-        Assert.Equal({otherTask}, host.TestSource("shared.xml").ContainingTasks)
-        Assert.Same(SourceTestResult.Success, host.TestSource(_web.Prefix & "data"))
-        Assert.Same(SourceTestResult.Success, host.TestSource(DoNothing))
-        Assert.Same(SourceTestResult.Empty, host.TestSource(_web.Prefix & "empty"))
-        Dim failed = host.TestSource(_web.Prefix & "missing")
-        Assert.Equal(SourceTestStatus.Failed, failed.Result)
-        Assert.Contains("404", failed.ErrorMessage)
+        ' Hosted as the service hosts a provider's contract, at its relative address.
+        Dim export = _container.GetExports(Of ITaskInfoProvider, ITaskInfoProviderMetadata)().Single(Function(e) e.Metadata.Type = TaskType)
+        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        Dim uri As New Uri(String.Format("net.tcp://127.0.0.1:{0}{1}", CType(probe.LocalEndpoint, Net.IPEndPoint).Port, export.Metadata.ServiceRelativeAddress))
+        probe.Stop()
+        Using service As New ServiceHost(export.Value, uri)
+            service.AddServiceEndpoint(export.Metadata.ServiceType, WcfBindingHelper.CreateDefaultBinding(), "").Address = WcfBindingHelper.CreateEndpoint(uri)
+            service.Open()
+            Dim factory As New ChannelFactory(Of ILiveDataTaskHost)(WcfBindingHelper.CreateDefaultBinding(), WcfBindingHelper.CreateEndpoint(uri))
+            Dim host = factory.CreateChannel()
+
+            Assert.Equal(SourceTestStatus.Empty, host.TestSource(" ").Result)
+            Assert.Equal(SourceTestStatus.LocalFile, host.TestSource(Path.Combine(_dir, "any.xml")).Result)
+            Assert.Equal(SourceTestStatus.LocalFile, host.TestSource("nowhere.xml").Result)
+            Assert.Equal({otherTask}, host.TestSource("shared.xml").ContainingTasks)
+            Assert.Equal(SourceTestStatus.Success, host.TestSource(_web.Prefix & "data").Result)
+            Assert.Equal(SourceTestStatus.Success, host.TestSource(DoNothing).Result)
+            Assert.Equal(SourceTestStatus.Empty, host.TestSource(_web.Prefix & "empty").Result)
+            Dim failed = host.TestSource(_web.Prefix & "missing")
+            Assert.Equal(SourceTestStatus.Failed, failed.Result)
+            Assert.Contains("404", failed.ErrorMessage)
+            factory.Close()
+        End Using
     End Sub
 
     <Fact>
     Public Sub RunningTaskPollsTheSourcesMergesThemAndReportsStatus()
-        ' The Stock feed's main address fails, so its backup is read.
-        PointFeedsAt(_web.Prefix & "main?", _web.Prefix & "backup?")
-        _web.Pages("/main") = Nothing
-        _web.Pages("/backup") = "<LiveData><Line3>stock</Line3></LiveData>"
+        ' The Stock feed's main address (app.config) fails, so its backup is read.
+        Dim feeds As New StandInHttpServer(47611)
+        feeds.Pages("/main") = Nothing
+        feeds.Pages("/backup") = "<LiveData><Line3>stock</Line3></LiveData>"
         _web.Pages("/lines2") = "<LiveData><Line2>web</Line2></LiveData>"
         System.IO.File.WriteAllText(Path.Combine(_dir, "lines1.xml"), "<LiveData><Line1>file</Line1></LiveData>")
         System.IO.File.WriteAllText(Path.Combine(_dir, "upper.xsl"), "<upper/>")
@@ -154,7 +168,7 @@ Public Class LiveDataTests
         Dim updates As Integer
         Using statusSubscription = executor.Status.Subscribe(onStatus), updateSubscription = executor.UpdateAvailable.Subscribe(Sub(u) Interlocked.Increment(updates))
             executor.Start()
-            Assert.True(WaitFor(Function() Line(info, "Line1") = "file" AndAlso Line(info, "Line2") = "WEB" AndAlso Line(info, "Line3") = "stock"), info.DisplayData & String.Join(Environment.NewLine, statuses.Select(Function(x) x.Component & " " & x.Status & " " & x.Address & " " & x.Data & " " & If(x.Error Is Nothing, "", x.Error.ToString()))))
+            Assert.True(WaitFor(Function() Line(info, "Line1") = "file" AndAlso Line(info, "Line2") = "WEB" AndAlso Line(info, "Line3") = "stock"), info.DisplayData)
 
             ' The file source is read again at its own frequency.
             System.IO.File.WriteAllText(Path.Combine(_dir, "lines1.xml"), "<LiveData><Line1>changed</Line1></LiveData>")
@@ -162,11 +176,12 @@ Public Class LiveDataTests
             executor.Stop()
         End Using
         DirectCast(executor, IDisposable).Dispose()
+        feeds.Dispose()
 
         Assert.True(updates > 0)
         SyncLock statuses
-            Assert.Contains(statuses, Function(s) s.Component = SourceComponent.Input AndAlso s.Status = SourceComponentStatus.Failed AndAlso s.Address.StartsWith(_web.Prefix & "main?"))
-            Assert.Contains(statuses, Function(s) s.Component = SourceComponent.Input AndAlso s.Status = SourceComponentStatus.Success AndAlso s.Address = _web.Prefix & "backup?qk=C1&fd=s1")
+            Assert.Contains(statuses, Function(s) s.Component = SourceComponent.Input AndAlso s.Status = SourceComponentStatus.Failed AndAlso s.Address = feeds.Prefix & "main?qk=C1&fd=s1")
+            Assert.Contains(statuses, Function(s) s.Component = SourceComponent.Input AndAlso s.Status = SourceComponentStatus.Success AndAlso s.Address = feeds.Prefix & "backup?qk=C1&fd=s1")
             Assert.Contains(statuses, Function(s) s.Component = SourceComponent.Transform AndAlso s.Status = SourceComponentStatus.Success AndAlso s.Data = "<upper/>")
             Assert.Contains(statuses, Function(s) s.Component = SourceComponent.Display AndAlso s.Status = SourceComponentStatus.Success AndAlso s.Address Is Nothing)
         End SyncLock
@@ -184,19 +199,5 @@ Public Class LiveDataTests
         End While
         Return condition()
     End Function
-
-    ''' <summary>
-    ''' Sets the feed addresses of the Stock and Weather sources in this run's configuration file.
-    ''' </summary>
-    Private Shared Sub PointFeedsAt(main As String, backup As String)
-        Dim map As New ExeConfigurationFileMap() With {.ExeConfigFilename = AppDomain.CurrentDomain.SetupInformation.ConfigurationFile}
-        Dim config = ConfigurationManager.OpenMappedExeConfiguration(map, ConfigurationUserLevel.None)
-        config.AppSettings.Settings.Remove("MainElitePlusUri")
-        config.AppSettings.Settings.Remove("BackupElitePlusUri")
-        config.AppSettings.Settings.Add("MainElitePlusUri", main)
-        config.AppSettings.Settings.Add("BackupElitePlusUri", backup)
-        config.Save(ConfigurationSaveMode.Modified)
-        ConfigurationManager.RefreshSection("appSettings")
-    End Sub
 
 End Class

@@ -3,7 +3,7 @@ Imports System.Net.Sockets
 Imports System.Text
 
 ''' <summary>
-''' Stand-in web feed for the tests: serves fixed texts by path on 127.0.0.1 at a free port; any
+''' Stand-in web feed for the tests: serves fixed texts by path on 127.0.0.1; any
 ''' other path answers 404, a path mapped to Nothing answers 500.
 ''' </summary>
 Public NotInheritable Class StandInHttpServer
@@ -13,11 +13,17 @@ Public NotInheritable Class StandInHttpServer
     Public ReadOnly Property Prefix As String
     Public ReadOnly Property Pages As New Concurrent.ConcurrentDictionary(Of String, String)
 
-    Public Sub New()
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Prefix = String.Format("http://127.0.0.1:{0}/", CType(probe.LocalEndpoint, IPEndPoint).Port)
-        probe.Stop()
+    ''' <summary>
+    ''' Port 0 takes a free port.
+    ''' </summary>
+    Public Sub New(Optional port As Integer = 0)
+        If port = 0 Then
+            Dim probe As New TcpListener(IPAddress.Loopback, 0)
+            probe.Start()
+            port = CType(probe.LocalEndpoint, IPEndPoint).Port
+            probe.Stop()
+        End If
+        Prefix = String.Format("http://127.0.0.1:{0}/", port)
         _listener.Prefixes.Add(Prefix)
         _listener.Start()
         Dim t = Task.Run(AddressOf Serve)

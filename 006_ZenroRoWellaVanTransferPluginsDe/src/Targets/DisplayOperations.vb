@@ -14,10 +14,34 @@ Namespace Targets
         Implements ISerialOperation
 
         Private ReadOnly _operation As DisplayOperation(Of T, SerialTargetInfo)
+        Private ReadOnly _opening As Queue(Of OperationCommand)
+        Private ReadOnly _closing As Queue(Of OperationCommand)
+        Private _done As Boolean
 
         Protected Sub New(target As SerialTargetInfo, owner As T, cancel As CancellationToken, progress As IObserver(Of TargetProgressEventArgs))
             _operation = New DisplayOperation(Of T, SerialTargetInfo)(target, owner, cancel, progress)
+            _opening = New Queue(Of OperationCommand)(ChannelCommands(target, True))
+            _closing = New Queue(Of OperationCommand)(ChannelCommands(target, False))
         End Sub
+
+        ''' <summary>
+        ''' Opens the hub and bank channels that lead to the target, or closes them again. Behind a
+        ''' hub the target's bank is the hub channel, and the board on that channel is bank 1.
+        ''' </summary>
+        Friend Shared Function ChannelCommands(target As SerialTargetInfo, opening As Boolean) As List(Of OperationCommand)
+            Dim commands As New List(Of OperationCommand)
+            If target Is Nothing OrElse target.Bank = 0 Then Return commands
+            Dim hub = target.Network IsNot Nothing AndAlso target.Network.IsHub
+            Dim bank = CByte(If(hub, 1, target.Bank))
+            If opening Then
+                If hub Then commands.Add(New OperationCommand(BankBoardCommand.OpenChannel(BankBoardCommand.HubBank, CByte(target.Bank)), 0, String.Format(Globalization.CultureInfo.InvariantCulture, "Opening hub channel {0}.", target.Bank)))
+                commands.Add(New OperationCommand(BankBoardCommand.OpenChannel(bank, CByte(target.Channel)), 0, String.Format(Globalization.CultureInfo.InvariantCulture, "Opening bank {0} channel {1}.", bank, target.Channel)))
+            Else
+                commands.Add(New OperationCommand(BankBoardCommand.CloseMux(bank), 100, String.Format(Globalization.CultureInfo.InvariantCulture, "Closing bank {0}.", bank)))
+                If hub Then commands.Add(New OperationCommand(BankBoardCommand.CloseMux(BankBoardCommand.HubBank), 100, "Closing hub."))
+            End If
+            Return commands
+        End Function
 
         Protected ReadOnly Property Owner As T
             Get
@@ -45,8 +69,22 @@ Namespace Targets
             End Get
         End Property
 
+        ''' <summary>
+        ''' The target's channels are opened before the commands of the derived class and closed
+        ''' after them.
+        ''' </summary>
         Public Function MoveNext() As Boolean Implements IEnumerator.MoveNext
-            Return _operation.MoveNext(AddressOf MoveNextOperation)
+            If _opening.Count > 0 Then
+                _operation.Current = _opening.Dequeue()
+                Return True
+            End If
+            If Not _done Then
+                If _operation.MoveNext(AddressOf MoveNextOperation) Then Return True
+                _done = True
+            End If
+            If _closing.Count = 0 Then Return False
+            _operation.Current = _closing.Dequeue()
+            Return True
         End Function
 
         Public Sub Reset() Implements IEnumerator.Reset

@@ -1,0 +1,35 @@
+Imports System.Net
+Imports System.ServiceModel
+Imports System.Threading
+Imports ZenroRo.WellaVan.Transfer.Core.Serialization
+
+''' <summary>
+''' Hosts a stand-in of the service on a loopback port, one ServiceHost per port as Mono needs,
+''' with the binding and endpoint the clients use; each contract sits at base/path.
+''' </summary>
+Friend Module Wire
+    Friend Function Listen(instance As Object, ByRef address As String, ParamArray contracts As Tuple(Of Type, String)()) As ServiceHost
+        Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port = DirectCast(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        address = "net.tcp://127.0.0.1:" & port & "/WellaVanTransfer"
+        Dim host As New ServiceHost(instance)
+        For Each c In contracts
+            Dim uri As New Uri(address & c.Item2)
+            Dim endpoint = host.AddServiceEndpoint(c.Item1, WcfBindingHelper.CreateDefaultBinding(), uri)
+            endpoint.Address = WcfBindingHelper.CreateEndpoint(uri)
+        Next
+        host.Open()
+        Return host
+    End Function
+
+    Friend Function Contract(Of T)(path As String) As Tuple(Of Type, String)
+        Return Tuple.Create(GetType(T), path)
+    End Function
+
+    ''' <summary>Waits up to fifteen seconds for a condition set by another thread.</summary>
+    Friend Function WaitFor(condition As Func(Of Boolean)) As Boolean
+        Return SpinWait.SpinUntil(condition, TimeSpan.FromSeconds(15))
+    End Function
+End Module
