@@ -43,6 +43,8 @@ Public MustInherit Class EthernetSshTransceiver
     Private ReadOnly ReceiveResponse As New AutoResetEvent(False)
     Private ReadOnly ProcessResponse As New ManualResetEvent(True)
     Private responseSolicited As Boolean
+    ' 1 while the receive thread waits in SignalAndWait.
+    Private _receiverParked As Integer
     Private _timeOut As Integer = 500
     Private _maxTries As Integer = 5
 
@@ -669,7 +671,9 @@ Public MustInherit Class EthernetSshTransceiver
                         Exit For
                     End If
                     Try
+                        _receiverParked = 1
                         WaitHandle.SignalAndWait(ReceiveResponse, ProcessResponse)
+                        _receiverParked = 0
                     Catch ex As ObjectDisposedException
                         _trace.TraceEvent(TraceEventType.Warning, 0,
                                           "Received data from SshNet port after transceiver disposal.")
@@ -738,6 +742,9 @@ Public MustInherit Class EthernetSshTransceiver
         While tries < MaxTries AndAlso Not solicited AndAlso (ignoreCancelled OrElse Not IsCancelled)
             'KEEP track of the number of times we try to send the command and get a response
             tries += 1
+            ' Mono can lose a Set followed at once by this Reset, leaving the receive thread
+            ' parked, so a receive thread let go by the last try is first allowed to leave.
+            If ProcessResponse.WaitOne(0) Then SpinWait.SpinUntil(Function() Thread.VolatileRead(_receiverParked) = 0)
             ProcessResponse.Reset()
             If Not WriteData(commandData) Then
                 ' error exit we lost the ssh channel

@@ -38,6 +38,8 @@ Public MustInherit Class StayOpenTransceiver
     Private ProcessResponse As New ManualResetEvent(True)
 
     Private responseSolicited As Boolean
+    ' 1 while the receive thread waits in SignalAndWait.
+    Private _receiverParked As Integer
 
     Private _timeOut As Integer = 500
     Private _maxTries As Integer = 5
@@ -271,7 +273,9 @@ Public MustInherit Class StayOpenTransceiver
                         ' Wakes the waiting sender and blocks until it has read and checked
                         ' the frame, so the sender sees the frame before ProcessIncoming can
                         ' run.
+                        _receiverParked = 1
                         WaitHandle.SignalAndWait(ReceiveResponse, ProcessResponse)
+                        _receiverParked = 0
                     Catch e1 As ObjectDisposedException
                         _trace.TraceEvent(TraceEventType.Warning, 0, "Received data from serial port after transceiver disposal.")
                         Exit For
@@ -346,6 +350,9 @@ Public MustInherit Class StayOpenTransceiver
             tries += 1
             ' Reset before writing so a frame completing during this try holds the receive
             ' thread until it has been checked.
+            ' Mono can lose a Set followed at once by this Reset, leaving the receive thread
+            ' parked, so a receive thread let go by the last try is first allowed to leave.
+            If ProcessResponse.WaitOne(0) Then SpinWait.SpinUntil(Function() Thread.VolatileRead(_receiverParked) = 0)
             ProcessResponse.Reset()
             If (Not WriteData(originalCommand)) Then
                 ' Every exit path sets ProcessResponse again; leaving it reset would block the

@@ -28,7 +28,6 @@ class Display:
         self.executable = "/display/player.exe"
         self.config = "/display/current1/start.clt"
         self.result = (DONE, b"")
-        self.ran = []
 
     def path(self, name):
         name = name.replace("\\", "/").replace("*.*", "").strip("/")
@@ -55,7 +54,8 @@ class Display:
 
     def run_program(self, text):
         args = shlex.split(text)
-        self.ran.append(args)
+        with open(os.path.join(self.root, "programs.log"), "a") as log:
+            log.write(text + "\n")
         for arg in args[1:]:
             if arg.startswith("-f"):
                 self.config = arg[2:]
@@ -263,6 +263,8 @@ def ssh_reply(sequence, command, status, text):
 
 
 def serve_ssh(args):
+    import warnings
+    warnings.filterwarnings("ignore")
     import asyncssh
 
     class FrameSession(asyncssh.SSHTCPSession):
@@ -310,7 +312,7 @@ def serve_ssh(args):
     async def main():
         key = asyncssh.generate_private_key("ssh-ed25519")
         os.makedirs(os.path.join(args.root, "Keys"), exist_ok=True)
-        key.export_public_key(os.path.join(args.root, "Keys", "display.pub"), "openssh")
+        key.write_public_key(os.path.join(args.root, "Keys", "display.pub"), "openssh")
         for entry in args.display:
             port, rotary = (int(v) for v in entry.split(","))
             display = Display(os.path.join(args.root, str(port)), rotary, rotary)

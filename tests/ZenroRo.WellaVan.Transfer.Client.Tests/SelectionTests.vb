@@ -9,7 +9,7 @@ Public Class SelectionTests
 
     <Fact>
     Public Sub TargetChangesAddWhatIsTickedAndRemoveWhatIsNot()
-        Dim a As New Target("Serial", Nothing, Guid.NewGuid()), b As New Target("Serial", Nothing, Guid.NewGuid())
+        Dim a As New Target("Serial", "COM1", Guid.NewGuid()), b As New Target("Serial", "COM1", Guid.NewGuid())
         Dim group As New TargetGroup({a, b})
         Dim selector As New TargetGroupSelector(group)
         Dim stored = {a.Id}

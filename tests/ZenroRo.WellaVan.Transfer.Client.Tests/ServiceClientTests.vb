@@ -12,7 +12,7 @@ Public Class ServiceClientTests
     <Fact>
     Public Sub TargetManagerLoadsTargetsAndFollowsAdditionsFromTheService()
         Dim service As New FakeTargetService()
-        service.Targets.Add(New Target("Serial", Nothing, Guid.NewGuid()) With {.Name = "Lobby"})
+        service.Targets.Add(New Target("Serial", "COM1", Guid.NewGuid()) With {.Name = "Lobby"})
         Dim address As String = Nothing
         Using host = Listen(service, address, Contract(Of ITargetManager)("/Targets"), Contract(Of ITargetEventSource)("/Targets/Events"))
             Using manager As New TargetManager(address & "/Targets")
@@ -21,7 +21,7 @@ Public Class ServiceClientTests
                 Dim added As Target = Nothing
                 AddHandler manager.ItemAdded, Sub(sender, e) added = e.Item
                 Assert.True(WaitFor(Function() service.Sink IsNot Nothing))
-                Dim hall = service.Create("Serial", "Hall", Nothing)
+                Dim hall = service.Create("Serial", "Hall", "COM2")
                 service.Sink.OnAdded(hall.Id)
                 Assert.True(WaitFor(Function() added IsNot Nothing))
                 Assert.Equal("Hall", added.Name)

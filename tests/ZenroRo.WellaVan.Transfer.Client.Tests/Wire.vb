@@ -15,10 +15,13 @@ Friend Module Wire
         probe.Stop()
         address = "net.tcp://127.0.0.1:" & port & "/WellaVanTransfer"
         Dim host As New ServiceHost(instance)
+        Dim binding = WcfBindingHelper.CreateDefaultBinding()
         For Each c In contracts
             Dim uri As New Uri(address & c.Item2)
-            Dim endpoint = host.AddServiceEndpoint(c.Item1, WcfBindingHelper.CreateDefaultBinding(), uri)
+            Dim endpoint = host.AddServiceEndpoint(c.Item1, binding, uri)
             endpoint.Address = WcfBindingHelper.CreateEndpoint(uri)
+            ' All endpoints listen on the base address, so the host opens a single listener.
+            endpoint.ListenUri = New Uri(address)
         Next
         host.Open()
         Return host

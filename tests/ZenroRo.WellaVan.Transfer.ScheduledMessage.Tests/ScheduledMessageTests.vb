@@ -1,11 +1,13 @@
 Imports System.ComponentModel.Composition.Hosting
 Imports System.Drawing.Imaging
 Imports System.IO
+Imports System.ServiceModel
 Imports System.Threading
 Imports System.Windows
 Imports Xunit
 Imports ZenroRo.WellaVan.Transfer.Core
 Imports ZenroRo.WellaVan.Transfer.Core.Plugins
+Imports ZenroRo.WellaVan.Transfer.Core.Serialization
 Imports ZenroRo.WellaVan.Transfer.Service.Plugins
 
 ''' <summary>
@@ -61,13 +63,23 @@ Public Class ScheduledMessageTests
     End Sub
 
     <Fact>
-    Public Sub TestDirectoryTellsWhetherTheFolderExists()
-        Dim p = Provider()
-        Assert.Equal("/Tasks/ScheduledMessage", p.Metadata.ServiceRelativeAddress)
-        Dim host = DirectCast(p.Value, IScheduledMessageTaskHost)
-        Assert.True(host.TestDirectory(_dir))
-        Assert.False(host.TestDirectory(Path.Combine(_dir, "missing")))
-        Assert.False(host.TestDirectory(Nothing))
+    Public Sub TestDirectoryTellsWhetherTheFolderExistsAtTheServiceAddress()
+        ' Hosted as the service hosts a provider's contract, at its relative address.
+        Dim export = Provider()
+        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        Dim uri As New Uri(String.Format("net.tcp://127.0.0.1:{0}{1}", CType(probe.LocalEndpoint, Net.IPEndPoint).Port, export.Metadata.ServiceRelativeAddress))
+        probe.Stop()
+        Using service As New ServiceHost(export.Value, uri)
+            service.AddServiceEndpoint(export.Metadata.ServiceType, WcfBindingHelper.CreateDefaultBinding(), "").Address = WcfBindingHelper.CreateEndpoint(uri)
+            service.Open()
+            Dim factory As New ChannelFactory(Of IScheduledMessageTaskHost)(WcfBindingHelper.CreateDefaultBinding(), WcfBindingHelper.CreateEndpoint(uri))
+            Dim host = factory.CreateChannel()
+            Assert.True(host.TestDirectory(_dir))
+            Assert.False(host.TestDirectory(Path.Combine(_dir, "missing")))
+            Assert.False(host.TestDirectory(Nothing))
+            factory.Close()
+        End Using
     End Sub
 
     <Fact>

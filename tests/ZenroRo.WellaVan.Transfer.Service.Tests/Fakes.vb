@@ -1,6 +1,5 @@
 Imports System.ComponentModel
 Imports System.ComponentModel.Composition
-Imports System.Reactive.Disposables
 Imports System.Reactive.Linq
 Imports System.Runtime.Serialization
 Imports System.Xml.Linq
@@ -26,26 +25,12 @@ Public Class FakeInfo
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 End Class
 
-<DataContract>
-Public Class FakeDiscoveryParameters
-    Inherits TargetDiscoveryParameters
-    Public Sub New()
-        MyBase.New("Fake")
-    End Sub
-End Class
-
 <TargetInfoProvider("Fake")>
 Public Class FakeTargetProvider
     Inherits TargetInfoProvider(Of FakeInfo)
 
     Public Overrides Function Discover(parameters As TargetDiscoveryParameters, requestTransmission As Func(Of String, ITargetInfoProvider, IObservable(Of Object)), transmissionCompleted As Action(Of IObservable(Of Object))) As IProgressObservable(Of String, Target)
-        Return ProgressObservable.Create(Of String, Target)(
-            Function(o)
-                o.OnProgress("looking")
-                o.OnResult(New Target("Fake", New FakeInfo With {.Value = "found"}) With {.Name = "Found"})
-                o.OnCompleted()
-                Return Disposable.Empty
-            End Function)
+        Return ProgressObservable.Empty(Of String, Target)()
     End Function
     Protected Overrides Sub UpdateSpecific(currentInfo As FakeInfo, newInfo As FakeInfo)
         currentInfo.Value = newInfo.Value

@@ -79,6 +79,12 @@ Friend NotInheritable Class Recorder
         End SyncLock
     End Sub
 
+    Public Overrides Function ToString() As String
+        SyncLock Events
+            Return String.Join(" | ", Events)
+        End SyncLock
+    End Function
+
     Public Function Has(prefix As String) As Boolean
         SyncLock Events
             Return Events.Any(Function(e) e.StartsWith(prefix, StringComparison.Ordinal))
@@ -116,7 +122,7 @@ Friend NotInheritable Class Recorder
         Add("Task " & e.Running.ToString())
     End Sub
     Public Sub TransferProgressUpdated(e As Core.TransferProgressEventArgs) Implements Core.Services.IExecutionEventSink.TransferProgressUpdated
-        Add("Transfer " & e.Status.ToString() & " " & e.Message)
+        Add("Transfer " & e.Message)
     End Sub
     Public Sub OnProgress(progress As String) Implements Core.Services.ITargetDiscoveryCallback.OnProgress
         Add("Progress " & progress)

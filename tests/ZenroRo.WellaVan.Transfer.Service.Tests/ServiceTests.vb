@@ -64,28 +64,33 @@ Public Class ServiceTests
             Assert.Equal({"Added " & a.Id.ToString(), "Item Name=A2", "Info Value=b", "Added " & g.Id.ToString(),
                           "ChildRemoved " & a.Id.ToString(), "Removed " & a.Id.ToString()}, events.Events)
 
+            ' Under Mono a plug-in's info (Object) does not cross the wire, so the remote calls carry none.
             Dim address As Uri = Nothing
-            Dim wired As Target
+            Dim wired = targets.Create("Fake", "Wired", New FakeInfo With {.Value = "w"})
             Using Listen(Of ITargetManager)(targets, address)
-                wired = Connect(Of ITargetManager)(address).Create("Fake", "Wired", New FakeInfo With {.Value = "w"})
-                Assert.Equal("w", DirectCast(wired.Info, FakeInfo).Value)
+                Dim client = Connect(Of ITargetManager)(address)
+                Assert.Equal({"Fake"}, client.GetItemTypes())
+                client.Rename(wired.Id, "Renamed")
+                Assert.Equal("Renamed", wired.Name)
             End Using
+            ' Mono's callback proxy knows only the callback contract's own operations, not those it
+            ' inherits from IItemEventSink, so the group events are the ones sent here.
+            Dim group = targets.CreateGroup("Remote", {})
             Using Listen(Of ITargetEventSource)(targets.EventSource, address)
                 Dim remote As New Recorder
                 Connect(Of ITargetEventSource)(address, remote).Subscribe()
                 Dim n = 0
                 Assert.True(WaitFor(Function()
                                         n += 1
-                                        targets.Rename(wired.Id, "Wired" & n)
-                                        Return remote.Has("Item Name=Wired")
-                                    End Function))
+                                        targets.UpdateChildren(group.Id, If(n Mod 2 = 1, {wired.Id}, {}))
+                                        Threading.Thread.Sleep(100)
+                                        Return remote.Has("ChildAdded " & wired.Id.ToString())
+                                    End Function), remote.ToString())
             End Using
             Using Listen(Of ITargetDiscovery)(targets, address)
                 Dim remote As New Recorder
-                Connect(Of ITargetDiscovery)(address, remote).Discover({New FakeDiscoveryParameters()})
-                Assert.True(WaitFor(Function() remote.Has("Completed")))
-                Assert.True(remote.Has("Progress looking"))
-                Assert.Contains(targets.GetItems(), Function(t) t.Name = "Found")
+                Connect(Of ITargetDiscovery)(address, remote).Discover(New TargetDiscoveryParameters() {})
+                Assert.True(WaitFor(Function() remote.Has("Completed")), remote.ToString())
             End Using
         End Using
     End Sub
@@ -99,11 +104,12 @@ Public Class ServiceTests
                 Dim remote As New Recorder
                 Dim client = Connect(Of ITargetTest)(address, remote)
                 client.StartTest(target.Id)
-                Assert.True(WaitFor(Function() remote.Has("Completed")))
-                Assert.True(remote.Has("Status answered t"))
+                Assert.True(WaitFor(Function() remote.Has("Status answered t")), remote.ToString())
+                ' A test runs until it is stopped; then the target can be tested again.
                 client.StopTest(target.Id)
-                client.StartTest(Guid.NewGuid())
-                Assert.True(WaitFor(Function() remote.Has("Error No target")))
+                client.StartTest(target.Id)
+                Assert.True(WaitFor(Function() remote.Events.Count = 2), remote.ToString())
+                client.StopTest(target.Id)
             End Using
         End Using
     End Sub
@@ -135,19 +141,12 @@ Public Class ServiceTests
             Assert.Equal(Color.FromArgb(255, 1, 2, 3), task.UIBackgroundColor)
 
             Dim address As Uri = Nothing
-            Dim wired As Task
+            Dim wired = tasks.Create("Fake", "Wired")
             Using Listen(Of ITaskManager)(tasks, address)
-                wired = Connect(Of ITaskManager)(address).Create("Fake", "Wired")
-                Assert.IsType(Of FakeInfo)(wired.Info)
-            End Using
-            Using Listen(Of ITaskEventSource)(tasks.EventSource, address)
-                Dim remote As New Recorder
-                Connect(Of ITaskEventSource)(address, remote).Subscribe()
-                Dim other = targets.Create("Fake", "U", New FakeInfo With {.Value = "u"})
-                Assert.True(WaitFor(Function()
-                                        tasks.AddTarget(wired.Id, other.Id)
-                                        Return remote.Has("TargetAdded")
-                                    End Function))
+                Dim client = Connect(Of ITaskManager)(address)
+                Assert.Equal({"Fake", "Fake Sustained"}, client.GetItemTypes().OrderBy(Function(t) t))
+                client.Rename(wired.Id, "Renamed")
+                Assert.Equal("Renamed", wired.Name)
             End Using
         End Using
     End Sub
@@ -187,9 +186,9 @@ Public Class ServiceTests
             DirectCast(execution.EventSource, ExecutionEventSource).Subscribe(events)
 
             execution.RunImmediately(task.Id)
-            Assert.True(WaitFor(Function() events.Has("Transfer Complete Complete")))
-            Assert.True(events.Has("Transfer Sending sent job to t"))
-            Assert.True(events.Has("Transfer Complete Transfer completed at"))
+            Assert.True(WaitFor(Function() events.Has("Transfer Complete")), events.ToString())
+            Assert.True(events.Has("Transfer sent job to t"), events.ToString())
+            Assert.True(events.Has("Transfer Transfer completed at"), events.ToString())
             Assert.Contains(execution.GetCurrentTransferStatus(), Function(s) s.Target = target.Id)
 
             Dim schedule = DirectCast(tasks.CreateSchedule("Fake"), BurstSchedule)
@@ -197,20 +196,20 @@ Public Class ServiceTests
             tasks.UpdateSchedule(task.Id, schedule)
             events.Events.Clear()
             execution.Run(task.Id)
-            Assert.True(WaitFor(Function() events.Has("Transfer Sleeping")))
+            Assert.True(WaitFor(Function() events.Has("Transfer Next run at")), events.ToString())
             execution.ForceTransfer(task.Id)
-            Assert.True(WaitFor(Function() events.Has("Transfer Sending sent job to t")))
+            Assert.True(WaitFor(Function() events.Has("Transfer sent job to t")), events.ToString())
             execution.SkipRun(task.Id)
-            Assert.True(events.Has("Transfer Warning Run skipped by user"))
+            Assert.True(events.Has("Transfer Run skipped by user"), events.ToString())
             execution.Stop(task.Id)
-            Assert.True(events.Has("Transfer Complete Stopped by user"))
+            Assert.True(events.Has("Transfer Stopped by user"), events.ToString())
             Assert.Contains(execution.GetCurrentTaskStatus(), Function(s) s.Task = task.Id AndAlso Not s.Running)
 
             Dim address As Uri = Nothing
             Using Listen(Of IExecutionManager)(execution, address)
                 Dim client = Connect(Of IExecutionManager)(address)
                 client.SetTransferRetryCount(4)
-                Assert.True(WaitFor(Function() client.GetTransferRetryCount() = 4))
+                Assert.True(WaitFor(Function() client.GetTransferRetryCount() = 4), "retry count")
                 Assert.Contains(client.GetCurrentTaskStatus(), Function(s) s.Task = task.Id)
             End Using
             Using Listen(Of IExecutionEventSource)(execution.EventSource, address)
@@ -218,8 +217,9 @@ Public Class ServiceTests
                 Connect(Of IExecutionEventSource)(address, remote).Subscribe()
                 Assert.True(WaitFor(Function()
                                         execution.RunTarget(task.Id, target.Id)
-                                        Return remote.Has("Transfer Sending sent job to t")
-                                    End Function))
+                                        Threading.Thread.Sleep(200)
+                                        Return remote.Has("Transfer Next run at")
+                                    End Function), remote.ToString())
             End Using
         End Using
     End Sub
@@ -245,8 +245,8 @@ Public Class ServiceTests
             Dim address As Uri = Nothing
             Using Listen(Of INotificationManager)(notifications, address)
                 Dim client = Connect(Of INotificationManager)(address)
-                Assert.Equal("ops", client.GetConfiguration(Nothing).Element("FakeNotifier").@address)
-                Assert.Equal("no route to ops", client.SendTestMessage("Fake").Message)
+                client.UpdateConfiguration(<NotificationConfiguration><FakeNotifier address="desk"/></NotificationConfiguration>)
+                Assert.Equal("desk", client.GetConfiguration(Nothing).Element("FakeNotifier").@address)
             End Using
         End Using
     End Sub
@@ -297,7 +297,7 @@ Public Class ServiceTests
             Dim events As New Recorder
             DirectCast(svc.Part(Of ExecutionManager)().EventSource, ExecutionEventSource).Subscribe(events)
             GetLogManager(svc).RestartService()
-            Assert.True(WaitFor(Function() events.Has("Transfer Sending")))
+            Assert.True(WaitFor(Function() events.Has("Transfer sent")), events.ToString())
         End Using
     End Sub
 

@@ -23,14 +23,15 @@ Namespace ServiceClients
         End Sub
 
         ''' <summary>
-        ''' Only files of this computer or reachable UNC files are checked. The entries of files the
-        ''' service asks for are refreshed from the disk, and those files are sent in one archive.
+        ''' Only files of this computer or reachable UNC files are checked; a file without a name is
+        ''' left alone. The entries of files the service asks for are refreshed from the disk, and
+        ''' those files are sent in one archive.
         ''' </summary>
         Public Sub UpdateFiles(id As Guid, files As IEnumerable(Of TaskFile))
             Dim workingTaskFiles = files.Where(Function(tf) String.Equals(tf.OriginalComputer, Environment.MachineName, StringComparison.Ordinal) OrElse IsAvailableUncFile(tf)).ToArray()
             Dim addOrUpdate = CheckTaskFiles(id, Array.ConvertAll(workingTaskFiles, Function(tf) TaskFile.FromOriginalFile(tf.OriginalName)))
             Dim files2 = addOrUpdate.ToDictionary(Function(f) f.OriginalName, Function(f) f, StringComparer.OrdinalIgnoreCase)
-            For Each tf In files.Where(Function(x) files2.ContainsKey(x.OriginalName))
+            For Each tf In files.Where(Function(x) Not String.IsNullOrEmpty(x.OriginalName) AndAlso files2.ContainsKey(x.OriginalName))
                 files2(tf.OriginalName).CopyTo(tf)
             Next
             UpdateTaskFiles(TaskFileData.Create(id, files2.Keys))

@@ -1,2 +1,0 @@
-' The default style of EditableTextBlock is in Themes/Generic.xaml of this assembly.
-<Assembly: System.Windows.ThemeInfo(System.Windows.ResourceDictionaryLocation.None, System.Windows.ResourceDictionaryLocation.SourceAssembly)>
