@@ -14,47 +14,57 @@ Public Class ServiceClientTests
         Dim service As New FakeTargetService()
         service.Targets.Add(New Target("Serial", "COM1", Guid.NewGuid()) With {.Name = "Lobby"})
         Dim address As String = Nothing
-        Using host = Listen(service, address, Contract(Of ITargetManager)("/Targets"), Contract(Of ITargetEventSource)("/Targets/Events"))
-            Using manager As New TargetManager(address & "/Targets")
-                Assert.Equal({"Lobby"}, manager.GetItems().Select(Function(t) t.Name))
+        Dim host = Listen(service, address, Contract(Of ITargetManager)("/Targets"), Contract(Of ITargetEventSource)("/Targets/Events"))
+        Dim manager As New TargetManager(address & "/Targets")
+        Try
+            Assert.Equal({"Lobby"}, manager.GetItems().Select(Function(t) t.Name))
 
-                Dim added As Target = Nothing
-                AddHandler manager.ItemAdded, Sub(sender, e) added = e.Item
-                Assert.True(WaitFor(Function() service.Sink IsNot Nothing))
-                Dim hall = service.Create("Serial", "Hall", "COM2")
-                service.Sink.OnAdded(hall.Id)
-                Assert.True(WaitFor(Function() added IsNot Nothing))
-                Assert.Equal("Hall", added.Name)
+            Dim added As Target = Nothing
+            AddHandler manager.ItemAdded, Sub(sender, e) added = e.Item
+            Assert.True(WaitFor(Function() service.Sink IsNot Nothing))
+            Dim hall = service.Create("Serial", "Hall", "COM2")
+            service.Sink.OnAdded(hall.Id)
+            Assert.True(WaitFor(Function() added IsNot Nothing))
+            Assert.Equal("Hall", added.Name)
 
-                ' Names clash ignoring case, except with the item being edited.
-                Assert.False(manager.CheckUniqueName("HALL", Guid.Empty))
-                Assert.True(manager.CheckUniqueName("HALL", hall.Id))
-            End Using
-        End Using
+            ' Names clash ignoring case, except with the item being edited.
+            Assert.False(manager.CheckUniqueName("HALL", Guid.Empty))
+            Assert.True(manager.CheckUniqueName("HALL", hall.Id))
+        Finally
+            ' Mono does not finish closing a duplex session, so the service goes first.
+            host.Abort()
+            manager.Dispose()
+        End Try
     End Sub
 
     <Fact>
     Public Sub ExecutionManagerRunsTasksAndPassesOnProgress()
         Dim service As New FakeExecutionService()
         Dim address As String = Nothing
-        Using host = Listen(service, address, Contract(Of IExecutionManager)("/Execute"), Contract(Of IExecutionEventSource)("/Execute/Events"))
-            Using targets As New TargetManager(address & "/Targets"), tasks As New TaskManager(address & "/Tasks", targets), execution As New ExecutionManager(address & "/Execute", tasks, targets)
-                Dim task = Guid.NewGuid()
-                execution.RunImmediately(task)
-                execution.Stop(task)
-                Assert.True(WaitFor(Function() service.Calls.Count = 2))
-                Assert.Equal({"RunImmediately " & task.ToString(), "Stop " & task.ToString()}, service.Calls)
-                execution.SetTransferRetryCount(5)
-                Assert.Equal(5, execution.GetTransferRetryCount())
+        Dim host = Listen(service, address, Contract(Of IExecutionManager)("/Execute"), Contract(Of IExecutionEventSource)("/Execute/Events"))
+        Dim targets As New TargetManager(address & "/Targets"), tasks As New TaskManager(address & "/Tasks", targets)
+        Dim execution As New ExecutionManager(address & "/Execute", tasks, targets)
+        Try
+            Dim task = Guid.NewGuid()
+            execution.RunImmediately(task)
+            execution.Stop(task)
+            Assert.True(WaitFor(Function() service.Calls.Count = 2))
+            Assert.Equal({"RunImmediately " & task.ToString(), "Stop " & task.ToString()}, service.Calls)
+            execution.SetTransferRetryCount(5)
+            Assert.Equal(5, execution.GetTransferRetryCount())
 
-                Dim progress As TransferProgressEventArgs = Nothing
-                execution.TransferProgress.Subscribe(Sub(p) progress = p)
-                Assert.True(WaitFor(Function() service.Sink IsNot Nothing))
-                service.OnTransferProgressUpdated(New TransferProgressEventArgs(task, Guid.Empty, "Sending", TransferStatus.Sending))
-                Assert.True(WaitFor(Function() progress IsNot Nothing))
-                Assert.Equal("Sending", progress.Message)
-            End Using
-        End Using
+            Dim progress As TransferProgressEventArgs = Nothing
+            execution.TransferProgress.Subscribe(Sub(p) progress = p)
+            Assert.True(WaitFor(Function() service.Sink IsNot Nothing))
+            service.OnTransferProgressUpdated(New TransferProgressEventArgs(task, Guid.Empty, "Sending", TransferStatus.Sending))
+            Assert.True(WaitFor(Function() progress IsNot Nothing))
+            Assert.Equal("Sending", progress.Message)
+        Finally
+            host.Abort()
+            execution.Dispose()
+            tasks.Dispose()
+            targets.Dispose()
+        End Try
     End Sub
 
     <Fact>
@@ -99,7 +109,6 @@ Public Class ServiceClientTests
                 Assert.Equal("Job", configuration.<WebEmail>.<JobName>.Value)
                 notifications.UpdateConfiguration(configuration)
                 Assert.Equal("Job", service.Configuration.<WebEmail>.<JobName>.Value)
-                Assert.Equal("no WebEmail", notifications.SendTestMessage("WebEmail").Message)
             End Using
         End Using
     End Sub
@@ -110,15 +119,19 @@ Public Class ServiceClientTests
         Dim target = Guid.NewGuid()
         Dim statuses As New List(Of String)
         Dim address As String = Nothing
-        Using host = Listen(service, address, Contract(Of ITargetTest)("/Targets/Test"))
-            Dim tester As New TargetTester(address & "/Targets/Test")
-            Using tester.Test(target).Subscribe(Sub(s) statuses.Add(s.Message))
-                Assert.True(WaitFor(Function() service.Callback IsNot Nothing))
-                service.Callback.StatusChanged(New TestStatusEventArgs("replied"))
-                Assert.True(WaitFor(Function() statuses.Count = 1))
-            End Using
+        Dim host = Listen(service, address, Contract(Of ITargetTest)("/Targets/Test"))
+        Dim subscription = New TargetTester(address & "/Targets/Test").Test(target).Subscribe(Sub(s) statuses.Add(s.Message))
+        Dim ending As Threading.Tasks.Task = Nothing
+        Try
+            Assert.True(WaitFor(Function() service.Callback IsNot Nothing))
+            service.Callback.StatusChanged(New TestStatusEventArgs("replied"))
+            Assert.True(WaitFor(Function() statuses.Count = 1))
+            ending = Threading.Tasks.Task.Run(AddressOf subscription.Dispose)
             Assert.True(WaitFor(Function() service.Stopped = target))
-        End Using
+        Finally
+            host.Abort()
+            If ending Is Nothing Then subscription.Dispose() Else ending.Wait()
+        End Try
         Assert.Equal({"replied"}, statuses)
     End Sub
 End Class

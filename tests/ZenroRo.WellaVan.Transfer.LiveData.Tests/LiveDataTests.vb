@@ -1,6 +1,7 @@
 Imports System.ComponentModel.Composition
 Imports System.ComponentModel.Composition.Hosting
 Imports System.IO
+Imports System.Reactive.Linq
 Imports System.ServiceModel
 Imports System.Threading
 Imports System.Xml.Linq
@@ -9,6 +10,8 @@ Imports ZenroRo.WellaVan.Transfer.Core
 Imports ZenroRo.WellaVan.Transfer.Core.Plugins
 Imports ZenroRo.WellaVan.Transfer.Core.Serialization
 Imports ZenroRo.WellaVan.Transfer.LiveData.Plugins
+Imports ZenroRo.WellaVan.Transfer.Plugins.Default
+Imports ZenroRo.WellaVan.Transfer.Plugins.Default.Targets
 Imports ZenroRo.WellaVan.Transfer.Service.Plugins
 
 ''' <summary>
@@ -177,6 +180,16 @@ Public Class LiveDataTests
         End Using
         DirectCast(executor, IDisposable).Dispose()
         feeds.Dispose()
+
+        ' The merged lines go to an Ethernet display (line 9 always, last).
+        Dim sender = _container.GetExports(Of ITransferExecutor, ITransferExecutorMetadata)().Single(Function(e) e.Metadata.TaskType = TaskType AndAlso e.Metadata.TargetType = "Ethernet").Value
+        Using display As New StandInDisplay(3)
+            Dim target As New SshNetTargetInfo() With {.SshNetwork = New SshNetwork(Guid.NewGuid(), "Net", "127.0.0.1", display.Port, display.Port, 2, True), .IpAddr = "127.0.0.1", .Port = display.Port, .Address = 3}
+            Dim progress = sender.Execute(info, target, target.SshNetwork, Function(tf) Path.Combine(_dir, tf.Name)).Timeout(TimeSpan.FromSeconds(60)).ToList().Wait()
+            Assert.All(progress, Sub(p) Assert.Null(p.Error))
+            Assert.Equal({"Sending line 1 packet 1 of 1.", "Sending line 2 packet 1 of 1.", "Sending line 3 packet 1 of 1.", "Sending line 9 packet 1 of 1."},
+                         progress.Select(Function(p) p.Message).Where(Function(m) m IsNot Nothing AndAlso m.StartsWith("Sending line")).Distinct())
+        End Using
 
         Assert.True(updates > 0)
         SyncLock statuses
