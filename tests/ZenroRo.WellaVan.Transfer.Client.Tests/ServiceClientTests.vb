@@ -10,41 +10,35 @@ Imports ZenroRo.WellaVan.Transfer.Core.Services
 Public Class ServiceClientTests
 
     <Fact>
-    Public Sub TargetManagerLoadsTargetsAndFollowsAdditionsFromTheService()
+    Public Sub TargetManagerLoadsTargetsAndFollowsGroupChangesFromTheService()
         Dim service As New FakeTargetService()
-        service.Targets.Add(New Target("Serial", "COM1", Guid.NewGuid()) With {.Name = "Lobby"})
+        Dim lobby As New Target("Serial", "COM1", Guid.NewGuid()) With {.Name = "Lobby"}
+        Dim floor As New TargetGroup(Guid.NewGuid()) With {.Name = "Floor"}
+        service.Targets.AddRange({lobby, floor})
         Dim address As String = Nothing
-        Dim host = Listen(service, address, Contract(Of ITargetManager)("/Targets"), Contract(Of ITargetEventSource)("/Targets/Events"))
+        Listen(service, address, Contract(Of ITargetManager)("/Targets"), Contract(Of ITargetEventSource)("/Targets/Events"))
+        ' The clients with duplex subscriptions are left open: Mono does not finish closing a
+        ' duplex session, so disposing them would wait out the close timeout.
         Dim manager As New TargetManager(address & "/Targets")
-        Try
-            Assert.Equal({"Lobby"}, manager.GetItems().Select(Function(t) t.Name))
+        Assert.Equal({"Lobby", "Floor"}, manager.GetItems().Select(Function(t) t.Name))
 
-            Dim added As Target = Nothing
-            AddHandler manager.ItemAdded, Sub(sender, e) added = e.Item
-            Assert.True(WaitFor(Function() service.Sink IsNot Nothing))
-            Dim hall = service.Create("Serial", "Hall", "COM2")
-            service.Sink.OnAdded(hall.Id)
-            Assert.True(WaitFor(Function() added IsNot Nothing))
-            Assert.Equal("Hall", added.Name)
+        ' Names clash ignoring case, except with the item being edited.
+        Assert.False(manager.CheckUniqueName("LOBBY", Guid.Empty))
+        Assert.True(manager.CheckUniqueName("LOBBY", lobby.Id))
 
-            ' Names clash ignoring case, except with the item being edited.
-            Assert.False(manager.CheckUniqueName("HALL", Guid.Empty))
-            Assert.True(manager.CheckUniqueName("HALL", hall.Id))
-        Finally
-            ' Mono does not finish closing a duplex session, so the service goes first.
-            host.Abort()
-            manager.Dispose()
-        End Try
+        Assert.True(WaitFor(Function() service.Sink IsNot Nothing))
+        service.Sink.GroupChildAdded(floor.Id, lobby.Id)
+        Dim group = DirectCast(manager.GetItem(floor.Id), TargetGroup)
+        Assert.True(WaitFor(Function() group.Children.Any(Function(c) c.Id = lobby.Id)))
     End Sub
 
     <Fact>
     Public Sub ExecutionManagerRunsTasksAndPassesOnProgress()
         Dim service As New FakeExecutionService()
         Dim address As String = Nothing
-        Dim host = Listen(service, address, Contract(Of IExecutionManager)("/Execute"), Contract(Of IExecutionEventSource)("/Execute/Events"))
+        Listen(service, address, Contract(Of IExecutionManager)("/Execute"), Contract(Of IExecutionEventSource)("/Execute/Events"))
         Dim targets As New TargetManager(address & "/Targets"), tasks As New TaskManager(address & "/Tasks", targets)
         Dim execution As New ExecutionManager(address & "/Execute", tasks, targets)
-        Try
             Dim task = Guid.NewGuid()
             execution.RunImmediately(task)
             execution.Stop(task)
@@ -59,12 +53,6 @@ Public Class ServiceClientTests
             service.OnTransferProgressUpdated(New TransferProgressEventArgs(task, Guid.Empty, "Sending", TransferStatus.Sending))
             Assert.True(WaitFor(Function() progress IsNot Nothing))
             Assert.Equal("Sending", progress.Message)
-        Finally
-            host.Abort()
-            execution.Dispose()
-            tasks.Dispose()
-            targets.Dispose()
-        End Try
     End Sub
 
     <Fact>
@@ -119,19 +107,15 @@ Public Class ServiceClientTests
         Dim target = Guid.NewGuid()
         Dim statuses As New List(Of String)
         Dim address As String = Nothing
-        Dim host = Listen(service, address, Contract(Of ITargetTest)("/Targets/Test"))
+        Listen(service, address, Contract(Of ITargetTest)("/Targets/Test"))
         Dim subscription = New TargetTester(address & "/Targets/Test").Test(target).Subscribe(Sub(s) statuses.Add(s.Message))
-        Dim ending As Threading.Tasks.Task = Nothing
-        Try
-            Assert.True(WaitFor(Function() service.Callback IsNot Nothing))
-            service.Callback.StatusChanged(New TestStatusEventArgs("replied"))
-            Assert.True(WaitFor(Function() statuses.Count = 1))
-            ending = Threading.Tasks.Task.Run(AddressOf subscription.Dispose)
-            Assert.True(WaitFor(Function() service.Stopped = target))
-        Finally
-            host.Abort()
-            If ending Is Nothing Then subscription.Dispose() Else ending.Wait()
-        End Try
+        Assert.True(WaitFor(Function() service.Callback IsNot Nothing))
+        service.Callback.StatusChanged(New TestStatusEventArgs("replied"))
+        Assert.True(WaitFor(Function() statuses.Count = 1))
         Assert.Equal({"replied"}, statuses)
+
+        ' Disposing stops the test; the close of the session that follows never ends on Mono.
+        Threading.Tasks.Task.Run(AddressOf subscription.Dispose)
+        Assert.True(WaitFor(Function() service.Stopped = target))
     End Sub
 End Class

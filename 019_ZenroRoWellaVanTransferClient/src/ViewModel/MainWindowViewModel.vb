@@ -43,7 +43,9 @@ Namespace ViewModel
                                                                   ' If a configurator is registered for the type, assign selection / display configuration here
                                                                   If configurators.ContainsKey(t.Type) Then
                                                                       Dim config As ITaskInfoConfigurator = configurators(t.Type)
-                                                                      status.StatusDisplay = config.CreateStatusDisplay()
+                                                                      ' A configurator may have no status display (Nothing).
+                                                                      Dim display = config.CreateStatusDisplay()
+                                                                      If display IsNot Nothing Then status.StatusDisplay = display
                                                                       status.FileSelector = AddressOf config.GetTaskFiles
                                                                   End If
 
