@@ -196,7 +196,7 @@ class SerialLine:
 def serve_serial(args):
     line = SerialLine(args.root, [tuple(int(v) for v in d.split(",")) for d in args.display])
     socat = subprocess.Popen(["socat", "pty,raw,echo=0,link=" + args.link, "pty,raw,echo=0,link=" + args.link + ".display"])
-    stop = lambda: (socat.terminate(), os._exit(0))
+    stop = lambda: (socat.terminate(), socat.wait(), os._exit(0))
     watch_stdin(stop)
     signal.signal(signal.SIGTERM, lambda *a: stop())
     while not (os.path.exists(args.link) and os.path.exists(args.link + ".display")):

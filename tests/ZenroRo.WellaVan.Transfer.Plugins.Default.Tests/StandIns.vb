@@ -44,12 +44,25 @@ Friend NotInheritable Class StandIn
         Directory.Delete(Root, True)
     End Sub
 
+    ''' <summary>
+    ''' Free ports in a row on 127.0.0.1.
+    ''' </summary>
     Public Shared Function FreePorts(count As Integer) As Integer()
-        Dim listeners = Enumerable.Range(0, count).Select(Function(i) New TcpListener(IPAddress.Loopback, 0)).ToList()
-        listeners.ForEach(Sub(l) l.Start())
-        Dim ports = listeners.Select(Function(l) DirectCast(l.LocalEndpoint, IPEndPoint).Port).ToArray()
-        listeners.ForEach(Sub(l) l.Stop())
-        Return ports
+        Do
+            Dim probe As New TcpListener(IPAddress.Loopback, 0)
+            probe.Start()
+            Dim ports = Enumerable.Range(DirectCast(probe.LocalEndpoint, IPEndPoint).Port, count).ToArray()
+            probe.Stop()
+            Try
+                For Each port In ports
+                    Dim listener As New TcpListener(IPAddress.Loopback, port)
+                    listener.Start()
+                    listener.Stop()
+                Next
+                Return ports
+            Catch ex As SocketException
+            End Try
+        Loop
     End Function
 End Class
 

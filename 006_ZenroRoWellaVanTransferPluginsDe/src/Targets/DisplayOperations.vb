@@ -28,7 +28,7 @@ Namespace Targets
         ''' Opens the hub and bank channels that lead to the target, or closes them again. Behind a
         ''' hub the target's bank is the hub channel, and the board on that channel is bank 1.
         ''' </summary>
-        Friend Shared Function ChannelCommands(target As SerialTargetInfo, opening As Boolean) As List(Of OperationCommand)
+        Private Shared Function ChannelCommands(target As SerialTargetInfo, opening As Boolean) As List(Of OperationCommand)
             Dim commands As New List(Of OperationCommand)
             If target Is Nothing OrElse target.Bank = 0 Then Return commands
             Dim hub = target.Network IsNot Nothing AndAlso target.Network.IsHub
