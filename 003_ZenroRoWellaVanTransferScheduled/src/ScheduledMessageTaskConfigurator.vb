@@ -1,9 +1,12 @@
+Imports System.ComponentModel.Composition
 Imports System.Globalization
 Imports System.IO
+Imports System.ServiceModel
 Imports System.Windows.Controls
 Imports System.Windows.Media
 Imports ZenroRo.WellaVan.Transfer.Client.Plugins
 Imports ZenroRo.WellaVan.Transfer.Core
+Imports ZenroRo.WellaVan.Transfer.Core.Serialization
 
 ''' <summary>
 ''' Provides support for configuring the scheduled message task: the collection whose design
@@ -12,6 +15,13 @@ Imports ZenroRo.WellaVan.Transfer.Core
 <TaskInfoConfigurator(ScheduledMessageTaskInfo.TaskTypeName)>
 Public NotInheritable Class ScheduledMessageTaskConfigurator
     Inherits TaskInfoConfigurator(Of ScheduledMessageTaskInfo)
+
+    Private ReadOnly _serviceAddress As String
+
+    <ImportingConstructor()>
+    Public Sub New(<Import("ServiceBaseAddress")> serviceAddress As String)
+        _serviceAddress = serviceAddress & ScheduledMessageTaskInfo.ServiceAddress
+    End Sub
 
     Public Overrides ReadOnly Property DefaultBackgroundColor As Color
         Get
@@ -23,13 +33,33 @@ Public NotInheritable Class ScheduledMessageTaskConfigurator
         If String.IsNullOrEmpty(info.Collection.OriginalName) OrElse Not File.Exists(info.Collection.OriginalName) Then
             Return CheckResult.Invalid("You must select a valid Collection.")
         End If
-        Return CheckResult.Check(info.Controls, Function(c As ScheduledMessageControl)
-                                                    If String.IsNullOrWhiteSpace(c.Directory) Then
-                                                        Return CheckResult.Invalid(String.Format(CultureInfo.CurrentCulture, "You must select a picture directory for {0}.", c.Name))
-                                                    End If
-                                                    Return CheckResult.Valid
-                                                End Function)
+        ' The service reads the pictures, so it tests each directory on its own computer.
+        Try
+            Using host As New ScheduledMessageHostClient(_serviceAddress)
+                Return CheckResult.Check(info.Controls, Function(c As ScheduledMessageControl)
+                                                            If Not host.TestDirectory(c.Directory) Then
+                                                                Return CheckResult.Invalid(String.Format(CultureInfo.CurrentCulture, "You must select a picture directory the service can find for {0}.", c.Name))
+                                                            End If
+                                                            Return CheckResult.Valid
+                                                        End Function)
+            End Using
+        Catch ex As CommunicationException
+            Return CheckResult.Invalid(ex.Message)
+        End Try
     End Function
+
+    Private NotInheritable Class ScheduledMessageHostClient
+        Inherits ClientBase(Of IScheduledMessageTaskHost)
+        Implements IScheduledMessageTaskHost
+
+        Public Sub New(address As String)
+            MyBase.New(WcfBindingHelper.CreateDefaultBinding(), WcfBindingHelper.CreateEndpoint(New Uri(address)))
+        End Sub
+
+        Public Function TestDirectory(directory As String) As Boolean Implements IScheduledMessageTaskHost.TestDirectory
+            Return Channel.TestDirectory(directory)
+        End Function
+    End Class
 
     ''' <summary>
     ''' The controls are copied as clones, so editing the copy leaves the original untouched.

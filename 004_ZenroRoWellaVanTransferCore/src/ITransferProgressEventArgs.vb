@@ -21,7 +21,7 @@ Public Enum TransferStatus
     Transferring = Sending
     Working = Sending
     InProgress = Sending
-    Info = Sending
+    Info = Unknown
     Finished = Complete
     Success = Complete
     UpToDate = Complete

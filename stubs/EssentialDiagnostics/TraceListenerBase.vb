@@ -33,20 +33,6 @@ Public MustInherit Class TraceListenerBase
         WriteTrace(eventCache, source, eventType, id, message, Nothing, args)
     End Sub
 
-    Public Overrides Sub TraceData(eventCache As TraceEventCache, source As String, eventType As TraceEventType, id As Integer, data As Object)
-        TraceData(eventCache, source, eventType, id, New Object() {data})
-    End Sub
-
-    Public Overrides Sub TraceData(eventCache As TraceEventCache, source As String, eventType As TraceEventType, id As Integer, ParamArray data As Object())
-        If Filter IsNot Nothing AndAlso Not Filter.ShouldTrace(eventCache, source, eventType, id, Nothing, Nothing, Nothing, data) Then Return
-        Dim message = If(data Is Nothing, String.Empty, String.Join(", ", data))
-        WriteTrace(eventCache, source, eventType, id, message, Nothing, data)
-    End Sub
-
-    Public Overrides Sub TraceTransfer(eventCache As TraceEventCache, source As String, id As Integer, message As String, relatedActivityId As Guid)
-        WriteTrace(eventCache, source, TraceEventType.Transfer, id, message, relatedActivityId, Nothing)
-    End Sub
-
     ''' <summary>Writes one trace record.</summary>
     Protected MustOverride Sub WriteTrace(eventCache As TraceEventCache, source As String, eventType As TraceEventType, id As Integer, message As String, relatedActivityId As Guid?, data As Object())
 End Class

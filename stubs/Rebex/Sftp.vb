@@ -29,8 +29,6 @@ Namespace Rebex.Net
 
     Public Enum SocketSelectMode
         SelectRead
-        SelectWrite
-        SelectError
     End Enum
 
     Public Enum SshChannelState

@@ -1,7 +1,6 @@
 ' Stand-in for the Extended WPF Toolkit's DateTimeUpDown (the toolkit is not to be had here):
-' Value is shown with FormatString in the WatermarkTextBox PART_TextBox of its template. Typed
-' text becomes Value on Enter or when the box loses focus; the Up and Down keys step Value by
-' one minute.
+' Value is shown in the WatermarkTextBox PART_TextBox of its template. Typed text becomes Value
+' on Enter or when the box loses focus.
 Imports System.Globalization
 Imports System.Windows
 Imports System.Windows.Controls
@@ -15,10 +14,6 @@ Public Class DateTimeUpDown
         DependencyProperty.Register("Value", GetType(DateTime?), GetType(DateTimeUpDown),
                                     New FrameworkPropertyMetadata(Nothing, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, AddressOf OnDisplayChanged))
 
-    Public Shared ReadOnly FormatStringProperty As DependencyProperty =
-        DependencyProperty.Register("FormatString", GetType(String), GetType(DateTimeUpDown),
-                                    New FrameworkPropertyMetadata("g", AddressOf OnDisplayChanged))
-
     Private _textBox As TextBox
 
     Shared Sub New()
@@ -31,15 +26,6 @@ Public Class DateTimeUpDown
         End Get
         Set(value As DateTime?)
             SetValue(ValueProperty, value)
-        End Set
-    End Property
-
-    Public Property FormatString As String
-        Get
-            Return CStr(GetValue(FormatStringProperty))
-        End Get
-        Set(value As String)
-            SetValue(FormatStringProperty, value)
         End Set
     End Property
 
@@ -63,7 +49,7 @@ Public Class DateTimeUpDown
 
     Private Sub UpdateText()
         If _textBox Is Nothing Then Return
-        _textBox.Text = If(Value.HasValue, Value.Value.ToString(FormatString, CultureInfo.CurrentCulture), String.Empty)
+        _textBox.Text = If(Value.HasValue, Value.Value.ToString("g", CultureInfo.CurrentCulture), String.Empty)
     End Sub
 
     Private Sub CommitText()
@@ -82,13 +68,6 @@ Public Class DateTimeUpDown
     End Sub
 
     Private Sub TextBoxKeyDown(sender As Object, e As KeyEventArgs)
-        Select Case e.Key
-            Case Key.Enter
-                CommitText()
-            Case Key.Up, Key.Down
-                CommitText()
-                Value = If(Value, DateTime.Now).AddMinutes(If(e.Key = Key.Up, 1, -1))
-                e.Handled = True
-        End Select
+        If e.Key = Key.Enter Then CommitText()
     End Sub
 End Class

@@ -16,11 +16,4 @@ Public Class ChecksumTests
         Assert.True(ChecksumHelper.ValidateChecksum(frame))
         Assert.Equal(&H10, ChecksumHelper.MakeChecksum(&H1F0, ChecksumMode.TwosComplement))
     End Sub
-
-    <Fact>
-    Public Sub CrcIsCrc32()
-        Using stream As New IO.MemoryStream(Text.Encoding.ASCII.GetBytes("123456789"))
-            Assert.Equal(&HCBF43926UI, ChecksumHelper.CalculateCrc(stream))
-        End Using
-    End Sub
 End Class

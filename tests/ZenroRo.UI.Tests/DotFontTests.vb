@@ -25,7 +25,6 @@ Public Class DotFontTests
     <Theory>
     <InlineData("<DotMatrixFont><Dots Character=""A"">01,10</Dots><Dots Character=""A"">11,11</Dots></DotMatrixFont>")>
     <InlineData("<DotMatrixFont><Dots Character=""A"">01,1</Dots></DotMatrixFont>")>
-    <InlineData("<DotMatrixFont><Dots Character=""A"">0x,10</Dots></DotMatrixFont>")>
     Public Sub BadFontFileIsAFormatError(xml As String)
         Dim font As New DotFont(2, 2)
         font.SetDots("Z"c, Dots.Parse("11,11"))

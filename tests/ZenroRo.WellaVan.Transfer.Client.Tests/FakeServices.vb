@@ -179,3 +179,45 @@ Public Class FakeTestService
         Stopped = target
     End Sub
 End Class
+
+<ServiceBehavior(InstanceContextMode:=InstanceContextMode.Single, ConcurrencyMode:=ConcurrencyMode.Multiple)>
+Public Class FakeTaskService
+    Implements ITaskManager
+
+    Public ReadOnly Calls As New List(Of String)
+
+    Public Sub AddItem(item As Task) Implements IItemManager(Of Task).AddItem
+    End Sub
+    Public Function GetItemTypes() As IEnumerable(Of String) Implements IItemManager(Of Task).GetItemTypes
+        Return {"Fake"}
+    End Function
+    Public Function GetItem(id As Guid) As Task Implements IItemManager(Of Task).GetItem
+        Return Nothing
+    End Function
+    Public Function GetItems() As IEnumerable(Of Task) Implements IItemManager(Of Task).GetItems
+        Return New Task() {}
+    End Function
+    Public Sub Delete(id As Guid) Implements IItemManager(Of Task).Delete
+    End Sub
+    Public Sub Rename(id As Guid, name As String) Implements IItemManager(Of Task).Rename
+    End Sub
+    Public Sub UpdateInfo(id As Guid, info As Object) Implements IItemManager(Of Task).UpdateInfo
+    End Sub
+    Public Function Create(type As String, name As String) As Task Implements ITaskManager.Create
+        Calls.Add("Create " & type & " " & name)
+        Return New BurstTask(type, "info") With {.Name = name}
+    End Function
+    Public Sub UpdateConfiguration(id As Guid, configuration As TaskConfig) Implements ITaskManager.UpdateConfiguration
+        Calls.Add("UpdateConfiguration " & configuration.Name)
+    End Sub
+    Public Function CreateSchedule(type As String) As Schedule Implements ITaskManager.CreateSchedule
+        Return New BurstSchedule()
+    End Function
+    Public Sub UpdateSchedule(id As Guid, schedule As Schedule) Implements ITaskManager.UpdateSchedule
+    End Sub
+    Public Sub AddTarget(taskId As Guid, targetId As Guid) Implements ITaskManager.AddTarget
+        Calls.Add("AddTarget " & targetId.ToString())
+    End Sub
+    Public Sub RemoveTarget(taskId As Guid, targetId As Guid) Implements ITaskManager.RemoveTarget
+    End Sub
+End Class

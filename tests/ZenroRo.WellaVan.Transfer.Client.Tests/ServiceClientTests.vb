@@ -56,6 +56,21 @@ Public Class ServiceClientTests
     End Sub
 
     <Fact>
+    Public Sub TaskManagerCreatesTheWizardsTaskOnTheService()
+        Dim service As New FakeTaskService()
+        Dim address As String = Nothing
+        Listen(service, address, Contract(Of ITaskManager)("/Tasks"))
+        Dim tasks As New TaskManager(address & "/Tasks", New TargetManager(address & "/Targets"))
+        ' As the wizard's save: create, then configuration and displays.
+        Dim task = tasks.Create("Fake", "Job")
+        tasks.UpdateConfiguration(task.Id, New TaskConfig() With {.Name = "Job"})
+        Dim target = Guid.NewGuid()
+        tasks.AddTarget(task.Id, target)
+        Assert.Equal("Job", task.Name)
+        Assert.Equal({"Create Fake Job", "UpdateConfiguration Job", "AddTarget " & target.ToString()}, service.Calls)
+    End Sub
+
+    <Fact>
     Public Sub TaskFileManagerSendsTheFilesTheServiceAsksFor()
         Dim service As New FakeFileService()
         Dim path = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName() & ".txt")

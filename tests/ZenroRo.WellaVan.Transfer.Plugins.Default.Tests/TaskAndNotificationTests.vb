@@ -65,7 +65,8 @@ Public Class TaskAndNotificationTests
             notifier.Deserialize(<WebEmail><ToAddress>ops@example.com</ToAddress><PhoneNumber/><JobName>Line 1</JobName></WebEmail>, Nothing)
             notifier.Send(messages(0))
             Assert.Null(notifier.SendTestMessage())
-            Dim posts = endpoint.Posts.GetConsumingEnumerable().Take(2).ToList()
+            ' Each post is kept before its reply goes back, so both are there by now.
+            Dim posts = endpoint.Posts.ToArray()
             Assert.Equal("dis=Lobby&com=COM3&bnk=1&chn=2&adr=3&evt=lost%20communication&eml=ops%40example.com&cst=Line%201", posts(0))
             Assert.Equal("evt=test&eml=ops%40example.com&cst=Line%201", posts(1))
         End Using

@@ -35,23 +35,8 @@ Namespace ZModem
     ''' The file management option (ZF1) sent with each ZFILE header.
     ''' </summary>
     Friend Enum FileManagement As Byte
-        None = 0
-        ' ZMNEWL: transfer if the source is newer or longer.
-        NewerOrLonger = 1
         ' ZMCRC: transfer if the file's CRC or length does not match.
         Match = 2
-        ' ZMAPND: append to the destination.
-        Append = 3
-        ' ZMCLOB: replace the destination.
-        Replace = 4
-        ' ZMNEW: transfer if the source is newer.
-        Newer = 5
-        ' ZMDIFF: transfer if dates or lengths differ.
-        Different = 6
-        ' ZMPROT: keep an existing destination.
-        Protect = 7
-        ' ZMCHNG: rename if the destination exists.
-        Rename = 8
     End Enum
 
 End Namespace
