@@ -53,7 +53,7 @@ Public Class ServiceTests
             Dim targets = svc.Part(Of TargetManager)()
             Dim events As New Recorder
             targets.EventSource.Subscribe(events)
-            Assert.Equal({"Fake"}, targets.GetItemTypes())
+            Assert.Equal({"Ethernet", "Fake", "Serial"}, targets.GetItemTypes().OrderBy(Function(t) t))
             Assert.Null(targets.Create("Fake", "Invalid", New FakeInfo))
             Dim a = targets.Create("Fake", "A", New FakeInfo With {.Value = "a"})
             targets.Rename(a.Id, "A2")
@@ -69,7 +69,7 @@ Public Class ServiceTests
             Dim wired = targets.Create("Fake", "Wired", New FakeInfo With {.Value = "w"})
             Using Listen(Of ITargetManager)(targets, address)
                 Dim client = Connect(Of ITargetManager)(address)
-                Assert.Equal({"Fake"}, client.GetItemTypes())
+                Assert.Equal({"Ethernet", "Fake", "Serial"}, client.GetItemTypes().OrderBy(Function(t) t))
                 client.Rename(wired.Id, "Renamed")
                 Assert.Equal("Renamed", wired.Name)
             End Using
@@ -144,7 +144,7 @@ Public Class ServiceTests
             Dim wired = tasks.Create("Fake", "Wired")
             Using Listen(Of ITaskManager)(tasks, address)
                 Dim client = Connect(Of ITaskManager)(address)
-                Assert.Equal({"Fake", "Fake Sustained"}, client.GetItemTypes().OrderBy(Function(t) t))
+                Assert.Equal({"Code Update", "Collection Update", "Fake", "Fake Sustained", "Live Data", "Scheduled Message"}, client.GetItemTypes().OrderBy(Function(t) t))
                 client.Rename(wired.Id, "Renamed")
                 Assert.Equal("Renamed", wired.Name)
             End Using
