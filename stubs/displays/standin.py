@@ -7,7 +7,8 @@
   standin.py ssh --root DIR --display PORT,ROTARY ...
       Ethernet displays on 127.0.0.1:PORT: SSH (asyncssh) with login test/test, SFTP in the
       display's folder, the frame protocol on the TCP tunnel the client opens to the same
-      endpoint. The host key goes to DIR/Keys/display.pub.
+      endpoint. The host key goes to DIR/Keys/display.pub; every stand-in on the machine serves
+      the same key (kept in the temp folder), since the plug-ins read Keys once per process.
 
 Each display keeps its files in DIR/<address or port>. "ready" is printed once serving; the
 stand-in ends when its standard input closes.
@@ -310,7 +311,16 @@ def serve_ssh(args):
         return Server
 
     async def main():
-        key = asyncssh.generate_private_key("ssh-ed25519")
+        shared = os.path.join(tempfile.gettempdir(), "wellavan-standin-host-key")
+        if not os.path.exists(shared):
+            fresh = "%s.%d" % (shared, os.getpid())
+            asyncssh.generate_private_key("ssh-ed25519").write_private_key(fresh)
+            try:
+                os.link(fresh, shared)    # the first writer wins
+            except FileExistsError:
+                pass
+            os.remove(fresh)
+        key = asyncssh.read_private_key(shared)
         os.makedirs(os.path.join(args.root, "Keys"), exist_ok=True)
         key.write_public_key(os.path.join(args.root, "Keys", "display.pub"), "openssh")
         for entry in args.display:
