@@ -23,6 +23,7 @@ Friend NotInheritable Class TaskExecutor
     Private ReadOnly _transforms As DataTransformFactory
     Private _updater As New SerialDisposable
     Private ReadOnly _lastStatuses As New List(Of LiveDataEventArgs)
+    Private _running As Boolean
 
 
     Friend Sub New(task As SustainedTask, providers As DataProviderFactory, transforms As DataTransformFactory)
@@ -35,6 +36,7 @@ Friend NotInheritable Class TaskExecutor
         _providers = providers
         _transforms = transforms
         AddHandler _info.Sources.CollectionChanged, AddressOf SourceCollectionChanged
+        Starts.Select(Function(u) True).Merge(Stops.Select(Function(u) False)).Subscribe(Sub(r) _running = r)
         ResetStatusSource()
     End Sub
 
@@ -51,8 +53,13 @@ Friend NotInheritable Class TaskExecutor
     End Property
 
 
+    ''' <summary>
+    ''' The service restarts a running task on the same change, before this handler runs, so a
+    ''' run under way is handed on to the rebuilt subscriptions with a start of their own.
+    ''' </summary>
     Private Sub SourceCollectionChanged(sender As Object, e As NotifyCollectionChangedEventArgs)
         ResetStatusSource()
+        If _running Then Start()
     End Sub
 
 

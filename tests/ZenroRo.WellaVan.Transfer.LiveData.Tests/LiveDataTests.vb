@@ -9,26 +9,9 @@ Imports Xunit
 Imports ZenroRo.WellaVan.Transfer.Core
 Imports ZenroRo.WellaVan.Transfer.Core.Plugins
 Imports ZenroRo.WellaVan.Transfer.Core.Serialization
-Imports ZenroRo.WellaVan.Transfer.LiveData.Plugins
 Imports ZenroRo.WellaVan.Transfer.Plugins.Default
 Imports ZenroRo.WellaVan.Transfer.Plugins.Default.Targets
 Imports ZenroRo.WellaVan.Transfer.Service.Plugins
-
-''' <summary>
-''' Test transform, chosen for transform data holding &lt;upper/&gt;: upper-cases each line.
-''' </summary>
-<DataTransform("<upper\s*/>")>
-Public NotInheritable Class UpperTransform
-    Implements IDataTransform
-
-    Public Function Transform(inputData As String, transformData As String, additionalVariables As IEnumerable(Of Tuple(Of String, Object))) As String Implements IDataTransform.Transform
-        Dim data = XElement.Parse(inputData)
-        For Each line In data.Elements()
-            line.Value = line.Value.ToUpperInvariant()
-        Next
-        Return data.ToString()
-    End Function
-End Class
 
 ''' <summary>
 ''' The Live Data plug-in as the service composes it from its assembly.
@@ -38,13 +21,15 @@ Public Class LiveDataTests
 
     Private Const TaskType = "Live Data"
     Private Const DoNothing = "resource://Transforms/DoNothing.xsl"
+    Private Const Upper = "<xsl:stylesheet version=""1.0"" xmlns:xsl=""http://www.w3.org/1999/XSL/Transform""><xsl:template match=""/*""><xsl:copy>" &
+        "<xsl:for-each select=""*""><xsl:copy><xsl:value-of select=""translate(., 'web', 'WEB')""/></xsl:copy></xsl:for-each></xsl:copy></xsl:template></xsl:stylesheet>"
     Private ReadOnly _dir As String = Path.Combine(Path.GetTempPath(), "ldtest-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly _container As CompositionContainer
     Private ReadOnly _web As New StandInHttpServer()
 
     Public Sub New()
         Directory.CreateDirectory(_dir)
-        _container = New CompositionContainer(New AggregateCatalog(New AssemblyCatalog(GetType(TaskProvider).Assembly), New TypeCatalog(GetType(UpperTransform))))
+        _container = New CompositionContainer(New AssemblyCatalog(GetType(TaskProvider).Assembly))
         _container.ComposeExportedValue("TaskFileBaseDirectory", _dir)
     End Sub
 
@@ -152,7 +137,7 @@ Public Class LiveDataTests
         feeds.Pages("/backup") = "<LiveData><Line3>stock</Line3></LiveData>"
         _web.Pages("/lines2") = "<LiveData><Line2>web</Line2></LiveData>"
         System.IO.File.WriteAllText(Path.Combine(_dir, "lines1.xml"), "<LiveData><Line1>file</Line1></LiveData>")
-        System.IO.File.WriteAllText(Path.Combine(_dir, "upper.xsl"), "<upper/>")
+        System.IO.File.WriteAllText(Path.Combine(_dir, "upper.xsl"), Upper)
 
         Dim info As New LiveDataTaskInfo()
         info.Sources.Add(Generic(MaybeFileAddress.FromFile(New TaskFile() With {.Name = "lines1.xml"}), DoNothing))
@@ -195,7 +180,7 @@ Public Class LiveDataTests
         SyncLock statuses
             Assert.Contains(statuses, Function(s) s.Component = SourceComponent.Input AndAlso s.Status = SourceComponentStatus.Failed AndAlso s.Address = feeds.Prefix & "main?qk=C1&fd=s1")
             Assert.Contains(statuses, Function(s) s.Component = SourceComponent.Input AndAlso s.Status = SourceComponentStatus.Success AndAlso s.Address = feeds.Prefix & "backup?qk=C1&fd=s1")
-            Assert.Contains(statuses, Function(s) s.Component = SourceComponent.Transform AndAlso s.Status = SourceComponentStatus.Success AndAlso s.Data = "<upper/>")
+            Assert.Contains(statuses, Function(s) s.Component = SourceComponent.Transform AndAlso s.Status = SourceComponentStatus.Success AndAlso s.Data = Upper)
             Assert.Contains(statuses, Function(s) s.Component = SourceComponent.Display AndAlso s.Status = SourceComponentStatus.Success AndAlso s.Address Is Nothing)
         End SyncLock
     End Sub
