@@ -274,6 +274,12 @@ Friend NotInheritable Class LogManager
                         entry = input.GetNextEntry()
                     End While
                 End Using
+                'Add empty tasks file if none exists, so the targets load with it.
+                Dim tasksFile = Path.Combine(Me._directory, "tasks.xml")
+                If Not File.Exists(tasksFile) Then
+                    Dim taskData = New XElement("Tasks")
+                    taskData.Save(tasksFile)
+                End If
             Case DataImportOptions.All
                 'extract all data as-is, overwriting any current data
                 fz.ExtractZip(dataCopy, Me._directory, FastZip.Overwrite.Always, Nothing, ".", ".*", True, False)

@@ -698,8 +698,10 @@ Friend NotInheritable Class TransferService
         ByVal e As EventArgs)
         SyncLock _serializerLock
             ' The options are captured under the same lock as saving and restored in
-            ' AfterImportData once tasks have restarted.
+            ' AfterImportData once tasks have restarted; until then nothing is saved over the
+            ' imported files.
             _importSaveOptions = _options
+            _options = _options And Not (SerializationOptions.SaveOnChange Or SerializationOptions.SaveOnExit)
         End SyncLock
         _trace.TraceEvent(TraceEventType.Verbose, 0, "Stopping all tasks before import")
         StopAllTasks()
@@ -712,6 +714,18 @@ Friend NotInheritable Class TransferService
         ' Start all of the tasks which should be Run 
         Try
             _trace.TraceEvent(TraceEventType.Information, 0, "Restarting tasks after import")
+
+            ' The managers take what was imported, as at Start. Clearing a task deletes its folder
+            ' of files, so the Tasks folder, which the import has filled, stays aside meanwhile.
+            If (_importSaveOptions And SerializationOptions.Load) <> 0 Then
+                Dim taskFiles = Path.Combine(_logDirectory, "Tasks")
+                Directory.CreateDirectory(taskFiles)
+                Directory.Move(taskFiles, taskFiles & ".import")
+                _taskManager.Clear()
+                _targetManager.Clear()
+                Directory.Move(taskFiles & ".import", taskFiles)
+                _serializer.Deserialize(_taskManager, _targetManager)
+            End If
 
             For Each task In _taskManager.GetItems()
                 If task.Targets.Count > 0 Then

@@ -283,14 +283,8 @@ Public Class ServiceTests
             Dim address As Uri = Nothing
             Using Listen(Of IServiceLogManager)(GetLogManager(svc), address)
                 Dim client = Connect(Of IServiceLogManager)(address)
-                client.ImportTasks(New MemoryStream(exported.ToArray()))
-                client.ImportTargets(New MemoryStream(exported.ToArray()))
+                client.ImportData(New MemoryStream(exported.ToArray()))
             End Using
-        End Using
-        Using svc As New ComposedService(SerializationOptions.Load, appData)
-            Assert.Empty(svc.Part(Of TaskManager)().GetItem(taskId).Targets)
-            Assert.NotNull(svc.Part(Of TargetManager)().GetItem(targetId))
-            GetLogManager(svc).ImportData(New MemoryStream(exported.ToArray()))
         End Using
         Using svc As New ComposedService(SerializationOptions.Load, appData)
             Assert.Equal({targetId}, svc.Part(Of TaskManager)().GetItem(taskId).Targets)
