@@ -1,5 +1,6 @@
 Imports System.Drawing
 Imports System.IO
+Imports System.Reactive
 Imports System.Reactive.Linq
 Imports System.Reactive.Subjects
 Imports ZenroRo.WellaVan.Transfer.Core
@@ -8,10 +9,13 @@ Imports ZenroRo.WellaVan.Transfer.ScheduledMessage
 ''' <summary>
 ''' Runs one Scheduled Message task: reads the picture folder of each message control when the task
 ''' starts and, when polled, again at every poll. Each folder's result is published as a status, and
-''' an update is signalled whenever the pictures of a folder changed.
+''' an update is signalled whenever the pictures of a folder changed, and, once the task has
+''' started, at once to each subscriber: the service subscribes after the start, so a run sends the
+''' pictures it starts with.
 ''' </summary>
 Friend NotInheritable Class TaskExecutor
     Inherits ZenroRo.WellaVan.Transfer.Service.Plugins.TaskExecutor
+    Implements ZenroRo.WellaVan.Transfer.Service.Plugins.ITaskExecutor
 
     Private Shared ReadOnly _trace As New TraceSource("ZenroRo.WellaVan.Transfer.Service.Execution.ScheduledMessage")
     Private Shared ReadOnly _pictureExtensions As String() = {".bmp", ".gif", ".jpg", ".jpeg", ".png"}
@@ -29,6 +33,7 @@ Friend NotInheritable Class TaskExecutor
     Private ReadOnly _contents As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
     Private ReadOnly _lock As New Object
     Private ReadOnly _runs As IDisposable
+    Private _started As Boolean
 
     Friend Sub New(task As SustainedTask, fileNameResolver As Func(Of TaskFile, String))
         If task Is Nothing Then Throw New ArgumentNullException("task")
@@ -38,7 +43,10 @@ Friend NotInheritable Class TaskExecutor
         OnStatusSourceChanged(_status)
 
         ' Every start reads all folders at once, then at each poll until the task stops.
-        _runs = Starts.Do(Sub(s) ClearContents()).
+        _runs = Starts.Do(Sub(s)
+                              ClearContents()
+                              _started = True
+                          End Sub).
             SelectMany(Function(s) If(_info.Polled, Observable.Interval(_info.PollRate).StartWith(-1L), Observable.Return(-1L)).TakeUntil(Stops)).
             Subscribe(Sub(tick)
                           Dim changed As Boolean
@@ -46,6 +54,12 @@ Friend NotInheritable Class TaskExecutor
                           If changed Then OnUpdateAvailable()
                       End Sub)
     End Sub
+
+    Private ReadOnly Property UpdateAvailableOnSubscribe As IObservable(Of Unit) Implements ZenroRo.WellaVan.Transfer.Service.Plugins.ITaskExecutor.UpdateAvailable
+        Get
+            Return Observable.Defer(Function() If(_started, UpdateAvailable.StartWith(Unit.Default), UpdateAvailable))
+        End Get
+    End Property
 
     Protected Overrides Sub Dispose(disposing As Boolean)
         If disposing Then _runs.Dispose()
@@ -111,11 +125,25 @@ Friend NotInheritable Class TaskExecutor
     ''' those that are no readable picture. content describes the pictures (names, times, sizes).
     ''' </summary>
     Private Function ReadFolder(control As ScheduledMessageControl, ByRef content As String) As ScheduledMessageEventArgs
+        Dim tooLarge As New List(Of String)
+        Dim badFiles As New List(Of String)
+        Dim pictures = ReadPictures(control, tooLarge, badFiles)
+
+        content = String.Join("|", From p In pictures
+                                   Let info = New FileInfo(p)
+                                   Select String.Concat(info.Name, "*", info.LastWriteTimeUtc.Ticks, "*", info.Length))
+        _trace.TraceEvent(TraceEventType.Information, 0, "Found {0} pictures in {1}", pictures.Count, control.Directory)
+        Return ScheduledMessageEventArgs.ContainsSkipped(_task, control.Directory, pictures.Count, tooLarge, badFiles)
+    End Function
+
+    ''' <summary>
+    ''' The pictures of the control's folder, by name; those larger than the control are named in
+    ''' tooLarge, those that are no readable picture in badFiles.
+    ''' </summary>
+    Friend Shared Function ReadPictures(control As ScheduledMessageControl, tooLarge As List(Of String), badFiles As List(Of String)) As List(Of String)
         Dim pictures = (From f In Directory.GetFiles(control.Directory)
                         Where _pictureExtensions.Contains(Path.GetExtension(f), StringComparer.OrdinalIgnoreCase)
                         Order By f).ToList()
-        Dim tooLarge As New List(Of String)
-        Dim badFiles As New List(Of String)
 
         For Each picture In pictures
             Try
@@ -128,12 +156,7 @@ Friend NotInheritable Class TaskExecutor
                 badFiles.Add(Path.GetFileName(picture))
             End Try
         Next
-
-        content = String.Join("|", From p In pictures
-                                   Let info = New FileInfo(p)
-                                   Select String.Concat(info.Name, "*", info.LastWriteTimeUtc.Ticks, "*", info.Length))
-        _trace.TraceEvent(TraceEventType.Information, 0, "Found {0} pictures in {1}", pictures.Count, control.Directory)
-        Return ScheduledMessageEventArgs.ContainsSkipped(_task, control.Directory, pictures.Count, tooLarge, badFiles)
+        Return pictures
     End Function
 
     Private Function Publish(key As String, status As ScheduledMessageEventArgs) As ScheduledMessageEventArgs
