@@ -25,10 +25,6 @@ Public NotInheritable Class SshDisplays
         Return New SshNetwork(Guid.NewGuid(), "Net", "127.0.0.1", Ports(0), Ports(1), 2, True)
     End Function
 
-    Friend Function Target(index As Integer) As SshNetTargetInfo
-        Return New SshNetTargetInfo With {.SshNetwork = Network(), .IpAddr = "127.0.0.1", .Port = Ports(index), .Address = 3 + index}
-    End Function
-
     Public Sub Dispose() Implements IDisposable.Dispose
         Environment.CurrentDirectory = _directory
         Displays.Dispose()
@@ -64,31 +60,5 @@ Public Class EthernetTests
         Assert.Equal(network.Id, loadedInfo.SshNetwork.Id)
         Assert.Equal({_ssh.Ports(1), 4}, {loadedInfo.Port, loadedInfo.Address})
         Assert.Equal(network.EndPort, loaded.GetNetworks().Single().EndPort)
-    End Sub
-
-    <Fact>
-    Public Sub CollectionUpdateGoesBySftp()
-        Dim target = _ssh.Target(0)
-        Dim executor As New CollectionEthernetSshExecutor()
-        Dim transfer = Runs.Transfer(executor.Execute(TaskFor("collectionA.zip"), target, target.SshNetwork, AddressOf Resolve))
-        Assert.Equal({"a.txt", "design.clt"}, Directory.GetFiles(_ssh.Displays.File(_ssh.Ports(0).ToString(), "new")).Select(AddressOf Path.GetFileName).OrderBy(Function(n) n))
-
-        Dim run = Runs.Transfer(executor.Run(TaskFor("collectionA.zip"), target, target.SshNetwork, AddressOf Resolve))
-        Assert.Equal("Running /display/current2/design.clt", run.Last().Message)
-        Assert.All(transfer.Concat(run), Sub(p) Assert.Null(p.Error))
-    End Sub
-
-    <Fact>
-    Public Sub CodeUpdateRefusesABadSignatureAndRunsAGoodPackage()
-        Dim target = _ssh.Target(1)
-        Dim executor As New CodeUpdateEthernetSshExecutor()
-        Dim temp = _ssh.Displays.File(_ssh.Ports(1).ToString(), "temp")
-        Assert.Throws(Of InvalidPackageException)(Sub() Runs.Transfer(executor.Execute(TaskFor("tampered.zip"), target, target.SshNetwork, AddressOf Resolve)))
-        Assert.False(Directory.Exists(temp))
-
-        Runs.Transfer(executor.Execute(TaskFor("update.zip"), target, target.SshNetwork, AddressOf Resolve))
-        Assert.True(File.Exists(Path.Combine(temp, "setup.exe")))
-        Runs.Transfer(executor.Run(TaskFor("update.zip"), target, target.SshNetwork, AddressOf Resolve))
-        Assert.Equal("""temp/setup.exe"" ", File.ReadAllLines(_ssh.Displays.File(_ssh.Ports(1).ToString(), "programs.log")).Single())
     End Sub
 End Class

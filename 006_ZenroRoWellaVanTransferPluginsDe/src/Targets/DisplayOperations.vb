@@ -197,12 +197,13 @@ Namespace Targets
             _progress.OnNext(New TargetProgressEventArgs(If(e.Message, String.Empty), TransferStatus.Working))
         End Sub
 
+        ''' <summary>
+        ''' A failure is reported as the target's error status, as the executors report theirs,
+        ''' and the operation then ends.
+        ''' </summary>
         Public Sub OnCompleted(e As AsyncCompletedEventArgs)
-            If e.Error IsNot Nothing Then
-                _progress.OnError(e.Error)
-            Else
-                _progress.OnCompleted()
-            End If
+            If e.Error IsNot Nothing Then _progress.OnNext(New TargetProgressEventArgs(e.Error))
+            _progress.OnCompleted()
         End Sub
     End Class
 

@@ -4,10 +4,11 @@ Imports ZenroRo.WellaVan.Transfer.Service.Plugins
 
 ''' <summary>
 ''' The task info of the file tasks (Collection Update, Code Update): the one file sent to the
-''' displays.
+''' displays, and how it is run there once sent.
 ''' </summary>
 <DataContract()>
 Public NotInheritable Class FileTaskInfo
+    Implements IRunnableTaskInfo
 
     Private _file As New TaskFile()
 
@@ -20,6 +21,13 @@ Public NotInheritable Class FileTaskInfo
             _file = value
         End Set
     End Property
+
+    ''' <summary>
+    ''' Immediate (each display runs the file as soon as it has it) unless set: the schedule's
+    ''' WaitToRun moves the whole transfer to RunTime, so nothing waits between send and run.
+    ''' </summary>
+    <DataMember()>
+    Public Property RunMode As RunMode = RunMode.Immediate Implements IRunnableTaskInfo.RunMode
 End Class
 
 Namespace Tasks
@@ -29,11 +37,13 @@ Namespace Tasks
 
         Protected Overrides Sub UpdateSpecific(currentInfo As FileTaskInfo, newInfo As FileTaskInfo)
             newInfo.File.CopyTo(currentInfo.File)
+            currentInfo.RunMode = newInfo.RunMode
         End Sub
     End Class
 
     ''' <summary>
     ''' Version 2 stores the task file as a File element; version 1 held only its name, in FileName.
+    ''' Without a RunMode element (the v1 converter writes none) the task runs Immediate.
     ''' </summary>
     Public MustInherit Class FileTaskSerializer
         Inherits XmlItemSerializer(Of Core.Task, FileTaskInfo)
@@ -51,11 +61,12 @@ Namespace Tasks
             Else
                 DeserializeTo(data.<File>.First(), info.File)
             End If
+            If data.<RunMode>.Any() Then info.RunMode = CType([Enum].Parse(GetType(RunMode), data.<RunMode>.Value), RunMode)
             Return info
         End Function
 
         Protected Overrides Function SerializeSpecific(info As FileTaskInfo) As XElement
-            Return <FileTaskInfo><%= Serialize(info.File, "File") %></FileTaskInfo>
+            Return <FileTaskInfo><%= Serialize(info.File, "File") %><RunMode><%= info.RunMode.ToString() %></RunMode></FileTaskInfo>
         End Function
     End Class
 
