@@ -6,31 +6,6 @@ Imports ZenroRo.WellaVan.Transfer.Plugins.Default.Executors
 Imports ZenroRo.WellaVan.Transfer.Plugins.Default.Targets
 Imports ZenroRo.WellaVan.Transfer.Service.Plugins
 
-''' <summary>
-''' Two SSH displays on 127.0.0.1 (rotary switches 3 and 4), shared by the tests: the transceivers
-''' read the display key from Keys\*.pub in the current directory once.
-''' </summary>
-Public NotInheritable Class SshDisplays
-    Implements IDisposable
-
-    Private ReadOnly _directory As String = Environment.CurrentDirectory
-    Friend ReadOnly Ports As Integer() = StandIn.FreePorts(2)
-    Friend ReadOnly Displays As New StandIn("ssh", "--display", Ports(0) & ",3", "--display", Ports(1) & ",4")
-
-    Public Sub New()
-        Environment.CurrentDirectory = Displays.Root
-    End Sub
-
-    Friend Function Network() As SshNetwork
-        Return New SshNetwork(Guid.NewGuid(), "Net", "127.0.0.1", Ports(0), Ports(1), 2, True)
-    End Function
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Environment.CurrentDirectory = _directory
-        Displays.Dispose()
-    End Sub
-End Class
-
 Public Class EthernetTests
     Implements IClassFixture(Of SshDisplays)
 

@@ -5,35 +5,14 @@ Imports ZenroRo.WellaVan.Transfer.Core
 Imports ZenroRo.WellaVan.Transfer.Plugins.Default
 
 ''' <summary>
-''' Two SSH stand-in displays (rotary switches 1 and 2) for the tests: the transceivers read the
-''' display key from Keys\*.pub in the current directory once.
-''' </summary>
-Public NotInheritable Class SshStandIns
-    Implements IDisposable
-
-    Private ReadOnly _directory As String = Environment.CurrentDirectory
-    Friend ReadOnly Ports As Integer() = StandIn.FreePorts(2)
-    Friend ReadOnly Displays As New StandIn("ssh", "--display", Ports(0) & ",1", "--display", Ports(1) & ",2")
-
-    Public Sub New()
-        Environment.CurrentDirectory = Displays.Root
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Environment.CurrentDirectory = _directory
-        Displays.Dispose()
-    End Sub
-End Class
-
-''' <summary>
 ''' File tasks run by the composed service on the stand-in displays.
 ''' </summary>
 Public Class DisplayTransferTests
-    Implements IClassFixture(Of SshStandIns)
+    Implements IClassFixture(Of SshDisplays)
 
-    Private ReadOnly _ssh As SshStandIns
+    Private ReadOnly _ssh As SshDisplays
 
-    Public Sub New(ssh As SshStandIns)
+    Public Sub New(ssh As SshDisplays)
         _ssh = ssh
     End Sub
 
@@ -65,7 +44,7 @@ Public Class DisplayTransferTests
         Using svc As New ComposedService(SerializationOptions.All)
             Dim networks = svc.Part(Of Targets.SshNetTargetProvider)()
             networks.UpdateNetwork(Guid.NewGuid(), "Net", "127.0.0.1", port, port, 1, False)
-            Dim info As New SshNetTargetInfo With {.SshNetwork = networks.GetNetworks().Single(), .IpAddr = "127.0.0.1", .Port = port, .Address = index + 1}
+            Dim info As New SshNetTargetInfo With {.SshNetwork = networks.GetNetworks().Single(), .IpAddr = "127.0.0.1", .Port = port, .Address = index + 3}
             test(svc, svc.Part(Of TargetManager)().Create("Ethernet", "Lobby", info), Function(name) _ssh.Displays.File(port.ToString(), name))
         End Using
     End Sub

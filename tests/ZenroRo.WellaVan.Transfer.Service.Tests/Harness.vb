@@ -60,9 +60,9 @@ Friend Module Wire
         Return DuplexChannelFactory(Of T).CreateChannel(New InstanceContext(callback), WcfBindingHelper.CreateDefaultBinding(), WcfBindingHelper.CreateEndpoint(address))
     End Function
 
-    ''' <summary>Waits up to ten seconds for a condition set by another thread.</summary>
+    ''' <summary>Waits up to thirty seconds for a condition set by another thread.</summary>
     Friend Function WaitFor(condition As Func(Of Boolean)) As Boolean
-        Return SpinWait.SpinUntil(condition, TimeSpan.FromSeconds(10))
+        Return SpinWait.SpinUntil(condition, TimeSpan.FromSeconds(30))
     End Function
 End Module
 

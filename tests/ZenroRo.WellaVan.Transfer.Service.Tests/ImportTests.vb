@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Reflection
 Imports Xunit
 
 Public Class ImportTests
@@ -30,7 +29,7 @@ Public Class ImportTests
         Dim zip = ConvertV1(), appData As String
         Using svc As New ComposedService(SerializationOptions.All)
             appData = svc.AppData
-            Dim logs = GetLogManager(svc)
+            Dim logs = ServiceTests.GetLogManager(svc)
             logs.ImportTargets(New MemoryStream(zip))
             Assert.Equal({"Gate", "Lobby"}, Names(svc.Part(Of TargetManager)()))
             logs.ImportTasks(New MemoryStream(zip))
@@ -41,7 +40,7 @@ Public Class ImportTests
             Assert.Equal({"Gate", "Lobby"}, Names(svc.Part(Of TargetManager)()))
             ' Imported tasks come without targets.
             Assert.All(svc.Part(Of TaskManager)().GetItems(), Sub(t) Assert.Empty(t.Targets))
-            GetLogManager(svc).ImportData(New MemoryStream(zip))
+            ServiceTests.GetLogManager(svc).ImportData(New MemoryStream(zip))
             Dim update = svc.Part(Of TaskManager)().GetItems().Single(Function(t) t.Name = "Update")
             Assert.Equal(2, update.Targets.Count)
             Assert.Contains(svc.Part(Of ExecutionManager)().GetCurrentTaskStatus(), Function(s) s.Task = update.Id AndAlso s.Running)
@@ -52,8 +51,4 @@ Public Class ImportTests
             Assert.True(File.Exists(Path.Combine(Program.UserDirectory, "Tasks", update.Id.ToString(), "Update.zip")))
         End Using
     End Sub
-
-    Private Shared Function GetLogManager(svc As ComposedService) As LogManager
-        Return DirectCast(GetType(TransferService).GetField("_logManager", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(svc.Host.Service), LogManager)
-    End Function
 End Class

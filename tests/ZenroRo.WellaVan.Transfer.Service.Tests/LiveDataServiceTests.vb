@@ -10,23 +10,12 @@ Imports ZenroRo.WellaVan.Transfer.Plugins.Default.Targets
 ''' a stand-in Ethernet display.
 ''' </summary>
 Public Class LiveDataServiceTests
-    Implements IClassFixture(Of LiveDataServiceTests.SshDisplay)
+    Implements IClassFixture(Of SshDisplays)
 
-    ''' <summary>
-    ''' One stand-in display for the tests: the transceivers read its key once in a process.
-    ''' </summary>
-    Public NotInheritable Class SshDisplay
-        Implements IDisposable
-        Friend ReadOnly StandIn As New StandInDisplay(3)
-        Public Sub Dispose() Implements IDisposable.Dispose
-            StandIn.Dispose()
-        End Sub
-    End Class
+    Private ReadOnly _display As SshDisplays
 
-    Private ReadOnly _display As StandInDisplay
-
-    Public Sub New(fixture As SshDisplay)
-        _display = fixture.StandIn
+    Public Sub New(fixture As SshDisplays)
+        _display = fixture
     End Sub
 
     Private Const Xsl = "<xsl:stylesheet version=""1.0"" xmlns:xsl=""http://www.w3.org/1999/XSL/Transform"">{0}</xsl:stylesheet>"
@@ -80,10 +69,10 @@ Public Class LiveDataServiceTests
     ''' <summary>
     ''' A Live Data task with these sources, on an Ethernet target of the display, run.
     ''' </summary>
-    Private Shared Function RunTask(svc As ComposedService, display As StandInDisplay, events As Recorder, ParamArray sources As GenericSource()) As Task
+    Private Shared Function RunTask(svc As ComposedService, display As SshDisplays, events As Recorder, ParamArray sources As GenericSource()) As Task
         Dim ssh = svc.Part(Of SshNetTargetProvider)()
-        ssh.UpdateNetwork(Guid.NewGuid(), "Net", "127.0.0.1", display.Port, display.Port, 2, True)
-        Dim target = svc.Part(Of TargetManager)().Create("Ethernet", "D", New SshNetTargetInfo With {.SshNetwork = ssh.GetNetworks().Single(), .IpAddr = "127.0.0.1", .Port = display.Port, .Address = 3})
+        ssh.UpdateNetwork(Guid.NewGuid(), "Net", "127.0.0.1", display.Ports(0), display.Ports(0), 2, True)
+        Dim target = svc.Part(Of TargetManager)().Create("Ethernet", "D", New SshNetTargetInfo With {.SshNetwork = ssh.GetNetworks().Single(), .IpAddr = "127.0.0.1", .Port = display.Ports(0), .Address = 3})
         Dim tasks = svc.Part(Of TaskManager)()
         Dim task = tasks.Create("Live Data", "LD")
         tasks.UpdateInfo(task.Id, Info(sources))

@@ -295,7 +295,7 @@ Public Class ServiceTests
         End Using
     End Sub
 
-    Private Shared Function GetLogManager(svc As ComposedService) As LogManager
+    Friend Shared Function GetLogManager(svc As ComposedService) As LogManager
         Return DirectCast(GetType(TransferService).GetField("_logManager", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(svc.Host.Service), LogManager)
     End Function
 End Class
