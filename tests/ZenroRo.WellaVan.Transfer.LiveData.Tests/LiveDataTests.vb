@@ -130,6 +130,17 @@ Public Class LiveDataTests
     End Sub
 
     <Fact>
+    Public Sub AnHttpRequestGivenUpLeavesNoConnectionOpen()
+        ' A stopped task gives up its requests; the few connections a host allows must stay free.
+        _web.Pages("/data") = "<LiveData/>"
+        Dim provider As New Providers.HttpDataProvider()
+        For i = 1 To 3
+            provider.GetDataAsync(_web.Prefix & "data").Subscribe(Sub(d) Return).Dispose()
+        Next
+        Assert.Equal("<LiveData/>", provider.GetDataAsync(_web.Prefix & "data").Timeout(TimeSpan.FromSeconds(10)).Wait().Data)
+    End Sub
+
+    <Fact>
     Public Sub RunningTaskPollsTheSourcesMergesThemAndReportsStatus()
         ' The Stock feed's main address (app.config) fails, so its backup is read.
         Dim feeds As New StandInHttpServer(47611)

@@ -119,7 +119,9 @@ Friend NotInheritable Class Recorder
         Add("Schedule " & schedule.GetType().Name)
     End Sub
     Public Sub TaskStatusUpdated(e As Core.TaskStatusEventArgs) Implements Core.Services.IExecutionEventSink.TaskStatusUpdated
-        Add("Task " & e.Running.ToString())
+        ' A Live Data source's status tells its component and state.
+        Dim source = TryCast(e, LiveData.LiveDataEventArgs)
+        Add("Task " & e.Running.ToString() & If(source Is Nothing, "", " " & source.Component.ToString() & " " & source.Status.ToString()))
     End Sub
     Public Sub TransferProgressUpdated(e As Core.TransferProgressEventArgs) Implements Core.Services.IExecutionEventSink.TransferProgressUpdated
         Add("Transfer " & e.Message)

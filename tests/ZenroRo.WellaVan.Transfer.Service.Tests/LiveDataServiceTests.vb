@@ -47,7 +47,7 @@ Public Class LiveDataServiceTests
             Assert.True(WaitFor(Function() events.Has("Transfer Sending line 1")), events.ToString())
 
             svc.Part(Of TaskManager)().UpdateInfo(task.Id, Info(Generic(web, "a", DoNothing), Generic(web, "b", DoNothing)))
-            Assert.True(WaitFor(Function() events.Has("Transfer Sending line 2")), events.ToString())
+            Assert.True(WaitFor(Function() events.Has("Transfer Sending line 2")), events.ToString() & " display data: " & DirectCast(task.Info, LiveDataTaskInfo).DisplayData)
             events.Events.Clear()
             web.Pages("/a") = "<LiveData><Line1>changed</Line1></LiveData>"
             Assert.True(WaitFor(Function() DirectCast(task.Info, LiveDataTaskInfo).DisplayData.Contains("changed") AndAlso events.Has("Transfer Sending line 1")), events.ToString())

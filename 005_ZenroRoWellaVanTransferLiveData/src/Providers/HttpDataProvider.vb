@@ -80,13 +80,11 @@ Namespace Providers
             Dim request As HttpWebRequest = CreateRequest(location)
             _trace.TraceEvent(TraceEventType.Information, 0, "Provider: Beginning async HTTP request for {0} at {1:G}.", location, Date.Now)
 
-            ' Asychronous web request.
-            Return Observable.FromAsyncPattern(Of WebResponse)(AddressOf request.BeginGetResponse, AddressOf request.EndGetResponse)().Select(
-            Function(response)
-                ' Exceptions thrown inside Select, such as a bad date, reach subscribers as
-                ' OnError.
-                Return ProcessResponse(DirectCast(response, HttpWebResponse), request)
-            End Function)
+            ' Asychronous web request. The response is read and closed as the request ends, even
+            ' when the subscriber has gone (a stopped task), so no connection is left open.
+            ' Exceptions, such as a bad date, reach subscribers as OnError.
+            Return Observable.FromAsyncPattern(Of SourceData)(AddressOf request.BeginGetResponse,
+                                                              Function(result) ProcessResponse(DirectCast(request.EndGetResponse(result), HttpWebResponse), request))()
         End Function
 
         Public Function GetData(location As String) As SourceData Implements IDataProvider.GetData
