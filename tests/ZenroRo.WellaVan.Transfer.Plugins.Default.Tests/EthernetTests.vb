@@ -1,4 +1,6 @@
 Imports System.IO
+Imports System.IO.Ports
+Imports System.Threading
 Imports Xunit
 Imports ZenroRo.WellaVan.Transfer.Core
 Imports ZenroRo.WellaVan.Transfer.Plugins.Default
@@ -36,4 +38,45 @@ Public Class EthernetTests
         Assert.Equal({_ssh.Ports(1), 4}, {loadedInfo.Port, loadedInfo.Address})
         Assert.Equal(network.EndPort, loaded.GetNetworks().Single().EndPort)
     End Sub
+
+    ''' <summary>
+    ''' A Stop disposes a transfer's subscription, and with it the transceiver, while the worker it
+    ''' queued may not have run yet. The test host passes over an exception that a pool thread leaves
+    ''' unhandled, as the service's mono does not, so StopProbe runs the transfers under mono.
+    ''' </summary>
+    <Fact>
+    Public Sub AStopAsATransferStartsLeavesTheProcessRunning()
+        Dim exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, Path.GetFileName(GetType(StopProbe).Assembly.Location))
+        Dim start As New ProcessStartInfo("mono", """" & exe & """") With {.UseShellExecute = False, .RedirectStandardError = True}
+        Using probe = Process.Start(start)
+            Dim output = probe.StandardError.ReadToEnd()
+            Assert.True(probe.WaitForExit(60000))
+            Assert.True(probe.ExitCode = 0, output)
+        End Using
+    End Sub
 End Class
+
+Module StopProbe
+    ''' <summary>
+    ''' Stops a serial and an Ethernet transfer before the workers they queued run (the thread pool
+    ''' is held until then), then gives the workers time to run.
+    ''' </summary>
+    Sub Main()
+        Dim port = StandIn.FreePorts(1)(0)
+        Dim ethernet As New SshNetTargetInfo With {.SshNetwork = New SshNetwork(Guid.NewGuid(), "Net", "127.0.0.1", port, port, 1, False), .IpAddr = "127.0.0.1", .Port = port, .Address = 1}
+        Dim serial As New SerialTargetInfo With {.Network = New SerialNetwork("/tmp/no-such-port", 9600), .Address = 1}
+        Dim workers, completions As Integer
+        ThreadPool.GetMaxThreads(workers, completions)
+        ThreadPool.SetMaxThreads(Environment.ProcessorCount, completions)
+        Using line As New SerialPort(serial.Network.Port, 9600), held As New ManualResetEvent(False)
+            For i = 1 To Environment.ProcessorCount
+                ThreadPool.QueueUserWorkItem(Sub(state) held.WaitOne())
+            Next
+            Call New CollectionSerialExecutor().Execute(TaskFor("collectionA.zip"), serial, line, AddressOf Resolve).Subscribe().Dispose()
+            Call New CollectionEthernetSshExecutor().Execute(TaskFor("collectionA.zip"), ethernet, ethernet.SshNetwork, AddressOf Resolve).Subscribe().Dispose()
+            held.Set()
+            ThreadPool.SetMaxThreads(workers, completions)
+            Thread.Sleep(2000)
+        End Using
+    End Sub
+End Module

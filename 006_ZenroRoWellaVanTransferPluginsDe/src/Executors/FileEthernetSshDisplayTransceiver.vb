@@ -47,7 +47,11 @@ Namespace Executors
 #Region "Private Methods"
 
 		Private Sub PerformAsyncOperationWorker(operation As Action(Of IEthernetSshTransferProtocol), cancel As CancellationToken, progress As IObserver(Of TargetProgressEventArgs))
-			PerformAsyncOperation(New FileProtocolDisplayOperation(Me, _target, cancel, progress, operation))
+			' A Stop that came first has cancelled the token and disposed this transceiver.
+			Try
+				PerformAsyncOperation(New FileProtocolDisplayOperation(Me, _target, cancel, progress, operation))
+			Catch ex As ObjectDisposedException When cancel.IsCancellationRequested
+			End Try
 		End Sub
 
 		''' <summary>
