@@ -46,8 +46,7 @@ Public Class EthernetTests
     ''' </summary>
     <Fact>
     Public Sub AStopAsATransferStartsLeavesTheProcessRunning()
-        Dim exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, Path.GetFileName(GetType(StopProbe).Assembly.Location))
-        Dim start As New ProcessStartInfo("mono", """" & exe & """") With {.UseShellExecute = False, .RedirectStandardError = True}
+        Dim start As New ProcessStartInfo("mono", """" & GetType(StopProbe).Assembly.Location & """") With {.UseShellExecute = False, .RedirectStandardError = True}
         Using probe = Process.Start(start)
             Dim output = probe.StandardError.ReadToEnd()
             Assert.True(probe.WaitForExit(60000))
