@@ -44,8 +44,8 @@ Namespace Executors
 
         Private Sub PerformAsyncOperationWorker(operation As Action(Of ISerialTransferProtocol), cancel As CancellationToken, progress As IObserver(Of TargetProgressEventArgs))
             ' Runs on the pool thread. It wraps the work in a display operation bound to this
-            ' target and hands it to the single-argument overload. A Stop that came first has
-            ' cancelled the token and disposed this transceiver: nothing is left to run.
+            ' target and hands it to the single-argument overload.
+            ' A Stop that came first has cancelled the token and disposed this transceiver.
             Try
                 PerformAsyncOperation(New FileProtocolDisplayOperation(Me, Me._target, cancel, progress, operation))
             Catch ex As ObjectDisposedException When cancel.IsCancellationRequested
