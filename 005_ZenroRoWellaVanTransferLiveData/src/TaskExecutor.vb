@@ -48,7 +48,8 @@ Friend NotInheritable Class TaskExecutor
 
     Public Overrides ReadOnly Property LastStatuses As IEnumerable(Of TaskStatusEventArgs)
         Get
-            Return _lastStatuses.Where(Function(e) e IsNot Nothing)
+            ' A copy: the sources set their statuses from other threads.
+            Return _lastStatuses.ToArray().Where(Function(e) e IsNot Nothing)
         End Get
     End Property
 

@@ -853,12 +853,12 @@ Friend NotInheritable Class ExecutionManager
         Private disposedValue As Boolean
         Private ReadOnly _subscription As New SerialDisposable
         Private ReadOnly _startTime As DateTime = DateTime.Now
-        Private ReadOnly _targetStatus As New Dictionary(Of Guid, TargetProgressEventArgs)
+        Private ReadOnly _targetStatus As New System.Collections.Concurrent.ConcurrentDictionary(Of Guid, TargetProgressEventArgs)
 
         Public Sub New(ByVal subscription As CompositeDisposable, ByVal targets As IEnumerable(Of Guid))
             _subscription.Disposable = subscription
             For Each target In targets
-                _targetStatus.Add(target, Nothing)
+                _targetStatus.TryAdd(target, Nothing)
             Next
         End Sub
 
@@ -897,8 +897,8 @@ Friend NotInheritable Class ExecutionManager
 
         Public ReadOnly Property Targets As IEnumerable(Of Guid)
             Get
-                ' Returns the live key collection; SkipRun and Stop copy it with ToList before
-                ' reporting.
+                ' A copy of the keys: the transfers set their statuses from other threads while
+                ' SkipRun and Stop report.
                 Return _targetStatus.Keys
             End Get
         End Property
@@ -910,7 +910,7 @@ Friend NotInheritable Class ExecutionManager
         End Property
 
         Public Sub RemoveTargetStatus(ByVal id As Guid)
-            _targetStatus.Remove(id)
+            _targetStatus.TryRemove(id, Nothing)
         End Sub
 
         Public Sub Start(ByVal subscription As CompositeDisposable)
