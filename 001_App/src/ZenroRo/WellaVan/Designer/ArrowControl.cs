@@ -42,7 +42,7 @@ namespace ZenroRo.WellaVan.Designer {
     /// FollowTraveling is set only when Source is Travel.
     /// </summary>
     public override FSharpList<IniLine> ToIniSpecific(bool stripPaths) {
-      return FSharpList<IniLine>.Cons(IniLine.NewData("NoDirection", this.None.ToString(stripPaths)), FSharpList<IniLine>.Cons(IniLine.NewData("UpDirection", this.Down.ToString(stripPaths)), FSharpList<IniLine>.Cons(IniLine.NewData("DwnDirection", this.Up.ToString(stripPaths)), FSharpList<IniLine>.Cons(IniLine.NewData("BothDirection", this.Both.ToString(stripPaths)), FSharpList<IniLine>.Cons(IniLine.NewFlag("FollowTraveling", this.Source == ArrowSource.Travel), FSharpList<IniLine>.Cons(IniLine.NewData("NoDisplay", ""), FSharpList<IniLine>.Empty))))));
+      return FSharpList<IniLine>.Cons(IniLine.NewData("NoDirection", this.None.ToString(stripPaths)), FSharpList<IniLine>.Cons(IniLine.NewData("UpDirection", this.Up.ToString(stripPaths)), FSharpList<IniLine>.Cons(IniLine.NewData("DwnDirection", this.Down.ToString(stripPaths)), FSharpList<IniLine>.Cons(IniLine.NewData("BothDirection", this.Both.ToString(stripPaths)), FSharpList<IniLine>.Cons(IniLine.NewFlag("FollowTraveling", this.Source == ArrowSource.Travel), FSharpList<IniLine>.Cons(IniLine.NewData("NoDisplay", ""), FSharpList<IniLine>.Empty))))));
     }
 
     /// <summary>
