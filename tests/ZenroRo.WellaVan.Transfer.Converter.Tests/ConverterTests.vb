@@ -10,14 +10,14 @@ Public Class ConverterTests
 
     Private Shared Function FindRoot() As String
         Dim dir = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        While Not Directory.Exists(Path.Combine(dir.FullName, "017_ZenroRoWellaVanTransferConverter"))
+        While Not Directory.Exists(Path.Combine(dir.FullName, "ZenroRo.WellaVan.Transfer.Converter"))
             dir = dir.Parent
         End While
         Return dir.FullName
     End Function
 
     Private Shared Function Run(ByRef output As String, ParamArray args() As String) As Integer
-        Dim info As New ProcessStartInfo("mono", """017_ZenroRoWellaVanTransferConverter/src/bin/Debug/net48/V1DatabaseConverter.exe"" " &
+        Dim info As New ProcessStartInfo("mono", """ZenroRo.WellaVan.Transfer.Converter/src/bin/Debug/net48/V1DatabaseConverter.exe"" " &
                                          String.Join(" ", args.Select(Function(a) """" & a & """"))) With {
             .WorkingDirectory = Root, .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
         info.EnvironmentVariables("MONO_IOMAP") = "all"

@@ -6,11 +6,11 @@ Public Class ImportTests
     ''' <summary>The v1 converter's export of the sample v1 folder, made with mono as the README does.</summary>
     Private Shared Function ConvertV1() As Byte()
         Dim root = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        While Not Directory.Exists(Path.Combine(root.FullName, "017_ZenroRoWellaVanTransferConverter"))
+        While Not Directory.Exists(Path.Combine(root.FullName, "ZenroRo.WellaVan.Transfer.Converter"))
             root = root.Parent
         End While
         Dim zip = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName() & ".zip")
-        Dim info As New ProcessStartInfo("mono", "017_ZenroRoWellaVanTransferConverter/src/bin/Debug/net48/V1DatabaseConverter.exe -destination " &
+        Dim info As New ProcessStartInfo("mono", "ZenroRo.WellaVan.Transfer.Converter/src/bin/Debug/net48/V1DatabaseConverter.exe -destination " &
                                          zip & " -source tests/ZenroRo.WellaVan.Transfer.Converter.Tests/data/v1 -tasks") With {
             .WorkingDirectory = root.FullName, .UseShellExecute = False, .RedirectStandardOutput = True}
         Using p = Process.Start(info)
