@@ -1,21 +1,35 @@
-''' <summary>
-''' Returning True from OnNext marks the value as handled and stops its delivery to later
-''' subscribers.
-''' </summary>
-Public Interface IHandlingObserver(Of In T)
-    Function OnNext(value As T) As Boolean
-    Sub OnError([error] As Exception)
-    Sub OnCompleted()
-End Interface
+Public Module HandlingObserver
 
-Public Interface IHandlableObservable(Of Out T)
-    Function Connect() As IDisposable
-    Function SubscribeFirst(observer As IHandlingObserver(Of T)) As IDisposable
-    Function SubscribeLast(observer As IHandlingObserver(Of T)) As IDisposable
-End Interface
+    Public Function Create(Of T)(onNext As Func(Of T, Boolean)) As IHandlingObserver(Of T)
+        ' Without an error handler, the error is rethrown on the thread that delivered it.
+        Return Create(Of T)(onNext, Sub(ex As Exception)
+                                        Throw ex
+                                    End Sub, Sub()
+                                             End Sub)
+    End Function
 
-Public Enum WindowState
-    Opened = 0
-    Closed = 1
-    Aborted = 2
-End Enum
+    Public Function Create(Of T)(onNext As Func(Of T, Boolean), onError As Action(Of Exception)) As IHandlingObserver(Of T)
+        ' Completion is ignored when no handler is given.
+        Return Create(Of T)(onNext, onError, Sub()
+                                             End Sub)
+    End Function
+
+    Public Function Create(Of T)(onNext As Func(Of T, Boolean), onError As Action(Of Exception), onCompleted As Action) As IHandlingObserver(Of T)
+        ' Every overload forwards here, so these checks cover all arguments passed by callers.
+        ' Defaults supplied by the other overloads are never Nothing.
+        If onNext Is Nothing Then Throw New ArgumentNullException("onNext")
+        If onError Is Nothing Then Throw New ArgumentNullException("onError")
+        If onCompleted Is Nothing Then Throw New ArgumentNullException("onCompleted")
+        Return (New AnonymousHandlingObserver(Of T)(onNext, onError, onCompleted))
+    End Function
+
+    ''' <summary>
+    ''' Errors are rethrown and completion is handled by the caller.
+    ''' </summary>
+    Public Function Create(Of T)(onNext As Func(Of T, Boolean), onCompleted As Action) As IHandlingObserver(Of T)
+        Return Create(Of T)(onNext, Sub(ex As Exception)
+                                        Throw ex
+                                    End Sub, onCompleted)
+    End Function
+
+End Module
