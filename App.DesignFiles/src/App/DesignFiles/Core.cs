@@ -11,38 +11,38 @@ using Microsoft.FSharp.Linq;
 namespace App.DesignFiles {
   internal static class ScheduleComparer {
     /// <summary>
-    /// This is a lexicographic comparison: gy decides first, then gz, ha and hb break ties in that
-    /// order. gz and hb are compared by their int values.
+    /// This is a lexicographic comparison: times decides first, then directions, duration and scheduleDays break ties in that
+    /// order. directions and scheduleDays are compared by their int values.
     /// </summary>
     internal static int Compare(SchedulePeriod @this, SchedulePeriod obj, Unit unitVar) {
-      int res = LanguagePrimitives.HashCompare.GenericComparisonWithComparerIntrinsic(LanguagePrimitives.GenericComparer, @this.gy, obj.gy);
+      int res = LanguagePrimitives.HashCompare.GenericComparisonWithComparerIntrinsic(LanguagePrimitives.GenericComparer, @this.times, obj.times);
       if (res < 0) return res;
       if (res > 0) return res;
-      res = ((int)@this.gz).CompareTo((int)obj.gz);
+      res = ((int)@this.directions).CompareTo((int)obj.directions);
       if (res < 0) return res;
       if (res > 0) return res;
-      res = @this.ha.CompareTo(obj.ha);
+      res = @this.duration.CompareTo(obj.duration);
       if (res < 0) return res;
       if (res > 0) return res;
-      return ((int)@this.hb).CompareTo((int)obj.hb);
+      return ((int)@this.scheduleDays).CompareTo((int)obj.scheduleDays);
     }
 
 
     /// <summary>
-    /// This uses the same field order as Compare, but gy goes through the given comparer instead of
+    /// This uses the same field order as Compare, but times goes through the given comparer instead of
     /// the generic one.
     /// </summary>
-    internal static int CompareWithComparer(IComparer comp, SchedulePeriod @this, SchedulePeriod objTemp, Unit unitVar) {
-      int res = LanguagePrimitives.HashCompare.GenericComparisonWithComparerIntrinsic(comp, @this.gy, objTemp.gy);
+    internal static int CompareWithComparer(IComparer comp, SchedulePeriod @this, SchedulePeriod obj, Unit unitVar) {
+      int res = LanguagePrimitives.HashCompare.GenericComparisonWithComparerIntrinsic(comp, @this.times, obj.times);
       if (res < 0) return res;
       if (res > 0) return res;
-      res = ((int)@this.gz).CompareTo((int)objTemp.gz);
+      res = ((int)@this.directions).CompareTo((int)obj.directions);
       if (res < 0) return res;
       if (res > 0) return res;
-      res = @this.ha.CompareTo(objTemp.ha);
+      res = @this.duration.CompareTo(obj.duration);
       if (res < 0) return res;
       if (res > 0) return res;
-      return ((int)@this.hb).CompareTo((int)objTemp.hb);
+      return ((int)@this.scheduleDays).CompareTo((int)obj.scheduleDays);
     }
   }
 
@@ -239,7 +239,7 @@ namespace App.DesignFiles {
       public override FSharpOption<Control> Invoke(string typeName) {
         // A type name with no registered parser still loads, as an UnknownControl that keeps the
         // type name and the remaining section data.
-        return subTypeParsers.ContainsKey(typeName) ? subTypeParsers[typeName].Invoke(new ControlProperties(name, bounds, carNumber, visible, locked, displayElement), section) : FSharpOption<Control>.Some(new UnknownControl(name, bounds, carNumber, visible, locked, displayElement, typeName, section.fz));
+        return subTypeParsers.ContainsKey(typeName) ? subTypeParsers[typeName].Invoke(new ControlProperties(name, bounds, carNumber, visible, locked, displayElement), section) : FSharpOption<Control>.Some(new UnknownControl(name, bounds, carNumber, visible, locked, displayElement, typeName, section.source));
       }
     }
 
@@ -280,35 +280,34 @@ namespace App.DesignFiles {
       }
 
       public override FSharpOption<Control> Invoke(string location) {
-        string[] s = location.Split(',');
-        ControlBuilder f = new ControlBuilder(subTypeParsers, displayElement, section);
-        string[] matchValue = s;
+        string[] fields = location.Split(',');
+        ControlBuilder builder = new ControlBuilder(subTypeParsers, displayElement, section);
         FSharpOption<Tuple<Rect, int, bool, bool, string>> tupleOption;
         // The string must have exactly eight comma-separated fields. Any other count, or a number
-        // that fails TryParser.jt, gives None, and the control is dropped rather than kept as
+        // that fails TryParser.Int32, gives None, and the control is dropped rather than kept as
         // unknown.
-        if (matchValue != null && matchValue.Length == 8) {
-        string s1 = matchValue[0];
-        string s2 = matchValue[1];
-        string s3 = matchValue[2];
-        string s4 = matchValue[3];
-        string s5 = matchValue[4];
-        string s6 = matchValue[5];
-        string isLocked = matchValue[6];
-        string name2normal = matchValue[7];
-        FSharpOption<int> mx = TryParser.jt.Invoke(s1);
-        if (mx != null) {
-        FSharpOption<int> my = TryParser.jt.Invoke(s2);
-        if (my != null) {
-        FSharpOption<int> width2 = TryParser.jt.Invoke(s3);
-        if (width2 != null) {
-        FSharpOption<int> height2 = TryParser.jt.Invoke(s4);
-        if (height2 != null) {
-        FSharpOption<int> carNumber2 = TryParser.jt.Invoke(s5);
-        if (carNumber2 != null) {
+        if (fields != null && fields.Length == 8) {
+        string leftText = fields[0];
+        string topText = fields[1];
+        string widthText = fields[2];
+        string heightText = fields[3];
+        string carNumberText = fields[4];
+        string visibleText = fields[5];
+        string lockedText = fields[6];
+        string escapedName = fields[7];
+        FSharpOption<int> left = TryParser.Int32.Invoke(leftText);
+        if (left != null) {
+        FSharpOption<int> top = TryParser.Int32.Invoke(topText);
+        if (top != null) {
+        FSharpOption<int> width = TryParser.Int32.Invoke(widthText);
+        if (width != null) {
+        FSharpOption<int> height = TryParser.Int32.Invoke(heightText);
+        if (height != null) {
+        FSharpOption<int> carNumber = TryParser.Int32.Invoke(carNumberText);
+        if (carNumber != null) {
           // Visibility and lock are read by leading letter. Any field not starting with "V" means
           // hidden, and any not starting with "L" means unlocked.
-          tupleOption = FSharpOption<Tuple<Rect, int, bool, bool, string>>.Some(new Tuple<Rect, int, bool, bool, string>(new Rect((double)mx.Value, (double)my.Value, (double)width2.Value, (double)height2.Value), carNumber2.Value, s6.StartsWith("V"), isLocked.StartsWith("L"), name2normal.Replace('^', ',')));
+          tupleOption = FSharpOption<Tuple<Rect, int, bool, bool, string>>.Some(new Tuple<Rect, int, bool, bool, string>(new Rect((double)left.Value, (double)top.Value, (double)width.Value, (double)height.Value), carNumber.Value, visibleText.StartsWith("V"), lockedText.StartsWith("L"), escapedName.Replace('^', ',')));
         } else {
           tupleOption = null;
         }
@@ -327,7 +326,7 @@ namespace App.DesignFiles {
         } else {
           tupleOption = null;
         }
-        return OptionModule.Bind<Tuple<Rect, int, bool, bool, string>, Control>(f, tupleOption);
+        return OptionModule.Bind<Tuple<Rect, int, bool, bool, string>, Control>(builder, tupleOption);
       }
     }
 

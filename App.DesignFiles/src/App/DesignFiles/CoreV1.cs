@@ -17,62 +17,60 @@ namespace App.DesignFiles {
         /// </summary>
         internal static int CompareDemoProperties(DemoProperties _this, DemoProperties obj, Unit unitVar)
         {
-            int num = LanguagePrimitives.HashCompare.GenericComparisonWithComparerIntrinsic<TimeSpan>(LanguagePrimitives.GenericComparer, _this.floorAccelerationTime, obj.floorAccelerationTime);
-            if (num < 0)
+            int accelerationOrder = LanguagePrimitives.HashCompare.GenericComparisonWithComparerIntrinsic<TimeSpan>(LanguagePrimitives.GenericComparer, _this.floorAccelerationTime, obj.floorAccelerationTime);
+            if (accelerationOrder < 0)
             {
-                return num;
+                return accelerationOrder;
             }
             else
             {
-                if (num > 0)
+                if (accelerationOrder > 0)
                 {
-                    return num;
+                    return accelerationOrder;
                 }
-                int num1 = LanguagePrimitives.HashCompare.GenericComparisonWithComparerIntrinsic<TimeSpan>(LanguagePrimitives.GenericComparer, _this.messageShowTime, obj.messageShowTime);
-                if (num1 < 0)
+                int showTimeOrder = LanguagePrimitives.HashCompare.GenericComparisonWithComparerIntrinsic<TimeSpan>(LanguagePrimitives.GenericComparer, _this.messageShowTime, obj.messageShowTime);
+                if (showTimeOrder < 0)
                 {
-                    return num1;
+                    return showTimeOrder;
                 }
                 else
                 {
-                    if (num1 > 0)
+                    if (showTimeOrder > 0)
                     {
-                        return num1;
+                        return showTimeOrder;
                     }
                     else
                     {
-                        int num2 = LanguagePrimitives.HashCompare.GenericComparisonWithComparerIntrinsic<TimeSpan>(LanguagePrimitives.GenericComparer, _this.timeBetweenMessages, obj.timeBetweenMessages);
-                        if (num2 < 0)
+                        int betweenMessagesOrder = LanguagePrimitives.HashCompare.GenericComparisonWithComparerIntrinsic<TimeSpan>(LanguagePrimitives.GenericComparer, _this.timeBetweenMessages, obj.timeBetweenMessages);
+                        if (betweenMessagesOrder < 0)
                         {
-                            return num2;
+                            return betweenMessagesOrder;
                         }
                         else
                         {
-                            if (num2 > 0)
+                            if (betweenMessagesOrder > 0)
                             {
-                                return num2;
+                                return betweenMessagesOrder;
                             }
                             else
                             {
-                                int num3;
-                                IComparer genericComparer = LanguagePrimitives.GenericComparer;
+                                int floorsOrder;
                                 // Ordinal comparison goes by character codes, not culture or
                                 // number. For example, "10" sorts before "9" because '1' < '9',
                                 // and a null string sorts before any non-null one.
-                                num3 = string.CompareOrdinal(_this.floors, obj.floors);
-                                if (num3 < 0)
+                                floorsOrder = string.CompareOrdinal(_this.floors, obj.floors);
+                                if (floorsOrder < 0)
                                 {
-                                    return num3;
+                                    return floorsOrder;
                                 }
                                 else
                                 {
-                                    if (num3 > 0)
+                                    if (floorsOrder > 0)
                                     {
-                                        return num3;
+                                        return floorsOrder;
                                     }
                                     else
                                     {
-                                        genericComparer = LanguagePrimitives.GenericComparer;
                                         return string.CompareOrdinal(_this.messages, obj.messages);
                                     }
                                 }
@@ -89,67 +87,64 @@ namespace App.DesignFiles {
         /// </summary>
         internal static int CompareWithNumbers(DemoProperties _this, DemoProperties obj, Unit unitVar)
         {
-            int num;
-            IComparer genericComparer = LanguagePrimitives.GenericComparer;
-            int num1 = _this.maxScan;
-            int num2 = obj.maxScan;
+            int maxScanOrder;
+            int thisMaxScan = _this.maxScan;
+            int otherMaxScan = obj.maxScan;
             // The integer fields are compared directly rather than subtracted, so extreme values
             // cannot overflow into the wrong sign.
-            num = num1<num2  ? -1 : (num1 > num2  ? 1 : 0);
-            if (num < 0)
+            maxScanOrder = thisMaxScan<otherMaxScan  ? -1 : (thisMaxScan > otherMaxScan  ? 1 : 0);
+            if (maxScanOrder < 0)
             {
-                return num;
+                return maxScanOrder;
             }
             else
             {
-                if (num > 0)
+                if (maxScanOrder > 0)
                 {
-                    return num;
+                    return maxScanOrder;
                 }
                 else
                 {
-                    genericComparer = LanguagePrimitives.GenericComparer;
-                    num2 = _this.minFloorRun;
-                    int num4 = obj.minFloorRun;
-                    int num5 = num2<num4  ? -1 : (num2 > num4  ? 1 : 0);
-                    num4 = num5;
-                    // num4 is already -1, 0 or 1, so this leaves it in that range.
-                    num1 = num4 > default(int) ? 1 : num4;
-                    if (num1 < 0)
+                    int thisMinFloorRun = _this.minFloorRun;
+                    int otherMinFloorRun = obj.minFloorRun;
+                    int minFloorRunOrder = thisMinFloorRun<otherMinFloorRun  ? -1 : (thisMinFloorRun > otherMinFloorRun  ? 1 : 0);
+                    // minFloorRunOrder is already -1, 0 or 1, so this leaves it in that range.
+                    minFloorRunOrder = minFloorRunOrder > default(int) ? 1 : minFloorRunOrder;
+                    if (minFloorRunOrder < 0)
                     {
-                        return num1;
+                        return minFloorRunOrder;
                     }
                     else
                     {
-                        if (num1 > 0)
+                        if (minFloorRunOrder > 0)
                         {
-                            return num1;
+                            return minFloorRunOrder;
                         }
                         else
                         {
-                            num2 = LanguagePrimitives.HashCompare.GenericComparisonWithComparerIntrinsic<TimeSpan>(LanguagePrimitives.GenericComparer, _this.floorRunTime, obj.floorRunTime);
-                            if (num2 < 0)
+                            int runTimeOrder = LanguagePrimitives.HashCompare.GenericComparisonWithComparerIntrinsic<TimeSpan>(LanguagePrimitives.GenericComparer, _this.floorRunTime, obj.floorRunTime);
+                            if (runTimeOrder < 0)
                             {
-                                return num2;
+                                return runTimeOrder;
                             }
                             else
                             {
-                                if (num2 > 0)
+                                if (runTimeOrder > 0)
                                 {
-                                    return num2;
+                                    return runTimeOrder;
                                 }
                                 else
                                 {
-                                    num4 = LanguagePrimitives.HashCompare.GenericComparisonWithComparerIntrinsic<TimeSpan>(LanguagePrimitives.GenericComparer, _this.floorStopTime, obj.floorStopTime);
-                                    if (num4 < 0)
+                                    int stopTimeOrder = LanguagePrimitives.HashCompare.GenericComparisonWithComparerIntrinsic<TimeSpan>(LanguagePrimitives.GenericComparer, _this.floorStopTime, obj.floorStopTime);
+                                    if (stopTimeOrder < 0)
                                     {
-                                        return num4;
+                                        return stopTimeOrder;
                                     }
                                     else
                                     {
-                                        if (num4 > 0)
+                                        if (stopTimeOrder > 0)
                                         {
-                                            return num4;
+                                            return stopTimeOrder;
                                         }
                                         else
                                         {
@@ -168,63 +163,63 @@ namespace App.DesignFiles {
         /// Same field order as CompareDemoProperties, but the TimeSpan fields go through the
         /// supplied comparer. The string fields stay ordinal whatever comparer is passed.
         /// </summary>
-        internal static int CompareWithComparer(IComparer comp, DemoProperties _this, DemoProperties objTemp, Unit unitVar)
+        internal static int CompareWithComparer(IComparer comp, DemoProperties _this, DemoProperties obj, Unit unitVar)
         {
-            int num = LanguagePrimitives.HashCompare.GenericComparisonWithComparerIntrinsic<TimeSpan>(comp, _this.floorAccelerationTime, objTemp.floorAccelerationTime);
-            if (num < 0)
+            int accelerationOrder = LanguagePrimitives.HashCompare.GenericComparisonWithComparerIntrinsic<TimeSpan>(comp, _this.floorAccelerationTime, obj.floorAccelerationTime);
+            if (accelerationOrder < 0)
             {
-                return num;
+                return accelerationOrder;
             }
             else
             {
-                if (num > 0)
+                if (accelerationOrder > 0)
                 {
-                    return num;
+                    return accelerationOrder;
                 }
                 else
                 {
-                    int num1 = LanguagePrimitives.HashCompare.GenericComparisonWithComparerIntrinsic<TimeSpan>(comp, _this.messageShowTime, objTemp.messageShowTime);
-                    if (num1 < 0)
+                    int showTimeOrder = LanguagePrimitives.HashCompare.GenericComparisonWithComparerIntrinsic<TimeSpan>(comp, _this.messageShowTime, obj.messageShowTime);
+                    if (showTimeOrder < 0)
                     {
-                        return num1;
+                        return showTimeOrder;
                     }
                     else
                     {
-                        if (num1 > 0)
+                        if (showTimeOrder > 0)
                         {
-                            return num1;
+                            return showTimeOrder;
                         }
                         else
                         {
-                            int num2 = LanguagePrimitives.HashCompare.GenericComparisonWithComparerIntrinsic<TimeSpan>(comp, _this.timeBetweenMessages, objTemp.timeBetweenMessages);
-                            if (num2 < 0)
+                            int betweenMessagesOrder = LanguagePrimitives.HashCompare.GenericComparisonWithComparerIntrinsic<TimeSpan>(comp, _this.timeBetweenMessages, obj.timeBetweenMessages);
+                            if (betweenMessagesOrder < 0)
                             {
-                                return num2;
+                                return betweenMessagesOrder;
                             }
                             else
                             {
-                                if (num2 > 0)
+                                if (betweenMessagesOrder > 0)
                                 {
-                                    return num2;
+                                    return betweenMessagesOrder;
                                 }
                                 else
                                 {
                                     // comp is not consulted for strings, so a custom comparer
                                     // cannot change how floors or messages order.
-                                    int num3 = string.CompareOrdinal(_this.floors, objTemp.floors);
-                                    if (num3 < 0)
+                                    int floorsOrder = string.CompareOrdinal(_this.floors, obj.floors);
+                                    if (floorsOrder < 0)
                                     {
-                                        return num3;
+                                        return floorsOrder;
                                     }
                                     else
                                     {
-                                        if (num3 > 0)
+                                        if (floorsOrder > 0)
                                         {
-                                            return num3;
+                                            return floorsOrder;
                                         }
                                         else
                                         {
-                                            return string.CompareOrdinal(_this.messages, objTemp.messages);
+                                            return string.CompareOrdinal(_this.messages, obj.messages);
                                         }
                                     }
                                 }
@@ -238,69 +233,69 @@ namespace App.DesignFiles {
         /// Comparer-taking twin of CompareWithNumbers, with the same field order. Keep the two in
         /// step when adding a field.
         /// </summary>
-        internal static int CompareNumbersWithComparer(IComparer comp, DemoProperties _this, DemoProperties objTemp, Unit unitVar)
+        internal static int CompareNumbersWithComparer(IComparer comp, DemoProperties _this, DemoProperties obj, Unit unitVar)
         {
-            int num;
-            int num1 = _this.maxScan;
-            int num2 = objTemp.maxScan;
-            num = num1 < num2 ? -1 : (num1 > num2 ? 1 : 0);
-            if (num < 0)
+            int maxScanOrder;
+            int thisMaxScan = _this.maxScan;
+            int otherMaxScan = obj.maxScan;
+            maxScanOrder = thisMaxScan < otherMaxScan ? -1 : (thisMaxScan > otherMaxScan ? 1 : 0);
+            if (maxScanOrder < 0)
             {
-                return num;
+                return maxScanOrder;
             }
             else
             {
-                if (num > 0)
+                if (maxScanOrder > 0)
                 {
-                    return num;
+                    return maxScanOrder;
                 }
                 else
                 {
-                    num2 = _this.minFloorRun;
-                    int num3 = objTemp.minFloorRun;
-                    int num4 = num2<num3  ? -1 : (num2 > num3  ? 1 : 0);
-                    num2 = num4 > default(int) ? 1 : num4;
-                    if (num2 < 0)
+                    int thisMinFloorRun = _this.minFloorRun;
+                    int otherMinFloorRun = obj.minFloorRun;
+                    int minFloorRunOrder = thisMinFloorRun<otherMinFloorRun  ? -1 : (thisMinFloorRun > otherMinFloorRun  ? 1 : 0);
+                    minFloorRunOrder = minFloorRunOrder > default(int) ? 1 : minFloorRunOrder;
+                    if (minFloorRunOrder < 0)
                     {
-                        return num2;
+                        return minFloorRunOrder;
                     }
                     else
                     {
-                        if (num2 > 0)
+                        if (minFloorRunOrder > 0)
                         {
-                            return num2;
+                            return minFloorRunOrder;
                         }
                         else
                         {
-                            num3 = LanguagePrimitives.HashCompare.GenericComparisonWithComparerIntrinsic<TimeSpan>(comp, _this.floorRunTime, objTemp.floorRunTime);
-                            if (num3 < 0)
+                            int runTimeOrder = LanguagePrimitives.HashCompare.GenericComparisonWithComparerIntrinsic<TimeSpan>(comp, _this.floorRunTime, obj.floorRunTime);
+                            if (runTimeOrder < 0)
                             {
-                                return num3;
+                                return runTimeOrder;
                             }
                             else
                             {
-                                if (num3 > 0)
+                                if (runTimeOrder > 0)
                                 {
-                                    return num3;
+                                    return runTimeOrder;
                                 }
                                 else
                                 {
-                                    num4 = LanguagePrimitives.HashCompare.GenericComparisonWithComparerIntrinsic<TimeSpan>(comp, _this.floorStopTime, objTemp.floorStopTime);
-                                    if (num4 < 0)
+                                    int stopTimeOrder = LanguagePrimitives.HashCompare.GenericComparisonWithComparerIntrinsic<TimeSpan>(comp, _this.floorStopTime, obj.floorStopTime);
+                                    if (stopTimeOrder < 0)
                                     {
-                                        return num4;
+                                        return stopTimeOrder;
                                     }
                                     else
                                     {
-                                        if (num4 > 0)
+                                        if (stopTimeOrder > 0)
                                         {
-                                            return num4;
+                                            return stopTimeOrder;
                                         }
                                         else
                                         {
                                             // Ties on the leading fields fall through to the
                                             // remaining fields with the same comparer.
-                                            return CompareWithComparer(comp, _this, objTemp, null);
+                                            return CompareWithComparer(comp, _this, obj, null);
                                         }
                                     }
                                 }
@@ -311,39 +306,37 @@ namespace App.DesignFiles {
             }
         }
         /// <summary>
-        /// Each field is folded in as num = C + (h + (num &lt;&lt; 6) + (num &gt;&gt; 2)), where C
+        /// Each field is folded in as hash = C + (h + (hash &lt;&lt; 6) + (hash &gt;&gt; 2)), where C
         /// is the constant below. The order runs from messages to minScan, and reordering the lines
         /// changes every hash. Arithmetic wraps silently on overflow, and &gt;&gt; sign-extends
         /// negative values.
         /// </summary>
         internal static int GetHashWithComparer(IEqualityComparer comp, DemoProperties _this, Unit unitVar)
         {
-            int num = 0;
-            // With num = 0 and messages null, h = 0, so the first step gives num = -1640531527.
-            int num1 = -1640531527;
+            int hash = 0;
+            // With hash = 0 and messages null, h = 0, so the first step gives hash = -1640531527.
             string messages = _this.messages;
-            int num2;
+            int messagesHash;
             // A null string contributes 0. string.GetHashCode can differ between runtime builds,
             // so this value should not be stored in a file.
-            num2 = messages != null ? messages.GetHashCode() : 0;
-            num = num1 + (num2 + (num << 6) + (num >> 2));
-            int num3 = -1640531527;
+            messagesHash = messages != null ? messages.GetHashCode() : 0;
+            hash = -1640531527 + (messagesHash + (hash << 6) + (hash >> 2));
             string floors = _this.floors;
-            int num4;
-            num4 = floors != null ? floors.GetHashCode() : 0;
-            num = num3 + (num4 + (num << 6) + (num >> 2));
+            int floorsHash;
+            floorsHash = floors != null ? floors.GetHashCode() : 0;
+            hash = -1640531527 + (floorsHash + (hash << 6) + (hash >> 2));
             // The TimeSpan fields are hashed through comp, while the string fields above use their
             // own GetHashCode.
-            num = -1640531527 + (LanguagePrimitives.HashCompare.GenericHashWithComparerIntrinsic<TimeSpan>(comp, _this.timeBetweenMessages) + (num << 6) + (num >> 2));
-            num = -1640531527 + (LanguagePrimitives.HashCompare.GenericHashWithComparerIntrinsic<TimeSpan>(comp, _this.messageShowTime) + (num << 6) + (num >> 2));
-            num = -1640531527 + (LanguagePrimitives.HashCompare.GenericHashWithComparerIntrinsic<TimeSpan>(comp, _this.floorAccelerationTime) + (num << 6) + (num >> 2));
-            num = -1640531527 + (LanguagePrimitives.HashCompare.GenericHashWithComparerIntrinsic<TimeSpan>(comp, _this.floorStopTime) + (num << 6) + (num >> 2));
-            num = -1640531527 + (LanguagePrimitives.HashCompare.GenericHashWithComparerIntrinsic<TimeSpan>(comp, _this.floorRunTime) + (num << 6) + (num >> 2));
+            hash = -1640531527 + (LanguagePrimitives.HashCompare.GenericHashWithComparerIntrinsic<TimeSpan>(comp, _this.timeBetweenMessages) + (hash << 6) + (hash >> 2));
+            hash = -1640531527 + (LanguagePrimitives.HashCompare.GenericHashWithComparerIntrinsic<TimeSpan>(comp, _this.messageShowTime) + (hash << 6) + (hash >> 2));
+            hash = -1640531527 + (LanguagePrimitives.HashCompare.GenericHashWithComparerIntrinsic<TimeSpan>(comp, _this.floorAccelerationTime) + (hash << 6) + (hash >> 2));
+            hash = -1640531527 + (LanguagePrimitives.HashCompare.GenericHashWithComparerIntrinsic<TimeSpan>(comp, _this.floorStopTime) + (hash << 6) + (hash >> 2));
+            hash = -1640531527 + (LanguagePrimitives.HashCompare.GenericHashWithComparerIntrinsic<TimeSpan>(comp, _this.floorRunTime) + (hash << 6) + (hash >> 2));
             // The integer fields feed in their raw values.
-            num = -1640531527 + (_this.minFloorRun + (num << 6) + (num >> 2));
-            num = -1640531527 + (_this.maxScan + (num << 6) + (num >> 2));
-            num = -1640531527 + (_this.minScan + (num << 6) + (num >> 2));
-            return num;
+            hash = -1640531527 + (_this.minFloorRun + (hash << 6) + (hash >> 2));
+            hash = -1640531527 + (_this.maxScan + (hash << 6) + (hash >> 2));
+            hash = -1640531527 + (_this.minScan + (hash << 6) + (hash >> 2));
+            return hash;
         }
         /// <summary>
         /// Comparer-aware equality. It checks maxScan through messages and stops at the first

@@ -21,23 +21,22 @@ namespace App.DesignFiles
     /// </summary>
     internal static int ComputeDesignHash(IEqualityComparer comp, ZenroRo.WellaVan.Designer.Design @this, Microsoft.FSharp.Core.Unit unitVar)
     {
-      int num = 0;
-      num = -1640531527 + (@this.controls.GetHashCode(comp) + ((num << 6) + (num >> 2)));
-      num = -1640531527 + (@this.floorNames.GetHashCode(comp) + ((num << 6) + (num >> 2)));
-      num = -1640531527 + (LanguagePrimitives.HashCompare.GenericHashWithComparerIntrinsic<Size>(comp, @this.size) + ((num << 6) + (num >> 2)));
-      num = -1640531527 + ((int)@this.liveData + ((num << 6) + (num >> 2)));
-      num = -1640531527 + ((@this.useZeroScan ? 1 : 0) + ((num << 6) + (num >> 2)));
-      num = -1640531527 + ((@this.useAscii ? 1 : 0) + ((num << 6) + (num >> 2)));
-      num = -1640531527 + ((@this.multiCar ? 1 : 0) + ((num << 6) + (num >> 2)));
-      num = -1640531527 + (@this.demo.GetHashCode(comp) + ((num << 6) + (num >> 2)));
-      num = -1640531527 + (@this.background.GetHashCode(comp) + ((num << 6) + (num >> 2)));
-      return num;
+      int hash = 0;
+      hash = -1640531527 + (@this.controls.GetHashCode(comp) + ((hash << 6) + (hash >> 2)));
+      hash = -1640531527 + (@this.floorNames.GetHashCode(comp) + ((hash << 6) + (hash >> 2)));
+      hash = -1640531527 + (LanguagePrimitives.HashCompare.GenericHashWithComparerIntrinsic<Size>(comp, @this.size) + ((hash << 6) + (hash >> 2)));
+      hash = -1640531527 + ((int)@this.liveData + ((hash << 6) + (hash >> 2)));
+      hash = -1640531527 + ((@this.useZeroScan ? 1 : 0) + ((hash << 6) + (hash >> 2)));
+      hash = -1640531527 + ((@this.useAscii ? 1 : 0) + ((hash << 6) + (hash >> 2)));
+      hash = -1640531527 + ((@this.multiCar ? 1 : 0) + ((hash << 6) + (hash >> 2)));
+      hash = -1640531527 + (@this.demo.GetHashCode(comp) + ((hash << 6) + (hash >> 2)));
+      hash = -1640531527 + (@this.background.GetHashCode(comp) + ((hash << 6) + (hash >> 2)));
+      return hash;
     }
 
     /// <summary>
-    /// Unlike DesignsEqual, this comparer-based equality does not compare background, though the
-    /// hash includes it; two designs differing only in background compare equal here but usually
-    /// hash differently.
+    /// Unlike DesignsEqual, this comparer-based equality leaves background to its caller,
+    /// Design.Equals(object, IEqualityComparer), which compares it first, as the hash includes it.
     /// </summary>
     internal static bool DesignsEqualWithComparer(ZenroRo.WellaVan.Designer.Design @this, ZenroRo.WellaVan.Designer.Design that, IEqualityComparer comp, Microsoft.FSharp.Core.Unit unitVar)
     {

@@ -43,9 +43,9 @@ namespace App.DesignFiles
             }
             public override Tuple<int, string> Invoke(Tuple<int, string> tupledArg)
             {
-                int a = tupledArg.Item1;
-                string b = tupledArg.Item2;
-                return new Tuple<int, string>(a, b.Trim(new char[]
+                int index = tupledArg.Item1;
+                string text = tupledArg.Item2;
+                return new Tuple<int, string>(index, text.Trim(new char[]
 		{
 			'"'
 		}));
@@ -89,36 +89,35 @@ namespace App.DesignFiles
                 // "Text" also removed, is handed back with the element so later reads see only the
                 // keys still left.
                 Tuple<FSharpList<Tuple<int, string>>, IniSection> tuple = this.section.PopData("Text");
-                FSharpList<Tuple<int, string>> sortedArgs = tuple.Item1;
-                IniSection section = tuple.Item2;
+                FSharpList<Tuple<int, string>> textLines = tuple.Item1;
+                IniSection remaining = tuple.Item2;
                 // Quotes are trimmed before sorting, and the lines are ordered by their index.
                 // ListModule.SortBy is stable, so lines with equal indexes keep the order they
                 // were read in.
-                FSharpList<Tuple<int, string>> sortedArgs2 = Microsoft.FSharp.Collections.ListModule.SortBy<Tuple<int, string>, int>(new LineIndex(), Microsoft.FSharp.Collections.ListModule.Map<Tuple<int, string>, Tuple<int, string>>(new TrimQuotes(), sortedArgs));
-                DisplayElement de = null;
+                FSharpList<Tuple<int, string>> sortedLines = Microsoft.FSharp.Collections.ListModule.SortBy<Tuple<int, string>, int>(new LineIndex(), Microsoft.FSharp.Collections.ListModule.Map<Tuple<int, string>, Tuple<int, string>>(new TrimQuotes(), textLines));
+                DisplayElement element = null;
                 // A non-null TailOrNull means the list is not empty. Only the line with index 0
                 // can name a picture.
-                if ((object)sortedArgs2.TailOrNull != null && sortedArgs2.HeadOrDefault.Item1 == 0)
+                if (sortedLines.TailOrNull != null && sortedLines.HeadOrDefault.Item1 == 0)
                 {
-                    FSharpOption<FSharpList<string>> s0 = Regex2.jm("^~(.+)$", sortedArgs2.HeadOrDefault.Item2);
+                    FSharpOption<FSharpList<string>> pictureMatch = Regex2.jm("^~(.+)$", sortedLines.HeadOrDefault.Item2);
                     // The picture is taken only when the match gives back exactly one value, which
                     // is used as the file name.
-                    if ((object)s0 != null && (object)s0.Value.TailOrNull != null && (object)s0.Value.TailOrNull.TailOrNull == null)
+                    if (pictureMatch != null && pictureMatch.Value.TailOrNull != null && pictureMatch.Value.TailOrNull.TailOrNull == null)
                     {
                         // The picture line is dropped, so only the lines after it become text.
-                        FSharpList<Tuple<int, string>> t2 = sortedArgs2.TailOrNull;
-                        string filename = s0.Value.HeadOrDefault;
-                        de = new DisplayElement(this.font, effects, Image.NewImage(FSharpOption<string>.Some(filename)), Microsoft.FSharp.Collections.ListModule.Map<Tuple<int, string>, string>(new RemainingLineText(), t2));
+                        FSharpList<Tuple<int, string>> linesAfterPicture = sortedLines.TailOrNull;
+                        string filename = pictureMatch.Value.HeadOrDefault;
+                        element = new DisplayElement(this.font, effects, Image.NewImage(FSharpOption<string>.Some(filename)), Microsoft.FSharp.Collections.ListModule.Map<Tuple<int, string>, string>(new RemainingLineText(), linesAfterPicture));
                     }
                 }
                 // When there is no usable "~" line, every line becomes text, including line 0. A
                 // line 0 that starts with "~" but fails the match stays as ordinary text.
-                if (de == null)
+                if (element == null)
                 {
-                    de = new DisplayElement(this.font, effects, Image.NewImage(null), Microsoft.FSharp.Collections.ListModule.Map<Tuple<int, string>, string>(new LineText(), sortedArgs2));
+                    element = new DisplayElement(this.font, effects, Image.NewImage(null), Microsoft.FSharp.Collections.ListModule.Map<Tuple<int, string>, string>(new LineText(), sortedLines));
                 }
-                DisplayElement item = de;
-                return FSharpOption<Tuple<DisplayElement, IniSection>>.Some(new Tuple<DisplayElement, IniSection>(item, section));
+                return FSharpOption<Tuple<DisplayElement, IniSection>>.Some(new Tuple<DisplayElement, IniSection>(element, remaining));
             }
         }
         [Serializable]
@@ -150,8 +149,8 @@ namespace App.DesignFiles
                 // When "Effects" is absent, Bind on None skips ParseEffects, and the result is
                 // None.
                 Tuple<FSharpOption<string>, IniSection> tuple = this.section.TryPopData("Effects");
-                IniSection section = tuple.Item2;
-                return Microsoft.FSharp.Core.OptionModule.Bind<string, Tuple<DisplayElement, IniSection>>(new ParseEffects(font, section), tuple.Item1);
+                IniSection remaining = tuple.Item2;
+                return Microsoft.FSharp.Core.OptionModule.Bind<string, Tuple<DisplayElement, IniSection>>(new ParseEffects(font, remaining), tuple.Item1);
             }
         }
         [Serializable]

@@ -178,7 +178,7 @@ namespace App.DesignFiles
 		/// Has the same body as CompareLines. Any change to one must be copied to the other so both
 		/// give the same order.
 		/// </summary>
-		internal static int CompareLinesOrdinal(ZenroRo.WellaVan.Designer.IniLine @this, ZenroRo.WellaVan.Designer.IniLine objCast, Microsoft.FSharp.Core.Unit unitVar)
+		internal static int CompareLinesOrdinal(ZenroRo.WellaVan.Designer.IniLine @this, ZenroRo.WellaVan.Designer.IniLine obj, Microsoft.FSharp.Core.Unit unitVar)
 		{
 			int result;
 			switch (@this.Tag)
@@ -186,7 +186,7 @@ namespace App.DesignFiles
 				case 0:
 				{
 					ZenroRo.WellaVan.Designer.IniLine.Number left = (ZenroRo.WellaVan.Designer.IniLine.Number)@this;
-					ZenroRo.WellaVan.Designer.IniLine.Number right = (ZenroRo.WellaVan.Designer.IniLine.Number)objCast;
+					ZenroRo.WellaVan.Designer.IniLine.Number right = (ZenroRo.WellaVan.Designer.IniLine.Number)obj;
 					int keyOrder = string.CompareOrdinal(left.item1, right.item1);
 					bool isLess = keyOrder < 0;
 					if (isLess)
@@ -220,7 +220,7 @@ namespace App.DesignFiles
 				case 1:
 				{
 					ZenroRo.WellaVan.Designer.IniLine.Flag left = (ZenroRo.WellaVan.Designer.IniLine.Flag)@this;
-					ZenroRo.WellaVan.Designer.IniLine.Flag right = (ZenroRo.WellaVan.Designer.IniLine.Flag)objCast;
+					ZenroRo.WellaVan.Designer.IniLine.Flag right = (ZenroRo.WellaVan.Designer.IniLine.Flag)obj;
 					int keyOrder = string.CompareOrdinal(left.item1, right.item1);
 					bool isLess = keyOrder < 0;
 					if (isLess)
@@ -254,7 +254,7 @@ namespace App.DesignFiles
 				case 2:
 				{
 					ZenroRo.WellaVan.Designer.IniLine.Data left = (ZenroRo.WellaVan.Designer.IniLine.Data)@this;
-					ZenroRo.WellaVan.Designer.IniLine.Data right = (ZenroRo.WellaVan.Designer.IniLine.Data)objCast;
+					ZenroRo.WellaVan.Designer.IniLine.Data right = (ZenroRo.WellaVan.Designer.IniLine.Data)obj;
 					int keyOrder = string.CompareOrdinal(left.item1, right.item1);
 					bool isLess = keyOrder < 0;
 					if (isLess)
@@ -278,21 +278,21 @@ namespace App.DesignFiles
 				case 3:
 				{
 					ZenroRo.WellaVan.Designer.IniLine.Comment left = (ZenroRo.WellaVan.Designer.IniLine.Comment)@this;
-					ZenroRo.WellaVan.Designer.IniLine.Comment right = (ZenroRo.WellaVan.Designer.IniLine.Comment)objCast;
+					ZenroRo.WellaVan.Designer.IniLine.Comment right = (ZenroRo.WellaVan.Designer.IniLine.Comment)obj;
 					result = string.CompareOrdinal(left.item, right.item);
 					break;
 				}
 				case 4:
 				{
 					ZenroRo.WellaVan.Designer.IniLine.Whitespace left = (ZenroRo.WellaVan.Designer.IniLine.Whitespace)@this;
-					ZenroRo.WellaVan.Designer.IniLine.Whitespace right = (ZenroRo.WellaVan.Designer.IniLine.Whitespace)objCast;
+					ZenroRo.WellaVan.Designer.IniLine.Whitespace right = (ZenroRo.WellaVan.Designer.IniLine.Whitespace)obj;
 					result = string.CompareOrdinal(left.item, right.item);
 					break;
 				}
 				default:
 				{
 					ZenroRo.WellaVan.Designer.IniLine.Number left = (ZenroRo.WellaVan.Designer.IniLine.Number)@this;
-					ZenroRo.WellaVan.Designer.IniLine.Number right = (ZenroRo.WellaVan.Designer.IniLine.Number)objCast;
+					ZenroRo.WellaVan.Designer.IniLine.Number right = (ZenroRo.WellaVan.Designer.IniLine.Number)obj;
 					int keyOrder = string.CompareOrdinal(left.item1, right.item1);
 					bool isLess = keyOrder < 0;
 					if (isLess)
@@ -507,7 +507,7 @@ namespace App.DesignFiles
 				if (hasGroups)
 				{
 					Microsoft.FSharp.Collections.FSharpList<string> captures = groups.Value;
-					Microsoft.FSharp.Core.FSharpOption<int> index = ZenroRo.WellaVan.Designer.FSharp.TryParser.jt.Invoke(captures.HeadOrDefault);
+					Microsoft.FSharp.Core.FSharpOption<int> index = ZenroRo.WellaVan.Designer.FSharp.TryParser.Int32.Invoke(captures.HeadOrDefault);
 					// The list must hold exactly one capture. A second capture means the key
 					// carries a name; TryParseIndexedNamedLine handles that case.
 					bool isSingle = index != null && captures.TailOrNull.TailOrNull == null;
@@ -530,7 +530,7 @@ namespace App.DesignFiles
 				if (hasGroups)
 				{
 					Microsoft.FSharp.Collections.FSharpList<string> captures = groups.Value;
-					Microsoft.FSharp.Core.FSharpOption<int> index = ZenroRo.WellaVan.Designer.FSharp.TryParser.jt.Invoke(captures.HeadOrDefault);
+					Microsoft.FSharp.Core.FSharpOption<int> index = ZenroRo.WellaVan.Designer.FSharp.TryParser.Int32.Invoke(captures.HeadOrDefault);
 					bool isSingle = index != null && captures.TailOrNull.TailOrNull == null;
 					if (isSingle)
 					{
@@ -558,7 +558,7 @@ namespace App.DesignFiles
 				if (hasGroups)
 				{
 					Microsoft.FSharp.Collections.FSharpList<string> captures = groups.Value;
-					Microsoft.FSharp.Core.FSharpOption<int> index = ZenroRo.WellaVan.Designer.FSharp.TryParser.jt.Invoke(captures.HeadOrDefault);
+					Microsoft.FSharp.Core.FSharpOption<int> index = ZenroRo.WellaVan.Designer.FSharp.TryParser.Int32.Invoke(captures.HeadOrDefault);
 					// Needs a second capture after the index; a key with only the index is
 					// rejected here.
 					bool hasMore = index != null && captures.TailOrNull.TailOrNull != null;
@@ -587,7 +587,7 @@ namespace App.DesignFiles
 				if (hasGroups)
 				{
 					Microsoft.FSharp.Collections.FSharpList<string> captures = groups.Value;
-					Microsoft.FSharp.Core.FSharpOption<int> index = ZenroRo.WellaVan.Designer.FSharp.TryParser.jt.Invoke(captures.HeadOrDefault);
+					Microsoft.FSharp.Core.FSharpOption<int> index = ZenroRo.WellaVan.Designer.FSharp.TryParser.Int32.Invoke(captures.HeadOrDefault);
 					bool hasMore = index != null && captures.TailOrNull.TailOrNull != null;
 					if (hasMore)
 					{
@@ -697,8 +697,7 @@ namespace App.DesignFiles
 			public override ZenroRo.WellaVan.Designer.IniLine Invoke(int index, C item)
 			{
 				string text = this.prefix + index.ToString();
-				C value = item;
-				return ZenroRo.WellaVan.Designer.IniLine.NewData(text, value.ToString());
+				return ZenroRo.WellaVan.Designer.IniLine.NewData(text, item.ToString());
 			}
 		}
 
@@ -743,7 +742,7 @@ namespace App.DesignFiles
 					if (hasGroups)
 					{
 						Microsoft.FSharp.Collections.FSharpList<string> captures = groups.Value;
-						Microsoft.FSharp.Core.FSharpOption<int> index = ZenroRo.WellaVan.Designer.FSharp.TryParser.jt.Invoke(captures.HeadOrDefault);
+						Microsoft.FSharp.Core.FSharpOption<int> index = ZenroRo.WellaVan.Designer.FSharp.TryParser.Int32.Invoke(captures.HeadOrDefault);
 						// Same rule as for Flag and Data: exactly one capture, and it must parse
 						// as an int.
 						bool isSingle = index != null && captures.TailOrNull.TailOrNull == null;
@@ -927,7 +926,7 @@ namespace App.DesignFiles
 					if (hasGroups)
 					{
 						Microsoft.FSharp.Collections.FSharpList<string> captures = groups.Value;
-						Microsoft.FSharp.Core.FSharpOption<int> index = ZenroRo.WellaVan.Designer.FSharp.TryParser.jt.Invoke(captures.HeadOrDefault);
+						Microsoft.FSharp.Core.FSharpOption<int> index = ZenroRo.WellaVan.Designer.FSharp.TryParser.Int32.Invoke(captures.HeadOrDefault);
 						bool hasMore = index != null && captures.TailOrNull.TailOrNull != null;
 						if (hasMore)
 						{

@@ -186,13 +186,13 @@ namespace ZenroRo.WellaVan.Designer
     
     public int CompareTo(object obj, System.Collections.IComparer comp)
     {
-      DemoProperties _tE = (DemoProperties)obj;
+      DemoProperties other = (DemoProperties)obj;
       if (this != null)
       {
-        if ((DemoProperties)obj != null)
+        if (other != null)
         {
           int compareTo;
-          compareTo = this.minScan < _tE.minScan ? -1 : (this.minScan > _tE.minScan ? 1 : 0);
+          compareTo = this.minScan < other.minScan ? -1 : (this.minScan > other.minScan ? 1 : 0);
           if (compareTo < 0)
           {
             return -1;
@@ -202,7 +202,7 @@ namespace ZenroRo.WellaVan.Designer
             return 1;
           }
 
-          return DemoPropertyOps.CompareNumbersWithComparer(comp, this, _tE, null);
+          return DemoPropertyOps.CompareNumbersWithComparer(comp, this, other, null);
         }
         else
         {
@@ -211,7 +211,7 @@ namespace ZenroRo.WellaVan.Designer
       }
       else
       {
-        if ((DemoProperties)obj == null)
+        if (other == null)
         {
           return 0;
         }
@@ -241,16 +241,16 @@ namespace ZenroRo.WellaVan.Designer
     {
       if (this != null)
       {
-        DemoProperties _tE = obj as DemoProperties;
-        if (_tE != null)
+        DemoProperties other = obj as DemoProperties;
+        if (other != null)
         {
           // A mismatch on minScan rejects early without comparing the other fields.
-          if (this.minScan != _tE.minScan)
+          if (this.minScan != other.minScan)
           {
             return false;
           }
 
-          return DemoPropertyOps.EqualsWithComparer(this, _tE, comp, null);
+          return DemoPropertyOps.EqualsWithComparer(this, other, comp, null);
         }
         else
         {
@@ -300,11 +300,11 @@ namespace ZenroRo.WellaVan.Designer
 
     public override sealed bool Equals(object obj)
     {
-      DemoProperties _tE = obj as DemoProperties;
+      DemoProperties other = obj as DemoProperties;
       // Objects that are not a DemoProperties, including null, are never equal.
-      if (_tE != null)
+      if (other != null)
       {
-        return this.Equals(_tE);
+        return this.Equals(other);
       }
       else
       {
@@ -448,17 +448,17 @@ namespace ZenroRo.WellaVan.Designer
     {
       if (this != null)
       {
-        Design _tE = obj as Design;
-        if (_tE != null)
+        Design other = obj as Design;
+        if (other != null)
         {
           // The background is compared first with the given comparer, and the rest is compared by
           // DesignHelpers. Calling this when background is null throws NullReferenceException.
-          if (!this.background.Equals((object)_tE.background, comp))
+          if (!this.background.Equals(other.background, comp))
           {
             return false;
           }
 
-          return DesignHelpers.DesignsEqualWithComparer(this, _tE, comp, null);
+          return DesignHelpers.DesignsEqualWithComparer(this, other, comp, null);
         }
         else
         {
@@ -504,7 +504,7 @@ namespace ZenroRo.WellaVan.Designer
 
     public void Save(Stream stream)
     {
-      if (LanguagePrimitives.HashCompare.GenericEqualityIntrinsic<Stream>(stream, (Stream)null))
+      if (LanguagePrimitives.HashCompare.GenericEqualityIntrinsic<Stream>(stream, null))
         throw new ArgumentNullException("stream");
       // The writer is flushed but never disposed, so the caller's stream stays open and remains
       // owned by the caller. Disposing the StreamWriter here would close that stream.
@@ -528,14 +528,14 @@ namespace ZenroRo.WellaVan.Designer
     public static FSharpOption<Design> Parse(IDictionary<string, Func<ControlProperties, IniSection, FSharpOption<Control>>> subTypeParsers, string text)
     {
       // A null text throws, but an empty text is passed on to the parser.
-      if (string.Equals(text, (string)null))
+      if (string.Equals(text, null))
         throw new ArgumentNullException("text");
       return ParseLines(subTypeParsers, SeqModule.ToList<IniSection>(IniSection.Parse(text)));
     }
 
     public static FSharpOption<Design> Parse(IDictionary<string, Func<ControlProperties, IniSection, FSharpOption<Control>>> subTypeParsers, Stream stream)
     {
-      if (LanguagePrimitives.HashCompare.GenericEqualityIntrinsic<Stream>(stream, (Stream)null))
+      if (LanguagePrimitives.HashCompare.GenericEqualityIntrinsic<Stream>(stream, null))
         throw new ArgumentNullException("stream");
       return ParseLines(subTypeParsers, SeqModule.ToList<IniSection>(IniSection.Load(stream)));
     }
@@ -547,18 +547,17 @@ namespace ZenroRo.WellaVan.Designer
 
     public static FSharpOption<Design> Load(IDictionary<string, Func<ControlProperties, IniSection, FSharpOption<Control>>> subTypeParsers, Stream stream)
     {
-      if (LanguagePrimitives.HashCompare.GenericEqualityIntrinsic<Stream>(stream, (Stream)null))
+      if (LanguagePrimitives.HashCompare.GenericEqualityIntrinsic<Stream>(stream, null))
         throw new ArgumentNullException("stream");
-      IDictionary<string, Func<ControlProperties, IniSection, FSharpOption<Control>>> _tE = subTypeParsers;
       // TryPick reads the entries only until the first one accepted by CltEntryFilter. The entry
       // contents are lazy MemoryStreams, so only the chosen entry needs to be materialized.
-      FSharpOption<MemoryStream> _tE2 = SeqModule.TryPick<Tuple<ZipEntry, Lazy<MemoryStream>>, MemoryStream>(new DesignHelpers.CltEntryFilter(), Design.ZipEntries(stream));
+      FSharpOption<MemoryStream> designEntry = SeqModule.TryPick<Tuple<ZipEntry, Lazy<MemoryStream>>, MemoryStream>(new DesignHelpers.CltEntryFilter(), Design.ZipEntries(stream));
       // A zip package with no matching design entry throws FormatException, while a design entry
       // that is present but malformed returns None from ParseLines.
-      if (_tE2 == null)
+      if (designEntry == null)
         throw new FormatException("Design file not found in collection.");
-      MemoryStream sizeStream = _tE2.Value;
-      return ParseLines(_tE, SeqModule.ToList<IniSection>(IniSection.Load(sizeStream)));
+      MemoryStream designStream = designEntry.Value;
+      return ParseLines(subTypeParsers, SeqModule.ToList<IniSection>(IniSection.Load(designStream)));
     }
 
     public static FSharpOption<Design> Load(IDictionary<string, Func<ControlProperties, IniSection, FSharpOption<Control>>> subTypeParsers, string fileName)
@@ -582,10 +581,10 @@ namespace ZenroRo.WellaVan.Designer
 
     public override sealed bool Equals(object obj)
     {
-      Design _tE = obj as Design;
-      if (_tE != null)
+      Design other = obj as Design;
+      if (other != null)
       {
-        return this.Equals(_tE);
+        return this.Equals(other);
       }
       else
       {

@@ -87,8 +87,8 @@ namespace ZenroRo.WellaVan.Designer
     {
       string[] parts = text.Split(',');
       if (parts.Length != 3) return null;
-      FSharpOption<int> size = TryParser.jt.Invoke(parts[1]);
-      FSharpOption<int> style = TryParser.jt.Invoke(parts[2]);
+      FSharpOption<int> size = TryParser.Int32.Invoke(parts[1]);
+      FSharpOption<int> style = TryParser.Int32.Invoke(parts[2]);
       if (size == null || style == null) return null;
       return FSharpOption<Font>.Some(new Font(parts[0], size.Value, (DesignFontStyle)style.Value));
     }

@@ -125,7 +125,7 @@ namespace ZenroRo.WellaVan.Designer
       if (eq < 0) throw new IniException("Invalid line: " + text);
       string key = t.Substring(0, eq).Trim();
       string value = t.Substring(eq + 1).Trim();
-      FSharpOption<int> number = Regex.IsMatch(value, "^-?\\d+$") ? TryParser.jt.Invoke(value) : null;
+      FSharpOption<int> number = Regex.IsMatch(value, "^-?\\d+$") ? TryParser.Int32.Invoke(value) : null;
       return number != null ? (IniLine)new Number(key, number.Value) : new Data(key, value);
     }
 
@@ -205,12 +205,12 @@ namespace ZenroRo.WellaVan.Designer
   public sealed class IniSection
   {
     internal readonly string name;
-    internal readonly FSharpList<IniLine> fz;
+    internal readonly FSharpList<IniLine> source;
 
     public IniSection(string name, FSharpList<IniLine> source)
     {
       this.name = name;
-      this.fz = source;
+      this.source = source;
     }
 
     public string Name
@@ -223,7 +223,7 @@ namespace ZenroRo.WellaVan.Designer
     /// </summary>
     public FSharpList<IniLine> Source
     {
-      get { return fz; }
+      get { return source; }
     }
 
     /// <summary>
@@ -231,17 +231,17 @@ namespace ZenroRo.WellaVan.Designer
     /// </summary>
     public FSharpList<IniLine> Lines
     {
-      get { return ListModule.Filter<IniLine>(new ControlFactory.IsPlainIniLine(), fz); }
+      get { return ListModule.Filter<IniLine>(new ControlFactory.IsPlainIniLine(), source); }
     }
 
     private IniLine Find(string key, Func<IniLine, bool> fits)
     {
-      return fz.FirstOrDefault(l => string.Equals(l.Key, key) && fits(l));
+      return source.FirstOrDefault(l => string.Equals(l.Key, key) && fits(l));
     }
 
     private IniSection Without(Func<IniLine, bool> drop)
     {
-      return new IniSection(name, ListModule.Filter<IniLine>(FSharpFunc<IniLine, bool>.FromConverter(l => !drop(l)), fz));
+      return new IniSection(name, ListModule.Filter<IniLine>(FSharpFunc<IniLine, bool>.FromConverter(l => !drop(l)), source));
     }
 
     private static bool IsFlag(IniLine l) { return l.Tag == 1 || l.Tag == 0; }
@@ -290,7 +290,7 @@ namespace ZenroRo.WellaVan.Designer
     /// </summary>
     public FSharpList<Tuple<int, string>> Data(string key)
     {
-      FSharpList<Tuple<int, IniLine>> indexed = ListModule.Choose<IniLine, Tuple<int, IniLine>>(IndexedKey(key), fz);
+      FSharpList<Tuple<int, IniLine>> indexed = ListModule.Choose<IniLine, Tuple<int, IniLine>>(IndexedKey(key), source);
       return ListModule.Map<Tuple<int, IniLine>, Tuple<int, string>>(FSharpFunc<Tuple<int, IniLine>, Tuple<int, string>>.FromConverter(t => Tuple.Create(t.Item1, t.Item2.Value)), indexed);
     }
 
@@ -307,7 +307,7 @@ namespace ZenroRo.WellaVan.Designer
 
     public override string ToString()
     {
-      return "[" + name + "]" + string.Concat(fz.Select(l => Environment.NewLine + l.ToString()));
+      return "[" + name + "]" + string.Concat(source.Select(l => Environment.NewLine + l.ToString()));
     }
 
     /// <summary>

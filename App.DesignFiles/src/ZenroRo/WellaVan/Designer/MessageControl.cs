@@ -91,10 +91,10 @@ namespace ZenroRo.WellaVan.Designer {
     public override FSharpList<IniLine> ToIniSpecific(bool stripPaths) {
       FSharpFunc<string, FSharpFunc<FSharpList<FSharpOption<DisplayElement>>, FSharpList<IniLine>>> collectLines =
           new ScheduleHelpers.IniLinesCollector(stripPaths);
-      IniLine iniLine1 = IniLine.NewFlag("IgnoreDoorSignal", this.IgnoreDoor);
-      IniLine iniLine2 = IniLine.NewFlag("InvertDoorSignal", this.InvertDoor);
-      FSharpList<IniLine> typeMessageLines1 = ScheduleHelpers.CollectIniLines(stripPaths, "FMessage", this.FloorMessages);
-      FSharpList<IniLine> typeMessageLines2 = ScheduleHelpers.CollectIniLines(stripPaths, "PMessage", this.PriorityMessages);
+      IniLine ignoreDoorLine = IniLine.NewFlag("IgnoreDoorSignal", this.IgnoreDoor);
+      IniLine invertDoorLine = IniLine.NewFlag("InvertDoorSignal", this.InvertDoor);
+      FSharpList<IniLine> floorMessageLines = ScheduleHelpers.CollectIniLines(stripPaths, "FMessage", this.FloorMessages);
+      FSharpList<IniLine> priorityMessageLines = ScheduleHelpers.CollectIniLines(stripPaths, "PMessage", this.PriorityMessages);
       FSharpFunc<Tuple<DisplayElement, FSharpList<FSharpOption<SchedulePeriod>>>, FSharpOption<DisplayElement>> projection =
           new ScheduleHelpers.DisplayElementProjection();
       // Only the message part of each scheduled entry is passed to the shared line collector, so
@@ -111,7 +111,7 @@ namespace ZenroRo.WellaVan.Designer {
       FSharpList<IniLine> periodLines =
           ListModule.Map<Tuple<int, SchedulePeriod>, IniLine>(new ScheduleHelpers.PeriodToIniLine(), ListModule.Filter<Tuple<int, SchedulePeriod>>(new ScheduleHelpers.IsActivePeriod(), ListModule.Choose<Tuple<int, FSharpOption<SchedulePeriod>>, Tuple<int, SchedulePeriod>>(new ScheduleHelpers.OptionalIndexedPeriod(), ListModule.MapIndexed<FSharpOption<SchedulePeriod>, Tuple<int, FSharpOption<SchedulePeriod>>>(new ScheduleHelpers.IndexedPeriodFactory(), periods))));
       // The two flags are always written, even when they are false.
-      return FSharpList<IniLine>.Cons(iniLine1, FSharpList<IniLine>.Cons(iniLine2, Operators.op_Append<IniLine>(typeMessageLines1, Operators.op_Append<IniLine>(typeMessageLines2, Operators.op_Append<IniLine>(templateLines, periodLines)))));
+      return FSharpList<IniLine>.Cons(ignoreDoorLine, FSharpList<IniLine>.Cons(invertDoorLine, Operators.op_Append<IniLine>(floorMessageLines, Operators.op_Append<IniLine>(priorityMessageLines, Operators.op_Append<IniLine>(templateLines, periodLines)))));
     }
 
     /// <summary>
@@ -180,11 +180,11 @@ namespace ZenroRo.WellaVan.Designer {
       bool invertDoor = tuple2.Item1;
       FSharpList<FSharpOption<DisplayElement>> floorMessages = IniLine.collapse<DisplayElement>("FMessage", new ScheduleHelpers.FMessageTemplateParser(), rest2.Lines);
       FSharpList<FSharpOption<DisplayElement>> priMessages = IniLine.collapse<DisplayElement>("PMessage", new ScheduleHelpers.PMessageTemplateParser(), rest2.Lines);
-      FSharpList<FSharpOption<DisplayElement>> source = IniLine.collapse<DisplayElement>("TMessage", new ScheduleHelpers.TMessageTemplateParser(), rest2.Lines);
+      FSharpList<FSharpOption<DisplayElement>> schedMessages = IniLine.collapse<DisplayElement>("TMessage", new ScheduleHelpers.TMessageTemplateParser(), rest2.Lines);
       // Periods are numbered in the file and may have gaps. Filling the gaps keeps each period in
       // its numbered place, with an empty entry where a number is missing. This matches the saving
       // side, which writes an index for each period and can skip some.
-      FSharpList<FSharpOption<SchedulePeriod>> mapped1 =
+      FSharpList<FSharpOption<SchedulePeriod>> periods =
           ListModule
                 .Map<FSharpOption<string>, FSharpOption<SchedulePeriod>>(
                   new ScheduleHelpers.OptionalPeriodParser(
@@ -194,7 +194,7 @@ namespace ZenroRo.WellaVan.Designer {
       // Gives each scheduled message its share of the numbered periods. The grouping builds its
       // result in reverse, so the list is reversed again to restore message order.
       FSharpList<FSharpOption<Tuple<DisplayElement, FSharpList<FSharpOption<SchedulePeriod>>>>> withPeriods =
-          ListModule.Map<Tuple<FSharpOption<DisplayElement>, FSharpList<FSharpOption<SchedulePeriod>>>, FSharpOption<Tuple<DisplayElement, FSharpList<FSharpOption<SchedulePeriod>>>>>(new ScheduleHelpers.ElementPeriodsPairer(), ListModule.Reverse<Tuple<FSharpOption<DisplayElement>, FSharpList<FSharpOption<SchedulePeriod>>>>(ScheduleHelpers.GroupElementsByPeriod<FSharpOption<DisplayElement>>(FSharpList<Tuple<FSharpOption<DisplayElement>, FSharpList<FSharpOption<SchedulePeriod>>>>.Empty, source, mapped1)));
+          ListModule.Map<Tuple<FSharpOption<DisplayElement>, FSharpList<FSharpOption<SchedulePeriod>>>, FSharpOption<Tuple<DisplayElement, FSharpList<FSharpOption<SchedulePeriod>>>>>(new ScheduleHelpers.ElementPeriodsPairer(), ListModule.Reverse<Tuple<FSharpOption<DisplayElement>, FSharpList<FSharpOption<SchedulePeriod>>>>(ScheduleHelpers.GroupElementsByPeriod<FSharpOption<DisplayElement>>(FSharpList<Tuple<FSharpOption<DisplayElement>, FSharpList<FSharpOption<SchedulePeriod>>>>.Empty, schedMessages, periods)));
       // This parser always produces a control. Problems in individual lines become empty entries
       // in the lists rather than a failed parse.
       return FSharpOption<Control>.Some(new MessageControl(properties.Name, properties.Bounds, properties.CarNumber, properties.Visible, properties.Locked, properties.BaseElement, ignoreDoor, invertDoor, floorMessages, priMessages, withPeriods));

@@ -15,17 +15,17 @@ namespace ZenroRo.WellaVan.Designer
   [Serializable]
   public sealed class SchedulePeriod : IEquatable<SchedulePeriod>, IComparable<SchedulePeriod>, IStructuralComparable
   {
-    internal readonly Tuple<TimeSpan, TimeSpan> gy;
-    internal readonly ValidDirections gz;
-    internal readonly int ha;
-    internal readonly ScheduleDays hb;
+    internal readonly Tuple<TimeSpan, TimeSpan> times;
+    internal readonly ValidDirections directions;
+    internal readonly int duration;
+    internal readonly ScheduleDays scheduleDays;
 
     public SchedulePeriod(Tuple<TimeSpan, TimeSpan> times, ValidDirections directions, int duration, ScheduleDays days)
     {
-      gy = times;
-      gz = directions;
-      ha = duration;
-      hb = days;
+      this.times = times;
+      this.directions = directions;
+      this.duration = duration;
+      scheduleDays = days;
     }
 
     /// <summary>
@@ -33,17 +33,17 @@ namespace ZenroRo.WellaVan.Designer
     /// </summary>
     public int Duration
     {
-      get { return ha; }
+      get { return duration; }
     }
 
     internal ValidDirections direction
     {
-      get { return gz; }
+      get { return directions; }
     }
 
     internal ScheduleDays days
     {
-      get { return hb; }
+      get { return scheduleDays; }
     }
 
     /// <summary>
@@ -51,7 +51,7 @@ namespace ZenroRo.WellaVan.Designer
     /// </summary>
     public string ToString(int message)
     {
-      return string.Join(",", message.ToString(), gy.Item1.ToString("hh\\:mm"), gy.Item2.ToString("hh\\:mm"), ((int)gz).ToString(), ha.ToString(), ((int)hb).ToString());
+      return string.Join(",", message.ToString(), times.Item1.ToString("hh\\:mm"), times.Item2.ToString("hh\\:mm"), ((int)directions).ToString(), duration.ToString(), ((int)scheduleDays).ToString());
     }
 
     public static FSharpOption<SchedulePeriod> TryParse(string text)
@@ -59,10 +59,10 @@ namespace ZenroRo.WellaVan.Designer
       string[] parts = text.Split(',');
       if (parts.Length != 6) return null;
       TimeSpan from, to;
-      FSharpOption<int> directions = TryParser.jt.Invoke(parts[3]);
-      FSharpOption<int> duration = TryParser.jt.Invoke(parts[4]);
-      FSharpOption<int> days = TryParser.jt.Invoke(parts[5]);
-      if (TryParser.jt.Invoke(parts[0]) == null || directions == null || duration == null || days == null
+      FSharpOption<int> directions = TryParser.Int32.Invoke(parts[3]);
+      FSharpOption<int> duration = TryParser.Int32.Invoke(parts[4]);
+      FSharpOption<int> days = TryParser.Int32.Invoke(parts[5]);
+      if (TryParser.Int32.Invoke(parts[0]) == null || directions == null || duration == null || days == null
           || !TimeSpan.TryParseExact(parts[1], "hh\\:mm", CultureInfo.InvariantCulture, out from)
           || !TimeSpan.TryParseExact(parts[2], "hh\\:mm", CultureInfo.InvariantCulture, out to))
         return null;
@@ -71,7 +71,7 @@ namespace ZenroRo.WellaVan.Designer
 
     public bool Equals(SchedulePeriod obj)
     {
-      return obj != null && gy.Equals(obj.gy) && gz == obj.gz && ha == obj.ha && hb == obj.hb;
+      return obj != null && times.Equals(obj.times) && directions == obj.directions && duration == obj.duration && scheduleDays == obj.scheduleDays;
     }
 
     public override bool Equals(object obj)
@@ -81,10 +81,10 @@ namespace ZenroRo.WellaVan.Designer
 
     public override int GetHashCode()
     {
-      int hash = gy.GetHashCode();
-      hash = -1640531527 + (int)gz + (hash << 6) + (hash >> 2);
-      hash = -1640531527 + ha + (hash << 6) + (hash >> 2);
-      return -1640531527 + (int)hb + (hash << 6) + (hash >> 2);
+      int hash = times.GetHashCode();
+      hash = -1640531527 + (int)directions + (hash << 6) + (hash >> 2);
+      hash = -1640531527 + duration + (hash << 6) + (hash >> 2);
+      return -1640531527 + (int)scheduleDays + (hash << 6) + (hash >> 2);
     }
 
     public int CompareTo(SchedulePeriod obj)

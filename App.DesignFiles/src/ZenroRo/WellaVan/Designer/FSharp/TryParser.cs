@@ -8,7 +8,7 @@ namespace ZenroRo.WellaVan.Designer.FSharp
     /// <summary>
     /// Parses an invariant integer; None when the text is not one.
     /// </summary>
-    internal static readonly FSharpFunc<string, FSharpOption<int>> jt = FSharpFunc<string, FSharpOption<int>>.FromConverter(s =>
+    internal static readonly FSharpFunc<string, FSharpOption<int>> Int32 = FSharpFunc<string, FSharpOption<int>>.FromConverter(s =>
     {
       int value;
       return int.TryParse(s, NumberStyles.Integer, CultureInfo.InvariantCulture, out value) ? FSharpOption<int>.Some(value) : null;
