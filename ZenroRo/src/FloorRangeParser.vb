@@ -90,7 +90,7 @@ Public NotInheritable Class FloorRangeParser
         If String.IsNullOrEmpty(range) Then Return Nothing
 
         Dim m As Match, alpha As String, startText As String, endText As String, start As Integer, [end] As Integer
-        Dim valid As Boolean, errorText As String, startIndex As Integer
+        Dim valid As Boolean, errorText As String, separatorIndex As Integer
 
         ' With the option left at None, empty entries survive the split and come back as empty
         ' strings.
@@ -99,22 +99,22 @@ Public NotInheritable Class FloorRangeParser
             splitOptions = StringSplitOptions.RemoveEmptyEntries
 
         Dim floors As New List(Of String)
-        Dim entry As String, step1 As Integer
+        Dim entry As String, direction As Integer
 
         For Each entry In range.Split(New Char() {Me.EntrySeparator}, splitOptions)
             If String.IsNullOrEmpty(entry) Then
                 floors.Add(entry)
             Else
-                startIndex = entry.IndexOf(Me.RangeSeparator)
+                separatorIndex = entry.IndexOf(Me.RangeSeparator)
                 ' An entry without a range separator is passed through unchanged and
                 ' unvalidated, so "B2" and "xyz" both come back as they are.
-                If startIndex < 0 Then
+                If separatorIndex < 0 Then
                     floors.Add(entry)
                 Else
                     valid = True
 
                     ' A separator at either end, as in "-5" or "5-", leaves one side empty.
-                    If startIndex = 0 OrElse startIndex = entry.Length - 1 Then
+                    If separatorIndex = 0 OrElse separatorIndex = entry.Length - 1 Then
                         valid = False
                         errorText = My.Resources.FrpMissingOutside
                     Else
@@ -175,14 +175,14 @@ Public NotInheritable Class FloorRangeParser
                     End If
 
                     If valid Then
-                        If start > [end] Then step1 = -1 Else step1 = 1
+                        If start > [end] Then direction = -1 Else direction = 1
 
                         If String.IsNullOrEmpty(alpha) Then
-                            For i As Integer = start To [end] Step step1
+                            For i As Integer = start To [end] Step direction
                                 floors.Add(i.ToString(CultureInfo.InvariantCulture))
                             Next
                         Else
-                            For i As Integer = start To [end] Step step1
+                            For i As Integer = start To [end] Step direction
                                 floors.Add(alpha & i.ToString(CultureInfo.InvariantCulture))
                             Next
                         End If
@@ -218,8 +218,8 @@ Public NotInheritable Class FloorRangeParser
 
     ''' <summary>
     ''' Joins runs of consecutive numbers that share a prefix. An entry that fails the pattern
-    ''' or Int32 parsing is copied verbatim and ends the current run. Here rangeEnd holds the
-    ''' first value of a run and rangeStart the latest one. RangeToString receives them in that
+    ''' or Int32 parsing is copied verbatim and ends the current run. Here rangeStart holds the
+    ''' first value of a run and rangeEnd the latest one. RangeToString receives them in that
     ''' order, so output reads first to last.
     ''' </summary>
     Public Function ToRangeString(ByVal floors As IEnumerable(Of String)) As String
@@ -238,7 +238,7 @@ Public NotInheritable Class FloorRangeParser
             If String.IsNullOrEmpty(f) Then
                 If (Me.Options And FloorRangeOptions.RemoveEmptyEntries) = 0 Then
                     If inRange Then
-                        sbRange.Add(RangeToString(rangeEnd, rangeStart, alpha))
+                        sbRange.Add(RangeToString(rangeStart, rangeEnd, alpha))
                         inRange = False
                     End If
 
@@ -277,38 +277,38 @@ Public NotInheritable Class FloorRangeParser
                         ' The second value of a run fixes its direction. One more always
                         ' continues the run; one less continues it only with
                         ' AllowReverseRanges.
-                        If rangeEnd = rangeStart Then
-                            If value = rangeEnd + 1 OrElse (value = rangeEnd - 1 AndAlso (Me.Options And FloorRangeOptions.AllowReverseRanges) <> 0) Then
-                                rangeStart = value
-                            Else
-                                sbRange.Add(RangeToString(rangeEnd, rangeStart, alpha))
-                                alpha = prefix
+                        If rangeStart = rangeEnd Then
+                            If value = rangeStart + 1 OrElse (value = rangeStart - 1 AndAlso (Me.Options And FloorRangeOptions.AllowReverseRanges) <> 0) Then
                                 rangeEnd = value
+                            Else
+                                sbRange.Add(RangeToString(rangeStart, rangeEnd, alpha))
+                                alpha = prefix
                                 rangeStart = value
+                                rangeEnd = value
                             End If
-                        ElseIf rangeEnd < rangeStart AndAlso value = rangeStart + 1 Then
-                            rangeStart += 1
-                        ElseIf rangeEnd > rangeStart AndAlso value = rangeStart - 1 Then
-                            rangeStart -= 1
+                        ElseIf rangeStart < rangeEnd AndAlso value = rangeEnd + 1 Then
+                            rangeEnd += 1
+                        ElseIf rangeStart > rangeEnd AndAlso value = rangeEnd - 1 Then
+                            rangeEnd -= 1
                         Else
-                            sbRange.Add(RangeToString(rangeEnd, rangeStart, alpha))
+                            sbRange.Add(RangeToString(rangeStart, rangeEnd, alpha))
                             alpha = prefix
-                            rangeEnd = value
                             rangeStart = value
+                            rangeEnd = value
                         End If
                     Else
                         ' A change of prefix closes the previous run. With AllowAlphaPrefix,
                         ' "B1", "B2", "3" gives "B1-2,3".
-                        If inRange Then sbRange.Add(RangeToString(rangeEnd, rangeStart, alpha))
+                        If inRange Then sbRange.Add(RangeToString(rangeStart, rangeEnd, alpha))
 
                         inRange = True
                         alpha = prefix
-                        rangeEnd = value
                         rangeStart = value
+                        rangeEnd = value
                     End If
                 Else
                     If inRange Then
-                        sbRange.Add(RangeToString(rangeEnd, rangeStart, alpha))
+                        sbRange.Add(RangeToString(rangeStart, rangeEnd, alpha))
                         inRange = False
                     End If
 
@@ -318,7 +318,7 @@ Public NotInheritable Class FloorRangeParser
         Next
 
         If inRange Then
-            sbRange.Add(RangeToString(rangeEnd, rangeStart, alpha))
+            sbRange.Add(RangeToString(rangeStart, rangeEnd, alpha))
         End If
 
         Return String.Join(Me.EntrySeparator, sbRange.ToArray())
@@ -335,7 +335,7 @@ Public NotInheritable Class FloorRangeParser
         Dim sbRange As New List(Of String)
 
         Dim value As Integer
-        Dim step1 As Integer
+        Dim direction As Integer
         Dim inRange As Boolean
         Dim rangeStart As Integer
         Dim prevValue As Integer, finalText As String
@@ -351,7 +351,7 @@ Public NotInheritable Class FloorRangeParser
                     If inRange Then
                         ' A break writes the finished run. The breaking value becomes
                         ' prevValue and can start the next run on the following pass.
-                        If value <> prevValue + step1 Then
+                        If value <> prevValue + direction Then
                             sbRange.Add(String.Format(CultureInfo.InvariantCulture, "{0}{2}{1}", rangeStart, prevValue, Me.RangeSeparator))
                             inRange = False
                         End If
@@ -363,11 +363,11 @@ Public NotInheritable Class FloorRangeParser
                             sbRange.Add(prevValue.ToString(CultureInfo.InvariantCulture))
                         ElseIf value = prevValue + 1 Then
                             rangeStart = prevValue
-                            step1 = 1
+                            direction = 1
                             inRange = True
                         ElseIf (Me.Options And FloorRangeOptions.AllowReverseRanges) <> 0 AndAlso value = prevValue - 1 Then
                             rangeStart = prevValue
-                            step1 = -1
+                            direction = -1
                             inRange = True
                         Else
                             sbRange.Add(prevValue.ToString(CultureInfo.InvariantCulture))

@@ -264,11 +264,11 @@ Public Class MirrorObservableCollection(Of TSource, TItem)
     Protected Overrides Sub SetItem(index As Integer, item As TItem)
         ' SetItem has no mirroring guard, so index assignment from outside is allowed. The old
         ' item is read first so it can be compared with the new one.
-        Dim behindItem = Me.Items(index)
+        Dim oldItem = Me.Items(index)
         MyBase.SetItem(index, item)
         ' Setting an item the comparer calls equal adds no mark, and an existing mark for the
         ' index is kept either way.
-        If Not _performingMirroring AndAlso Not _comparer.Equals(behindItem, item) Then
+        If Not _performingMirroring AndAlso Not _comparer.Equals(oldItem, item) Then
             _newItemsIndices.Add(index)
         End If
     End Sub

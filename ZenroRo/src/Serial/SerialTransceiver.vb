@@ -340,7 +340,7 @@ Namespace Serial
             End If
 
             ' Read the available bytes into buffer
-            Dim chars() As Byte
+            Dim bytes() As Byte
             SyncLock _portLock
                 ' The event can arrive after close, or after an earlier event already drained the
                 ' buffer.
@@ -350,11 +350,11 @@ Namespace Serial
                 End If
 
                 ' Read bytes
-                ReDim chars(_port.BytesToRead - 1)
-                _port.Read(chars, 0, chars.Length)
+                ReDim bytes(_port.BytesToRead - 1)
+                _port.Read(bytes, 0, bytes.Length)
             End SyncLock
 
-            If chars Is Nothing OrElse chars.Length = 0 Then
+            If bytes Is Nothing OrElse bytes.Length = 0 Then
                 NotReceiving.Set()
                 Exit Sub
             End If
@@ -364,8 +364,8 @@ Namespace Serial
 
             If (Receiver IsNot Nothing) Then
 
-                For i As Integer = 0 To chars.Length - 1
-                    Dim responseComplete As Boolean = Receiver.ProcessResponseByte(chars(i))
+                For i As Integer = 0 To bytes.Length - 1
+                    Dim responseComplete As Boolean = Receiver.ProcessResponseByte(bytes(i))
                     ' Clears the flag, wakes SendCommand, then waits until ProcessResponse is set.
                     ' With no command pending, ProcessResponse is already set, so the wait returns
                     ' at once and the reply goes to ProcessIncoming.

@@ -18,7 +18,7 @@ Namespace Logging.File
         ''' </summary>
         Private _maxLogSize As Long = 4 * 1024 * 1024 '4 MB
         Private _trimLogSize As Long = 1 * 1024 * 1024 '1 MB
-        Private _useInvariantDataFormat As Boolean = True
+        Private _useInvariantDateFormat As Boolean = True
 
         Public Sub New(fileName As String)
             If String.IsNullOrEmpty(fileName) Then Throw New ArgumentNullException("fileName")
@@ -56,10 +56,10 @@ Namespace Logging.File
 
         Public Property UseInvariantDateFormat() As Boolean
             Get
-                Return _useInvariantDataFormat
+                Return _useInvariantDateFormat
             End Get
             Set(value As Boolean)
-                _useInvariantDataFormat = value
+                _useInvariantDateFormat = value
             End Set
         End Property
 
@@ -87,7 +87,7 @@ Namespace Logging.File
             ' use.
             Using reader As New StreamReader(_fileName)
                 ' Open streams.
-                Using ts As New StreamWriter(tempfile)
+                Using tempWriter As New StreamWriter(tempfile)
 
                     ' Process and copy lines from input file to output file.
                     While Not reader.EndOfStream
@@ -100,7 +100,7 @@ Namespace Logging.File
                             diff -= line.Length
                         Else
                             ' Start copying these lines to the temp file.
-                            ts.WriteLine(line)
+                            tempWriter.WriteLine(line)
                         End If
                     End While
                 End Using
