@@ -72,7 +72,7 @@ Friend NotInheritable Class HandlableObservable(Of T)
             ' once and gets nothing to dispose.
             If _isStopped = 0 Then
 
-                Dim tmpNode = add(observer)
+                Dim node = add(observer)
                 Return Disposable.Create(Sub()
                                              SyncLock _subscriberLock
                                                  ' A removal requested during a notification loop is
@@ -81,9 +81,9 @@ Friend NotInheritable Class HandlableObservable(Of T)
                                                  ' lock is reentrant, so a subscriber may dispose
                                                  ' itself from within its own callback.
                                                  If _inSubLock Then
-                                                     _subToRemove.Add(tmpNode)
+                                                     _subToRemove.Add(node)
                                                  Else
-                                                     _subscribers.Remove(tmpNode)
+                                                     _subscribers.Remove(node)
                                                  End If
                                              End SyncLock
                                          End Sub)
@@ -115,10 +115,10 @@ Friend NotInheritable Class HandlableObservable(Of T)
 
             _inSubLock = True
 
-            For Each sb In _subscribers
+            For Each subscriber In _subscribers
 
                 ' True means the value is handled, so later subscribers do not see it.
-                If sb.OnNext(value) Then Exit For
+                If subscriber.OnNext(value) Then Exit For
 
             Next
 
@@ -141,8 +141,8 @@ Friend NotInheritable Class HandlableObservable(Of T)
 
             _inSubLock = True
 
-            For Each sb In _subscribers
-                sb.OnError([error])
+            For Each subscriber In _subscribers
+                subscriber.OnError([error])
             Next
 
             RemoveSubscribers()
@@ -159,8 +159,8 @@ Friend NotInheritable Class HandlableObservable(Of T)
 
             _inSubLock = True
 
-            For Each sb In _subscribers
-                sb.OnCompleted()
+            For Each subscriber In _subscribers
+                subscriber.OnCompleted()
             Next
 
             RemoveSubscribers()

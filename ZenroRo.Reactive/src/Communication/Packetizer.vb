@@ -30,16 +30,16 @@ Public MustInherit Class Packetizer
 			' A packetizer that also implements IPreprocessingPacketizer is fed its preprocessed
 			' stream instead of the raw bytes.
 			Dim preprocessor = TryCast(_packetizer, IPreprocessingPacketizer)
-			Dim res As IObservable(Of IList(Of Byte))
+			Dim packets As IObservable(Of IList(Of Byte))
 			If preprocessor IsNot Nothing Then
 				Dim split = preprocessor.Preprocess(source).Split()
-				res = split.Item1.Packetize(AddressOf _packetizer.IsPacketStart, AddressOf _packetizer.PacketState, split.Item2)
+				packets = split.Item1.Packetize(AddressOf _packetizer.IsPacketStart, AddressOf _packetizer.PacketState, split.Item2)
 			Else
-				res = source.Packetize(AddressOf _packetizer.IsPacketStart, AddressOf _packetizer.PacketState)
+				packets = source.Packetize(AddressOf _packetizer.IsPacketStart, AddressOf _packetizer.PacketState)
 			End If
 
 			' Each packet is copied into its own array.
-			Return res.Select(Function(l) l.ToArray())
+			Return packets.Select(Function(l) l.ToArray())
 		End Function
 	End Class
 

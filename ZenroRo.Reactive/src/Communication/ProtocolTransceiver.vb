@@ -122,31 +122,31 @@ Partial Public Class ProtocolTransceiver
 			Return ZenroRo.Extensions.TaskExtensions.Faulted(Of Byte())(New InvalidOperationException("Cannot send a command without an operation."))
 		End If
 
-		Dim res As PendingCommand
+		Dim pending As PendingCommand
 		' Only one command may be outstanding. A second call faults instead of queuing.
 		SyncLock _commandLock
 			If _currentCommand IsNot Nothing Then
 				Return ZenroRo.Extensions.TaskExtensions.Faulted(Of Byte())(New InvalidOperationException("Cannot send a command while one is pending."))
 			End If
 
-			res = New PendingCommand(Me, commandCopy, operation)
-			_currentCommand = res
+			pending = New PendingCommand(Me, commandCopy, operation)
+			_currentCommand = pending
 		End SyncLock
 
 		If cancellationToken.IsCancellationRequested Then
 			Return ZenroRo.Extensions.TaskExtensions.Canceled(Of Byte())()
 		End If
 		' If the token is already cancelled, Register runs Cancel at once.
-		cancellationToken.Register(AddressOf res.Cancel)
+		cancellationToken.Register(AddressOf pending.Cancel)
 
 		' A write failure faults the returned task instead of throwing to the caller.
 		Try
 			_io.Write(commandCopy)
 		Catch ex As Exception
-			res.SetError(ex)
+			pending.SetError(ex)
 		End Try
 
-		Return res.Task
+		Return pending.Task
 	End Function
 
 	Private Sub ClearCommand()
@@ -225,9 +225,9 @@ Partial Public Class ProtocolTransceiver
 		Debug.WriteLine("Popping operation " & currentOperation.Operation.ToString(), "ProtocolTransceiver")
 		currentOperation.Dispose()
 
-		Dim defaultOperation As RunningOperation = Nothing
-		If _runningOperations.TryPeek(defaultOperation) Then
-			defaultOperation.Resume()
+		Dim outerOperation As RunningOperation = Nothing
+		If _runningOperations.TryPeek(outerOperation) Then
+			outerOperation.Resume()
 		End If
 	End Sub
 

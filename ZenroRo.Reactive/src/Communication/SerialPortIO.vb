@@ -132,10 +132,10 @@ Namespace Communication
 
             If count = buffer.Length Then Return buffer
 
-            Dim res(count - 1) As Byte
-            Array.Copy(buffer, res, res.Length)
+            Dim trimmed(count - 1) As Byte
+            Array.Copy(buffer, trimmed, trimmed.Length)
 
-            Return res
+            Return trimmed
         End Function
 
 #End Region

@@ -22,14 +22,14 @@ Public Module ObservableExtensions
 
     Return Observable.Create(Function(obs As IObserver(Of T))
                                ' Ensure idempotency over the termination event
-                               Dim index = 0
+                               Dim terminated = 0
 
                                Dim termAction As Action =
                                  Sub()
                                    ' Exchange returns the previous value, so only the first caller
                                    ' sees 0 and runs the action. Completion, error and disposal
                                    ' can each arrive here, but the action runs at most once.
-                                   If Interlocked.Exchange(index, 1) <> 1 Then terminationAction()
+                                   If Interlocked.Exchange(terminated, 1) <> 1 Then terminationAction()
                                  End Sub
 
                                ' Run the termination action on error/completion in the
@@ -96,11 +96,11 @@ Public Module ObservableExtensions
     End Sub
 
     Public Function Subscribe(observer As IObserver(Of T)) As IDisposable Implements IObservable(Of T).Subscribe
-      Dim index = 0
+      Dim terminated = 0
 
       Dim termination =
                  _source.OnErrorResumeNext(Observable.Defer(Function()
-                                                              If Interlocked.Exchange(index, 1) = 0 Then
+                                                              If Interlocked.Exchange(terminated, 1) = 0 Then
                                                                 Return _termination
                                                               Else
                                                                 Return Observable.Empty(Of T)()
@@ -109,7 +109,7 @@ Public Module ObservableExtensions
 
       Dim termAction As Action =
            Sub()
-             If Interlocked.Exchange(index, 1) <> 1 Then
+             If Interlocked.Exchange(terminated, 1) <> 1 Then
                ' This subscribes to the termination sequence and blocks until it ends, forwarding
                ' its values ahead of the source's own error or completion. An error from it leaves
                ' Wait as an exception, which the callers below pass on in place of the source's
@@ -266,11 +266,11 @@ Public Module ObservableExtensions
                                ' An abort drops any partial window and waits for the next opening
                                ' item. Only abort values matter here; the abort stream's own
                                ' completion does not end the result.
-                               Dim sub1 = aborts.Subscribe(Sub(v)
+                               Dim abortSubscription = aborts.Subscribe(Sub(v)
                                                              acc = Nothing
                                                              isOpen = False
                                                            End Sub)
-                               Dim sub2 = source.Subscribe(Sub(v)
+                               Dim sourceSubscription = source.Subscribe(Sub(v)
                                                              ' While closed, items are dropped unless they open a
                                                              ' window. The opening item is added without checking
                                                              ' the state, so an item that both opens and closes
@@ -304,7 +304,7 @@ Public Module ObservableExtensions
                                                              AddressOf obs.OnCompleted)
 
                                ' Disposing ends both the source and the abort subscriptions.
-                               Return New CompositeDisposable(sub1, sub2)
+                               Return New CompositeDisposable(abortSubscription, sourceSubscription)
                              End Function)
   End Function
 

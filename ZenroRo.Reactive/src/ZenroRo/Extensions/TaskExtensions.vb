@@ -188,15 +188,15 @@ Public Module TaskExtensions
                                ' or cancellation is copied to ret, and second is never called.
                                If firstFin.CheckComplete(ret) Then
                                    Try
-                                       Dim third As T2
-                                       third = second(firstFin)
+                                       Dim secondTask As T2
+                                       secondTask = second(firstFin)
 
                                        ' If second returns Nothing, the chain ends as canceled,
                                        ' not faulted.
-                                       If third Is Nothing Then
+                                       If secondTask Is Nothing Then
                                            ret.SetCanceled()
                                        Else
-                                           third.ContinueWith(Sub(secFin)
+                                           secondTask.ContinueWith(Sub(secFin)
                                                                   If secFin.CheckComplete(ret) Then
                                                                       ' Result is read only after CheckComplete saw
                                                                       ' success, so it neither blocks nor rethrows.
