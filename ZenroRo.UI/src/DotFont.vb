@@ -73,16 +73,16 @@ Public Class DotFont
 
     Public Sub Load(ByVal stream As Stream)
         Try
-            Dim xDocument As XElement
+            Dim root As XElement
             ' CloseInput False leaves the caller's stream open.
             Using reader As XmlReader = XmlReader.Create(stream, New XmlReaderSettings() With {.CloseInput = False})
-                xDocument = XElement.Load(reader)
+                root = XElement.Load(reader)
             End Using
 
             ' Cleared only after the XML has been read, so unreadable XML leaves the previous
             ' characters in place.
             fontData.Clear()
-            For Each xe As XElement In From e In xDocument.<Dots> Select e
+            For Each xe As XElement In From e In root.<Dots> Select e
                 Dim key As Char
                 ' A one-character attribute is the character itself. Longer values are a byte
                 ' number, either hex after a 0x prefix ("0xA9" gives 169) or decimal ("169"),
@@ -104,14 +104,14 @@ Public Class DotFont
 
             ' Missing Rows or Columns attributes default to 7 by 5, the same size DotMatrix
             ' uses by default.
-            If xDocument.Attribute("Rows") IsNot Nothing Then
-                rows = Integer.Parse(xDocument.@Rows, CultureInfo.InvariantCulture)
+            If root.Attribute("Rows") IsNot Nothing Then
+                rows = Integer.Parse(root.@Rows, CultureInfo.InvariantCulture)
             Else
                 rows = 7
             End If
 
-            If xDocument.Attribute("Columns") IsNot Nothing Then
-                columns = Integer.Parse(xDocument.@Columns, CultureInfo.InvariantCulture)
+            If root.Attribute("Columns") IsNot Nothing Then
+                columns = Integer.Parse(root.@Columns, CultureInfo.InvariantCulture)
             Else
                 columns = 5
             End If
@@ -133,7 +133,7 @@ Public Class DotFont
     Public Sub Save(ByVal stream As Stream)
         ' Entries are written sorted by character. Codes of 128 and above are written as hex,
         ' for example 200 as "0xC8", which is a form Load reads back.
-        Dim xDocument As XElement = <DotMatrixFont Rows=<%= rows %> Columns=<%= columns %>>
+        Dim root As XElement = <DotMatrixFont Rows=<%= rows %> Columns=<%= columns %>>
                                             <%= From kv In fontData _
                                                 Order By kv.Key _
                                                 Select <Dots Character=<%= If(Convert.ToByte(kv.Key) >= 128, String.Format(CultureInfo.InvariantCulture, "0x{0:X}", Convert.ToByte(kv.Key)), CStr(kv.Key)) %>><%= kv.Value.ToString() %></Dots> %>
@@ -142,7 +142,7 @@ Public Class DotFont
         ' CloseOutput False leaves the caller's stream open; Flush writes out buffered output
         ' before returning.
         Using xw As XmlWriter = XmlWriter.Create(stream, New XmlWriterSettings With {.Indent = True, .CloseOutput = False})
-            xDocument.Save(xw)
+            root.Save(xw)
             xw.Flush()
         End Using
     End Sub

@@ -134,12 +134,12 @@ Public Class GridViewColumnSizer
       Dim lv = TryCast(d, ListView)
       If lv Is Nothing Then Throw New ArgumentException("This property may only be used on ListViews.")
 
-      Dim oldType As GridViewSizeMode = CType(e.OldValue, GridViewSizeMode)
-      Dim newType As GridViewSizeMode = CType(e.NewValue, GridViewSizeMode)
+      Dim oldMode As GridViewSizeMode = CType(e.OldValue, GridViewSizeMode)
+      Dim newMode As GridViewSizeMode = CType(e.NewValue, GridViewSizeMode)
 
       ' Only a switch to or from Normal touches the handlers. Moving between Stretch and
       ' Proportional keeps the existing ones, so each is attached once.
-      If newType = GridViewSizeMode.Normal Then
+      If newMode = GridViewSizeMode.Normal Then
          ' Remove Handlers, we are no longer managing any of columns
          RemoveHandler lv.Loaded, AddressOf lv_Loaded
          RemoveHandler lv.SizeChanged, AddressOf lv_SizeChanged
@@ -152,7 +152,7 @@ Public Class GridViewColumnSizer
             ' Remove scrollbar watcher
             ScrollWidthDescriptor.RemoveValueChanged(LocalVisualTreeHelper.FindVisualChild(Of ScrollContentPresenter)(lv), AddressOf ScrollContentPresenter_ActualWidthChanged)
          End If
-      ElseIf oldType = GridViewSizeMode.Normal Then
+      ElseIf oldMode = GridViewSizeMode.Normal Then
          ' Add handlers, we now need to manage the coloumns sizes
          AddHandler lv.Loaded, AddressOf lv_Loaded
          ' The presenter's ActualWidth is watched too, because it changes when the vertical
@@ -174,10 +174,10 @@ Public Class GridViewColumnSizer
 
       ' The presenter exists only once the template is applied, which is why this waits for
       ' Loaded. If it is missing, no sizing happens here.
-      Dim sv = LocalVisualTreeHelper.FindVisualChild(Of ScrollContentPresenter)(lv)
-      If sv IsNot Nothing Then
+      Dim presenter = LocalVisualTreeHelper.FindVisualChild(Of ScrollContentPresenter)(lv)
+      If presenter IsNot Nothing Then
          ' To monitor the scrollbar visiblity.
-         ScrollWidthDescriptor.AddValueChanged(sv, AddressOf ScrollContentPresenter_ActualWidthChanged)
+         ScrollWidthDescriptor.AddValueChanged(presenter, AddressOf ScrollContentPresenter_ActualWidthChanged)
 
          ' Update the sizes
          SetColumnWidths(lv)
@@ -239,14 +239,14 @@ Public Class GridViewColumnSizer
    ''' </summary>
    Private Shared Sub ScrollContentPresenter_ActualWidthChanged(ByVal sender As Object, ByVal e As EventArgs)
       ' Get Listview Parent
-      Dim pDepObj As DependencyObject = VisualTreeHelper.GetParent(CType(sender, DependencyObject))
-      Dim lv = TryCast(pDepObj, ListView)
+      Dim parent As DependencyObject = VisualTreeHelper.GetParent(CType(sender, DependencyObject))
+      Dim lv = TryCast(parent, ListView)
 
       ' The sender is the presenter inside the ListView template, so walk up until the owning
       ' ListView is found, and stop at the root.
-      While pDepObj IsNot Nothing AndAlso lv Is Nothing
-         pDepObj = VisualTreeHelper.GetParent(pDepObj)
-         lv = TryCast(pDepObj, ListView)
+      While parent IsNot Nothing AndAlso lv Is Nothing
+         parent = VisualTreeHelper.GetParent(parent)
+         lv = TryCast(parent, ListView)
       End While
 
       If lv Is Nothing Then Return
@@ -265,10 +265,10 @@ Public Class GridViewColumnSizer
       Dim gv = TryCast(view.View, GridView)
       If gv Is Nothing Then Return
 
-      Dim sv = LocalVisualTreeHelper.FindVisualChild(Of ScrollContentPresenter)(view)
+      Dim presenter = LocalVisualTreeHelper.FindVisualChild(Of ScrollContentPresenter)(view)
       ' The presenter width excludes the vertical scrollbar. The ListView width is used only when
       ' no presenter is found.
-      Dim width As Double = If(sv Is Nothing, view.ActualWidth, sv.ActualWidth)
+      Dim width As Double = If(presenter Is Nothing, view.ActualWidth, presenter.ActualWidth)
 
       ' Normal leaves every column width untouched.
       Select Case GetSizeMode(view)

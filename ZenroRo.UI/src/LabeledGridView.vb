@@ -147,17 +147,17 @@ Public Class LabeledGridView
                Dim newItem As Object = Convert.ChangeType(lv.Value, t.GetElementType, CultureInfo.CurrentCulture)
                CType(itemGroup.ItemsSource, System.Array).SetValue(newItem, idx)
             ElseIf t.IsGenericType Then
-               Dim ccol As ICollection = TryCast(itemGroup.ItemsSource, ICollection)
-               If ccol IsNot Nothing Then
+               Dim collection As ICollection = TryCast(itemGroup.ItemsSource, ICollection)
+               If collection IsNot Nothing Then
                   ' Indexes past the end of the collection are skipped.
-                  If idx < ccol.Count Then
-                     For Each GenericType In t.GetGenericArguments()
-                        Dim ilisttype As Type = GetType(IList(Of )).MakeGenericType(GenericType)
+                  If idx < collection.Count Then
+                     For Each typeArgument In t.GetGenericArguments()
+                        Dim listType As Type = GetType(IList(Of )).MakeGenericType(typeArgument)
 
-                        If ilisttype.IsAssignableFrom(t) Then
-                           Dim newItem As Object = Convert.ChangeType(lv.Value, GenericType, CultureInfo.CurrentCulture)
-                           Dim ilist As IList = TryCast(itemGroup.ItemsSource, IList)
-                           ilist(idx) = newItem
+                        If listType.IsAssignableFrom(t) Then
+                           Dim newItem As Object = Convert.ChangeType(lv.Value, typeArgument, CultureInfo.CurrentCulture)
+                           Dim list As IList = TryCast(itemGroup.ItemsSource, IList)
+                           list(idx) = newItem
                            Exit For
                         End If
                      Next
@@ -172,7 +172,7 @@ Public Class LabeledGridView
    Protected Overrides Sub PrepareItem(ByVal item As ListViewItem)
       ' Wrapping happens once. Containers whose DataContext is already a LabeledValue, or is
       ' Nothing, pass through unchanged.
-      If item.DataContext IsNot Nothing AndAlso CObj(item.DataContext).GetType IsNot GetType(LabeledValue) Then
+      If item.DataContext IsNot Nothing AndAlso item.DataContext.GetType IsNot GetType(LabeledValue) Then
          ' The DataContext of an item has not been set, so set it and calculate the next id for it.
          Dim lv As New LabeledValue(CalculateLabel(item), item.DataContext)
          item.DataContext = lv

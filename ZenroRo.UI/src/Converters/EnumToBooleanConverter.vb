@@ -28,15 +28,15 @@ Namespace Converters
 
          If value Is Nothing OrElse parameter Is Nothing Then Return DependencyProperty.UnsetValue
 
-         Dim retVal As String
+         Dim memberName As String
          Dim selected = CType(value, Boolean)
 
-         retVal = parameter.ToString()
+         memberName = parameter.ToString()
 
          ' Only True maps back, so unchecking a radio button leaves the source unchanged.
          ' Enum.Parse here is case-sensitive and throws if the parameter is not a member name of
          ' targetType.
-         Return If(selected, [Enum].Parse(targetType, retVal), DependencyProperty.UnsetValue)
+         Return If(selected, [Enum].Parse(targetType, memberName), DependencyProperty.UnsetValue)
       End Function
    End Class
 End Namespace

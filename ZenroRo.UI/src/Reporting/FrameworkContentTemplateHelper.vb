@@ -22,8 +22,8 @@ Namespace Reporting
 
 			' LoadContent builds a new element tree on every call, so the returned elements are
 			' not shared between callers.
-			Dim obj As Object = dataTemplate.LoadContent()
-			Dim fragment = TryCast(obj, Fragment)
+			Dim content As Object = dataTemplate.LoadContent()
+			Dim fragment = TryCast(content, Fragment)
 
 			If fragment IsNot Nothing Then
 				' The root of the template is a document fragment. A document fragment is used because otherwise 
@@ -35,7 +35,7 @@ Namespace Reporting
 
 			' Supports also templates without the Fragment element in case of a single TextBlock. This is used
 			' because users often create such templates.
-			Dim textBlock = TryCast(obj, TextBlock)
+			Dim textBlock = TryCast(content, TextBlock)
 			If textBlock IsNot Nothing Then
 				Dim inlines = textBlock.Inlines
 				' A single inline is returned as it is, and ToBlock wraps it in a paragraph later.

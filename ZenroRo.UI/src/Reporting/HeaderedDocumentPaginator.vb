@@ -119,19 +119,19 @@ Namespace Reporting
 			End Get
 		End Property
 
-		Private _actualSize As Size
+		Private _pageSize As Size
 		''' <summary>
 		''' Gets or sets the desired size of the page.
 		''' </summary>
 		Public Overrides Property PageSize() As System.Windows.Size
 			Get
-				Return _actualSize
+				Return _pageSize
 			End Get
 			Set(value As System.Windows.Size)
-				If value = _actualSize Then
+				If value = _pageSize Then
 					Return
 				End If
-				_actualSize = value
+				_pageSize = value
 				UpdateBasePageSize()
 			End Set
 		End Property
@@ -145,7 +145,7 @@ Namespace Reporting
 			End Get
 		End Property
 
-		Private _hfInfo As ReportInfo
+		Private _headerFooterInfo As ReportInfo
 		''' <summary>
 		''' Gets the document page that contains the desired document content.
 		''' </summary>
@@ -153,17 +153,17 @@ Namespace Reporting
 		''' <returns>Result of the call.</returns>
 		Public Overrides Function GetPage(pageNumber As Integer) As DocumentPage
 			' Page 0 must be requested before any other page, because only that request creates
-			' _hfInfo. The date is captured once, so every page shows the same time.
+			' _headerFooterInfo. The date is captured once, so every page shows the same time.
 			If pageNumber = 0 Then
 				If Not _basePaginator.IsPageCountValid Then
 					_basePaginator.ComputePageCount()
 				End If
 
-				_hfInfo = OnPrepare(New ReportInfo(1, PageCount, DateTime.Now))
+				_headerFooterInfo = OnPrepare(New ReportInfo(1, PageCount, DateTime.Now))
 			End If
 
 			' Page numbers in the info are one-based: GetPage(0) gives page 1.
-			Dim info = _hfInfo.Copy(pageNumber + 1)
+			Dim info = _headerFooterInfo.Copy(pageNumber + 1)
 
 			Dim container As New ContainerVisual()
 			' For an 816 by 1056 page with the default margin, the header is 624 by 96 at (96, 0),
@@ -184,8 +184,8 @@ Namespace Reporting
 		Private Sub UpdateBasePageSize()
 			' For an 816 by 1056 page with 96 margins the base size is 624 by 864. A result that
 			' is not positive in both dimensions leaves the base size unchanged.
-			Dim actualWidth As Double = _actualSize.Width - _margin.Left - _margin.Right
-			Dim actualHeight As Double = _actualSize.Height - _margin.Top - _margin.Bottom
+			Dim actualWidth As Double = _pageSize.Width - _margin.Left - _margin.Right
+			Dim actualHeight As Double = _pageSize.Height - _margin.Top - _margin.Bottom
 
 			If actualHeight > 0 AndAlso actualWidth > 0 Then
 				_basePaginator.PageSize = New Size(actualWidth, actualHeight)
