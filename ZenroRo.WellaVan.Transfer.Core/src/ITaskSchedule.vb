@@ -107,7 +107,7 @@ Public Structure TimeOfWeek
     End Function
 
     Public Function CompareTo(ByVal other As TimeOfWeek) As Integer Implements System.IComparable(Of TimeOfWeek).CompareTo
-        Dim dayCompare = CType(Day, [Enum]).CompareTo(other.Day)
+        Dim dayCompare = Day.CompareTo(other.Day)
 
         If (dayCompare = 0) Then
             Return Time.CompareTo(other.Time)
@@ -141,7 +141,7 @@ Public Structure TimeOfWeek
     End Function
 
     Public Overrides Function Equals(ByVal obj As Object) As Boolean
-        If (obj Is Nothing OrElse CType(obj, Object).GetType IsNot GetType(TimeOfWeek)) Then Return False
+        If (obj Is Nothing OrElse obj.GetType IsNot GetType(TimeOfWeek)) Then Return False
 
         Return Equals(CType(obj, TimeOfWeek))
     End Function
