@@ -71,15 +71,15 @@ Public Module ObservableExtensions
                                                                        ' one. Recursion through self keeps repeating while
                                                                        ' the id is unchanged.
                                                                        timer.Disposable = scheduler.Schedule(timeout, Sub(self As Action(Of TimeSpan))
-                                                                                                                          Dim c As Boolean
+                                                                                                                          Dim isCurrent As Boolean
                                                                                                                           SyncLock gate
-                                                                                                                              c = (currentId = id)
+                                                                                                                              isCurrent = (currentId = id)
                                                                                                                               ' Emitting under the gate keeps a timer value from
                                                                                                                               ' being emitted after a newer source value has
                                                                                                                               ' replaced latest.
-                                                                                                                              If c Then observer.OnNext(latest)
+                                                                                                                              If isCurrent Then observer.OnNext(latest)
                                                                                                                           End SyncLock
-                                                                                                                          If c Then
+                                                                                                                          If isCurrent Then
                                                                                                                               self.Invoke(timeout)
                                                                                                                           End If
                                                                                                                       End Sub)
