@@ -277,14 +277,14 @@ Module Program
             Dim baseName = Path.GetFileName(task.CollectionFilename)
             ' Only the file name is compared, case-sensitively, and its directory is ignored. An
             ' executable not in the list yields Nothing, and the task is dropped.
-            Dim task1 As ExecutableInfo = tasks.FirstOrDefault(Function(t) String.Equals(t.File, baseName, StringComparison.Ordinal))
-            If task1 Is Nothing Then
+            Dim maintenanceTask As ExecutableInfo = tasks.FirstOrDefault(Function(t) String.Equals(t.File, baseName, StringComparison.Ordinal))
+            If maintenanceTask Is Nothing Then
                 Return Nothing
             End If
             Return New TaskData(
                 "Maintenance Task",
                 <FileTaskInfo>
-                    <FileName><%= task1.Name %></FileName>
+                    <FileName><%= maintenanceTask.Name %></FileName>
                 </FileTaskInfo>,
                 BuildBurstSchedule(task)
             )
