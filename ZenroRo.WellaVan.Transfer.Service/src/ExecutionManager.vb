@@ -283,9 +283,9 @@ Friend NotInheritable Class ExecutionManager
 
     Public Function GetCurrentTaskStatus() As IEnumerable(Of TaskStatusEventArgs) Implements IExecutionManager.GetCurrentTaskStatus
         ' Executor statuses come before the per-run statuses in the result.
-        Dim p1 As IEnumerable(Of TaskStatusEventArgs) = (From taskKv In _runningTasks Select New TaskStatusEventArgs(taskKv.Key, taskKv.Value.IsRunning)).ToArray()
-        Dim p2 = _taskExecutors.Values.SelectMany(Function(e) e.LastStatuses).ToArray()
-        Return p2.Concat(p1).ToList()
+        Dim runStatuses As IEnumerable(Of TaskStatusEventArgs) = (From taskKv In _runningTasks Select New TaskStatusEventArgs(taskKv.Key, taskKv.Value.IsRunning)).ToArray()
+        Dim executorStatuses = _taskExecutors.Values.SelectMany(Function(e) e.LastStatuses).ToArray()
+        Return executorStatuses.Concat(runStatuses).ToList()
     End Function
 
     Public Sub ForceTransfer(task As Guid) Implements IExecutionManager.ForceTransfer
@@ -380,26 +380,26 @@ Friend NotInheritable Class ExecutionManager
             _taskTrace.TraceEvent(TraceEventType.Information, 0, "Running task {0} {1}", task, If(immediate, "immediately", ""))
 
             Dim thisTask = _taskManager.GetItem(task)
-            Dim sr As New CompositeDisposable
+            Dim subscriptions As New CompositeDisposable
             ' The executor must be started and stored in _taskExecutors before StartTransfer
             ' runs, because StartTransfer takes the executor-driven path only when it finds
             ' one there.
-            sr.Add(StartTaskExecution(task))
+            subscriptions.Add(StartTaskExecution(task))
             _taskTrace.TraceEvent(TraceEventType.Start, 0, "Starting task {0}", task)
 
             ' The RunStatus is registered before StartTransfer subscribes. StatusEventSink
             ' only records progress for tasks found in _runningTasks, and the Stop(task, True)
             ' that StartTransfer can call returns early for an unknown task.
             If taskRunStatus Is Nothing Then
-                _runningTasks(task) = New RunStatus(sr, thisTask.Targets)
+                _runningTasks(task) = New RunStatus(subscriptions, thisTask.Targets)
             Else
-                taskRunStatus.Start(sr)
+                taskRunStatus.Start(subscriptions)
             End If
 
             ' If StartTransfer stops the task synchronously, the SerialDisposable has already
-            ' disposed sr. CompositeDisposable.Add on a disposed composite disposes the new
+            ' disposed subscriptions. CompositeDisposable.Add on a disposed composite disposes the new
             ' item at once, so the returned subscription cannot outlive that stop.
-            sr.Add(StartTransfer(thisTask, immediate))
+            subscriptions.Add(StartTransfer(thisTask, immediate))
             Dim rs As RunStatus = Nothing
             ' Read again because StartTransfer may already have stopped the task; IsRunning is
             ' then reported as false.
@@ -410,35 +410,35 @@ Friend NotInheritable Class ExecutionManager
     End Sub
 
     Private Function StartTaskExecution(ByVal task As Guid) As IDisposable
-        Dim t As ITaskExecutor = Nothing
+        Dim executor As ITaskExecutor = Nothing
         ' Executors are created once per task and reused across runs. Only SustainedTask items
         ' whose Type has a registered factory get one.
         If _taskExecutors.ContainsKey(task) Then
             _taskTrace.TraceEvent(TraceEventType.Information, 0, "Loading existing task executor for {0}", task)
-            t = _taskExecutors(task)
+            executor = _taskExecutors(task)
         Else
-            Dim st = TryCast(_taskManager.GetItem(task), SustainedTask)
-            If st IsNot Nothing AndAlso _taskExecutorFactories.ContainsKey(st.Type) Then
+            Dim sustained = TryCast(_taskManager.GetItem(task), SustainedTask)
+            If sustained IsNot Nothing AndAlso _taskExecutorFactories.ContainsKey(sustained.Type) Then
                 _taskTrace.TraceEvent(TraceEventType.Information, 0, "Creating task executor for {0}", task)
-                t = _taskExecutorFactories(st.Type).Invoke(st, GetResolver(st))
+                executor = _taskExecutorFactories(sustained.Type).Invoke(sustained, GetResolver(sustained))
                 ' This subscription is never disposed and lasts as long as the executor.
-                t.Status.Subscribe(
+                executor.Status.Subscribe(
                     Sub(e) _eventSource.OnTaskStatusUpdated(e),
                     Sub(ex) _eventSource.OnTaskStatusUpdated(New TaskStatusEventArgs(task, False)),
                     Sub() _eventSource.OnTaskStatusUpdated(New TaskStatusEventArgs(task, False)))
-                _taskExecutors.Add(task, t)
+                _taskExecutors.Add(task, executor)
             End If
         End If
 
-        If t IsNot Nothing Then
+        If executor IsNot Nothing Then
             _taskTrace.TraceEvent(TraceEventType.Information, 0, "Starting task executor for {0}", task)
-            t.Start()
+            executor.Start()
             ' Disposing the run's composite stops the executor and reports the task as not
             ' running. The executor stays in _taskExecutors for the next run.
             Return Disposable.Create(
                 Sub()
                     _taskTrace.TraceEvent(TraceEventType.Information, 0, "Stopping task executor for {0}", task)
-                    t.Stop()
+                    executor.Stop()
                     _eventSource.OnTaskStatusUpdated(New TaskStatusEventArgs(task, False))
                 End Sub)
         Else
@@ -447,14 +447,14 @@ Friend NotInheritable Class ExecutionManager
     End Function
 
     Private Function StartSingleTargetTransfer(task As Task, target As Target) As IDisposable
-        Dim te As ITaskExecutor = Nothing
+        Dim executor As ITaskExecutor = Nothing
         SyncLock _runLock
-            _taskExecutors.TryGetValue(task.Id, te)
+            _taskExecutors.TryGetValue(task.Id, executor)
         End SyncLock
 
         Dim runner As IObservable(Of TransferProgressEventArgs)
-        If te IsNot Nothing Then
-            runner = StartExecutedTransfer(task, {target}, te)
+        If executor IsNot Nothing Then
+            runner = StartExecutedTransfer(task, {target}, executor)
         Else
             runner = StartScheduledTransfer(task, {target}, True, False)
         End If
@@ -462,13 +462,13 @@ Friend NotInheritable Class ExecutionManager
     End Function
 
     Private Function StartTransfer(ByVal task As Task, ByVal immediate As Boolean) As IDisposable
-        Dim nti = From tid In task.Targets
+        Dim taskTargets = From tid In task.Targets
                   Select New With {tid, .target = _targetManager.GetItem(tid)}
 
         ' Target groups are excluded. When no other target remains, the untargeted plugin for
         ' the task type supplies the targets. A task that gets no targets from either source
         ' is stopped as complete.
-        Dim targets = (From t In nti
+        Dim targets = (From t In taskTargets
                        Where TypeOf t.target IsNot TargetGroup Select t.target).ToList()
         Dim runner As IObservable(Of TransferProgressEventArgs)
 
@@ -483,13 +483,13 @@ Friend NotInheritable Class ExecutionManager
             End If
         End If
 
-        Dim te As ITaskExecutor = Nothing
+        Dim executor As ITaskExecutor = Nothing
         SyncLock _runLock
-            _taskExecutors.TryGetValue(task.Id, te)
+            _taskExecutors.TryGetValue(task.Id, executor)
         End SyncLock
 
-        If te IsNot Nothing Then
-            runner = StartExecutedTransfer(task, targets, te)
+        If executor IsNot Nothing Then
+            runner = StartExecutedTransfer(task, targets, executor)
         Else
             runner = StartScheduledTransfer(task, targets, immediate, untargeted)
         End If
@@ -498,11 +498,11 @@ Friend NotInheritable Class ExecutionManager
     End Function
 
     Private Function GetUntargetedTransferTargets(task As Task) As IEnumerable(Of Target)
-        Dim es As IUntargetedTransferExecutor = Nothing
-        If Not _transferUntargetedExecutors.TryGetValue(task.Type, es) Then
+        Dim untargetedExecutor As IUntargetedTransferExecutor = Nothing
+        If Not _transferUntargetedExecutors.TryGetValue(task.Type, untargetedExecutor) Then
             Return Enumerable.Empty(Of Target)
         End If
-        Return es.GetTargets(task.Info)
+        Return untargetedExecutor.GetTargets(task.Info)
     End Function
 
     Private Function StartScheduledTransfer(task As Task, targets As IEnumerable(Of Target), immediate As Boolean, isUntargeted As Boolean) As IObservable(Of TransferProgressEventArgs)
@@ -558,15 +558,15 @@ Friend NotInheritable Class ExecutionManager
                                                                      Return Reactive.Unit.Default
                                                                  End Function))
 
-        Dim sustainedTask = TryCast(task.Schedule, SustainedSchedule)
+        Dim sustained = TryCast(task.Schedule, SustainedSchedule)
 
         ' AtLeastEvery with DisplayUpdateFrequency is applied. The Where then checks IsActive
         ' on every trigger, so while the schedule is inactive the update and force triggers
         ' are dropped too.
-        If sustainedTask IsNot Nothing AndAlso
-           Not sustainedTask.IgnoreUpdateFrequency Then
-            everyXSeconds = everyXSeconds.AtLeastEvery(sustainedTask.DisplayUpdateFrequency, Reactive.Unit.Default) _
-                .Where(Function(u) sustainedTask.IsActive)
+        If sustained IsNot Nothing AndAlso
+           Not sustained.IgnoreUpdateFrequency Then
+            everyXSeconds = everyXSeconds.AtLeastEvery(sustained.DisplayUpdateFrequency, Reactive.Unit.Default) _
+                .Where(Function(u) sustained.IsActive)
         End If
 
         ' SelectMany does not wait for the previous run, so a trigger arriving during a run
@@ -600,15 +600,15 @@ Friend NotInheritable Class ExecutionManager
 
         Return QueueTargets(task, targets, TransferKind.Send,
             Function(taskPer, target, port)
-                Dim rnci As IObservable(Of TargetProgressEventArgs)
+                Dim progress As IObservable(Of TargetProgressEventArgs)
                 If isUntargeted Then
                     ' Untargeted executors used here must also implement ITransferExecutor;
                     ' otherwise the CType throws InvalidCastException.
-                    rnci = CType(_transferUntargetedExecutors(taskPer.Type), ITransferExecutor).Execute(task.Info, target.Info, port, resolve)
+                    progress = CType(_transferUntargetedExecutors(taskPer.Type), ITransferExecutor).Execute(task.Info, target.Info, port, resolve)
                 Else
-                    rnci = _transferExecutors(Tuple.Create(task.Type, target.Type)).Execute(task.Info, target.Info, port, resolve)
+                    progress = _transferExecutors(Tuple.Create(task.Type, target.Type)).Execute(task.Info, target.Info, port, resolve)
                 End If
-                Return rnci.EndWithIfAll(Function(tpea) tpea.Error Is Nothing,
+                Return progress.EndWithIfAll(Function(tpea) tpea.Error Is Nothing,
                                          EndStatus("Transfer completed at {0}.", TransferStatus.Complete))
             End Function)
     End Function
@@ -616,7 +616,7 @@ Friend NotInheritable Class ExecutionManager
     Private Function QueueRunnable(task As Task, targets As IEnumerable(Of Target)) As IEnumerable(Of IObservable(Of TransferProgressEventArgs))
         ' Only reached for IRunnableTaskInfo, because QueueRunsNow checks the type before
         ' calling.
-        Dim runnableTask As IRunnableTaskInfo = DirectCast(task.Info, IRunnableTaskInfo)
+        Dim runnableInfo As IRunnableTaskInfo = DirectCast(task.Info, IRunnableTaskInfo)
         ' Seeded with Nothing for every target. The send phase stores each target's last
         ' status here for the run phase to read.
         Dim runStatuses As New Dictionary(Of Guid, TargetProgressEventArgs)
@@ -625,28 +625,28 @@ Friend NotInheritable Class ExecutionManager
         Next
         Dim resolve = GetResolver(task)
 
-        If runnableTask.RunMode = RunMode.Immediate Then
+        If runnableInfo.RunMode = RunMode.Immediate Then
             Return QueueTargets(
                 task, targets, TransferKind.SendAndRun,
                 Function(taskPer, target, port)
                     Dim runner = DirectCast(_transferExecutors(Tuple.Create(task.Type, target.Type)), IRunnableTransferExecutor)
-                    Dim rs = DirectCast(runStatuses(target.Id), TargetProgressEventArgs)
+                    Dim sendStatus = runStatuses(target.Id)
                     ' runStatuses lives for one QueueRunsNow call, and RetryIfAny in
                     ' QueueTargets calls this function again on each attempt. If an earlier
                     ' attempt's send left a status without error, the retry sends only the run
                     ' command and does not resend the content.
-                    If rs IsNot Nothing AndAlso rs.Error Is Nothing Then
+                    If sendStatus IsNot Nothing AndAlso sendStatus.Error Is Nothing Then
                         Return runner.Run(task.Info, target.Info, port, resolve).EndWithIfAll(Function(tpea) tpea.Error Is Nothing,
                                                                                EndStatus("Transfer completed at {0}.", TransferStatus.Complete))
                     Else
                         Return Observable.Concat(
-                            CType(runner, ITransferExecutor).Execute(task.Info, target.Info, port, resolve).EndWithIfAll(Function(tpea) tpea.Error Is Nothing,
+                            runner.Execute(task.Info, target.Info, port, resolve).EndWithIfAll(Function(tpea) tpea.Error Is Nothing,
                                                                                             EndStatus("Send completed at {0}.", TransferStatus.Start)).Do(Sub(tpea) runStatuses(target.Id) = tpea),
                             Observable.Defer(Function()
                                                  ' Deferred so the send result is read only after the
                                                  ' send stream has finished. A send that ended in
                                                  ' error skips the run command.
-                                                 Dim lastStatus = DirectCast(runStatuses(target.Id), TargetProgressEventArgs)
+                                                 Dim lastStatus = runStatuses(target.Id)
                                                  If lastStatus IsNot Nothing AndAlso lastStatus.Error IsNot Nothing Then Return Observable.Empty(Of TargetProgressEventArgs)()
                                                  Return runner.Run(task.Info, target.Info, port, resolve).EndWithIfAll(Function(tpea) tpea.Error Is Nothing,
                                                                                                         EndStatus("Transfer completed at {0}.", TransferStatus.Complete))
@@ -670,8 +670,8 @@ Friend NotInheritable Class ExecutionManager
                     ' This runs when the queue grants the Run request. A target whose send
                     ' ended in error gets that error repeated instead of a run command. A
                     ' target with no recorded status still gets the run command.
-                    Dim rs = DirectCast(runStatuses(target.Id), TargetProgressEventArgs)
-                    If rs IsNot Nothing AndAlso rs.Error IsNot Nothing Then Return Observable.Return(rs)
+                    Dim sendStatus = runStatuses(target.Id)
+                    If sendStatus IsNot Nothing AndAlso sendStatus.Error IsNot Nothing Then Return Observable.Return(sendStatus)
                     Return CType(_transferExecutors(Tuple.Create(taskPer.Type, target.Type)), IRunnableTransferExecutor).Run(taskPer.Info, target.Info, port, resolve) _
                         .EndWithIfAll(Function(tpea) tpea.Error Is Nothing,
                                       EndStatus("Transfer completed at {0}.", TransferStatus.Complete))
@@ -692,11 +692,11 @@ Friend NotInheritable Class ExecutionManager
                         ' Every task type and target type pair that reaches here needs a
                         ' transfer executor export, untargeted targets included. Otherwise the
                         ' lookup throws KeyNotFoundException.
-                        Dim pri = _transferPriorities(Tuple.Create(task.Type, target.Type))
-                        Dim rtm As IObservable(Of Object) = _runQueue.RequestTransmission(task.Id, target, kind, pri)
+                        Dim priority = _transferPriorities(Tuple.Create(task.Type, target.Type))
+                        Dim transmission As IObservable(Of Object) = _runQueue.RequestTransmission(task.Id, target, kind, priority)
                         ' A Nothing from the queue skips this target without emitting any
                         ' event.
-                        If rtm Is Nothing Then
+                        If transmission Is Nothing Then
                             Return Observable.Empty(Of TransferProgressEventArgs)()
                         Else
                             ' Each subscription, including each retry, requests a new queue
@@ -705,10 +705,10 @@ Friend NotInheritable Class ExecutionManager
                             ' TimeoutException status after five minutes without a progress
                             ' event. Generated targets are reported with Guid.Empty as the
                             ' target id.
-                            Return (From r In rtm
+                            Return (From r In transmission
                                     From e In perTarget(task, target, r).Do(Sub(tpea) Return,
                                                                            Sub() _transferTrace.TraceEvent(TraceEventType.Stop, 0, "Completed from target {0}", target.Name)).Finally(
-                                                                           Sub() _runQueue.TransmissionComplete(rtm)).Timeout(
+                                                                           Sub() _runQueue.TransmissionComplete(transmission)).Timeout(
                                                                            TimeSpan.FromMinutes(5),
                                                                            Observable.Return(New TargetProgressEventArgs(New TimeoutException("Connection to display was lost."))))
                                     Select New TransferProgressEventArgs(task.Id, If(target.IsGenerated, Guid.Empty, target.Id), e)

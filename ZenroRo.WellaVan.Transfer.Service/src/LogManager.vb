@@ -172,9 +172,9 @@ Friend NotInheritable Class LogManager
 
         _trace.TraceEvent(TraceEventType.Verbose, 0, "Import data read, {0} bytes", dataCopy.Length)
 
-        Dim fz = New FastZip()
-        fz.RestoreAttributesOnExtract = True
-        fz.RestoreDateTimeOnExtract = True
+        Dim extractor = New FastZip()
+        extractor.RestoreAttributesOnExtract = True
+        extractor.RestoreDateTimeOnExtract = True
         Select Case options
             Case DataImportOptions.Tasks
                 'Extract imported tasks to temporary directory to avoid destroying
@@ -184,7 +184,7 @@ Friend NotInheritable Class LogManager
                     ' The lambda is the overwrite confirmation, consulted only when a file already
                     ' exists in the fresh temporary directory; it declines to overwrite
                     ' targets.xml. The last argument leaves dataCopy open.
-                    fz.ExtractZip(dataCopy, temporary.Directory, FastZip.Overwrite.Prompt, Function(fileName) Not String.Equals(Path.GetFileName(fileName), "targets.xml", StringComparison.OrdinalIgnoreCase), ".", ".*", True, False)
+                    extractor.ExtractZip(dataCopy, temporary.Directory, FastZip.Overwrite.Prompt, Function(fileName) Not String.Equals(Path.GetFileName(fileName), "targets.xml", StringComparison.OrdinalIgnoreCase), ".", ".*", True, False)
 
                     'remove any existing tasks
                     Dim taskDirectory = Path.Combine(Me._directory, "Tasks")
@@ -203,8 +203,8 @@ Friend NotInheritable Class LogManager
                     'update any imported task with duplicated Id to new Id
                     Dim importedTasks = XElement.Load(Path.Combine(temporary.Directory, "tasks.xml")).Elements("Task").ToList()
                     For Each importedTask In importedTasks
-                        Dim importedId = importedTask.Element("Id")
-                        Dim taskId = Guid.Parse(importedId.Value)
+                        Dim idElement = importedTask.Element("Id")
+                        Dim taskId = Guid.Parse(idElement.Value)
                         If usedTaskIds.Contains(taskId) Then
                             'assign new identifier for imported task and move any associated logs to be consistent with id
                             Dim newId As Guid
@@ -214,9 +214,9 @@ Friend NotInheritable Class LogManager
                             Loop While usedTaskIds.Contains(newId)
                             ' The log folder path is taken from the old id before the element
                             ' value is overwritten below.
-                            Dim oldDirectory = Path.Combine(importedTaskDirectory, importedId.Value)
+                            Dim oldDirectory = Path.Combine(importedTaskDirectory, idElement.Value)
 
-                            importedId.Value = newId.ToString()
+                            idElement.Value = newId.ToString()
                             If Directory.Exists(oldDirectory) Then
                                 ' The folder is renamed so the Tasks subfolder still matches the
                                 ' task's new id.
@@ -282,7 +282,7 @@ Friend NotInheritable Class LogManager
                 End If
             Case DataImportOptions.All
                 'extract all data as-is, overwriting any current data
-                fz.ExtractZip(dataCopy, Me._directory, FastZip.Overwrite.Always, Nothing, ".", ".*", True, False)
+                extractor.ExtractZip(dataCopy, Me._directory, FastZip.Overwrite.Always, Nothing, ".", ".*", True, False)
         End Select
         _trace.TraceEvent(TraceEventType.Verbose, 0, "Import extraction complete")
 

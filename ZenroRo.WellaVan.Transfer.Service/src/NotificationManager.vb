@@ -75,7 +75,7 @@ Friend NotInheritable Class NotificationManager
     Private Function GetPlugins(Of T)() As IEnumerable(Of T)
         ' The order is notifiers, then task, target and transfer monitors. Configuration elements
         ' are written in this order.
-        Return _notifiers.Values.OfType(Of T)().Concat(_taskMonitors.Values.SelectMany(Function(id) id, Function(list, item) item.Item2).OfType(Of T)()).Concat(_targetMonitors.Values.SelectMany(Function(id) id, Function(list, item) item.Item2).OfType(Of T)()).Concat(_transferMonitors.Values.SelectMany(Function(id) id, Function(list, item) item.Item2).OfType(Of T)())
+        Return _notifiers.Values.OfType(Of T)().Concat(_taskMonitors.Values.SelectMany(Function(monitors) monitors, Function(list, item) item.Item2).OfType(Of T)()).Concat(_targetMonitors.Values.SelectMany(Function(monitors) monitors, Function(list, item) item.Item2).OfType(Of T)()).Concat(_transferMonitors.Values.SelectMany(Function(monitors) monitors, Function(list, item) item.Item2).OfType(Of T)())
     End Function
 
     Private Sub RestartNotifications()

@@ -76,12 +76,12 @@ Module ObservableExtensions
                                            ' completion, so onComplete runs only if something
                                            ' arrived. Neither an empty source nor an error invokes
                                            ' it.
-                                           Dim completeCalled = False
+                                           Dim anyReceived = False
                                            Return source.Subscribe(Sub(v)
-                                                                       completeCalled = True
+                                                                       anyReceived = True
                                                                        obs.OnNext(v)
                                                                    End Sub, AddressOf obs.OnError, Sub()
-                                                                                                       If completeCalled Then
+                                                                                                       If anyReceived Then
                                                                                                            ' This runs synchronously before observers see
                                                                                                            ' OnCompleted.
                                                                                                            onComplete()
@@ -111,13 +111,12 @@ Module ObservableExtensions
         ' beforeResubscribe are never called.
         If retryCount = 0 Then Return source
         Return Observable.Create(Of T)(Function(obs)
-                                           Dim isFirst As Boolean = False
-                                           Dim resubscribTrigger As New Subject(Of Boolean)()
+                                           Dim resubscribeTrigger As New Subject(Of Boolean)()
                                            ' Only completion feeds the trigger. An error from the
                                            ' source goes through Switch to the observer and is
                                            ' never retried.
                                            Dim triggeringSource = source.Do(Sub(v)
-                                                                            End Sub, Sub() resubscribTrigger.OnNext(predicate()))
+                                                                            End Sub, Sub() resubscribeTrigger.OnNext(predicate()))
                                            ' The first attempt counts too, so there are retryCount
                                            ' + 1 subscriptions in total. For example, retryCount 3
                                            ' gives tries 0 to 3. A False from predicate ends the
@@ -125,8 +124,7 @@ Module ObservableExtensions
                                            ' current attempt finishes. After the last try, Take
                                            ' has already completed, so that attempt's completion
                                            ' ends the result whatever predicate returns.
-                                           Dim retryCounter = resubscribTrigger.TakeWhile(Function(shouldRetry) shouldRetry).Take(retryCount + 1).Select(Function(shouldRetry, tryNumber)
-                                                                                                                                                              isFirst = False
+                                           Dim retryCounter = resubscribeTrigger.TakeWhile(Function(shouldRetry) shouldRetry).Take(retryCount + 1).Select(Function(shouldRetry, tryNumber)
                                                                                                                                                               ' This also runs before the first subscription, with
                                                                                                                                                               ' tryNumber 0, and not only before resubscriptions.
                                                                                                                                                               beforeResubscribe()
@@ -138,10 +136,10 @@ Module ObservableExtensions
                                            ' Starts try 0. This must follow the Subscribe above,
                                            ' because the Subject does not replay values to later
                                            ' subscribers.
-                                           resubscribTrigger.OnNext(True)
+                                           resubscribeTrigger.OnNext(True)
                                            ' Disposing stops the current attempt and the trigger
                                            ' Subject.
-                                           Return New CompositeDisposable({retryCounter, resubscribTrigger})
+                                           Return New CompositeDisposable({retryCounter, resubscribeTrigger})
                                        End Function)
 
     End Function

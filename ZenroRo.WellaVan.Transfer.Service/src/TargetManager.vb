@@ -230,7 +230,7 @@ Friend NotInheritable Class TargetManager
                     _queueManager.RequestTransmission(_discoveryTaskId, _discoveryTargetId, name, provider, TransferKind.Run, _discoveryPriority)
 
                 ' Targets are pushed down this subject
-                Dim _discoverySubject = Me._providers.
+                Dim discoverySubject = Me._providers.
                     Where(Function(p) GetProviderParameters(parameters, p.Metadata.Type) IsNot Nothing).
                     Select(Function(p) p.Value.Discover(GetProviderParameters(parameters, p.Metadata.Type), queueAction, Sub(s) _queueManager.TransmissionComplete(s)).
                                WhereResultOrAnyProgress(Function(d) Not Me.ContainsMatchingTarget(p.Value, d))).
@@ -238,7 +238,7 @@ Friend NotInheritable Class TargetManager
                     Publish()
 
                 ' Wrap the subjects in a progress observable
-                Me._discovery = _discoverySubject.AsProgress()
+                Me._discovery = discoverySubject.AsProgress()
 
 
                 ' This subscription adds each discovered target to the list. On error or
@@ -281,7 +281,7 @@ Friend NotInheritable Class TargetManager
                 ' Connect only after both subscribers above are attached, so neither the AddItem
                 ' handler nor the client callback misses the first targets or progress. Connect
                 ' starts the single shared subscription to the merged provider streams.
-                _discoverySubject.Connect()
+                discoverySubject.Connect()
             End If
 
             ' If we did not just initialize a new discovery process then we hook the new callback into the existing one.

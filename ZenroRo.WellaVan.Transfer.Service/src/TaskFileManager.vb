@@ -71,10 +71,10 @@ Friend NotInheritable Class TaskFileManager
         ' its CRC differs. ToArray reads the disk once, so the count and the result do not run the
         ' checks again.
         Dim result = (From f In files Let fileName = Resolve(task, f)
-                      Let tf = If(File.Exists(fileName),
+                      Let storedFile = If(File.Exists(fileName),
                                   TaskFile.FromOriginalFile(fileName),
                                   Nothing)
-                      Where tf Is Nothing OrElse Not TimesEqual(f.LastWriteTimeUtc, tf.LastWriteTimeUtc, TimeSpan.FromSeconds(1)) OrElse f.Crc <> tf.Crc
+                      Where storedFile Is Nothing OrElse Not TimesEqual(f.LastWriteTimeUtc, storedFile.LastWriteTimeUtc, TimeSpan.FromSeconds(1)) OrElse f.Crc <> storedFile.Crc
                       Select f).ToArray
 
         _trace.TraceEvent(TraceEventType.Information, 0,
@@ -111,16 +111,16 @@ Friend NotInheritable Class TaskFileManager
 
         ' The list is taken before unpacking, so only archives that were already there can be
         ' deleted.
-        Dim ZipFileExist() = Directory.GetFiles(taskDirectory, "*.zip")
-        Dim ZipfileName As String = ""
+        Dim existingZipFiles() = Directory.GetFiles(taskDirectory, "*.zip")
+        Dim uploadedZipFile As String = ""
 
-        Using sz = New ZipInputStream(New MemoryStream(files.Data))
+        Using zipStream = New ZipInputStream(New MemoryStream(files.Data))
 
-            Dim zEntry As ZipEntry = sz.GetNextEntry()
-            While zEntry IsNot Nothing
+            Dim entry As ZipEntry = zipStream.GetNextEntry()
+            While entry IsNot Nothing
                 ' Folder parts of the entry name are dropped. Entries with the same file name
                 ' overwrite each other and the last one wins.
-                Dim fileName = Path.GetFileName(zEntry.Name)
+                Dim fileName = Path.GetFileName(entry.Name)
 
                 _trace.TraceEvent(TraceEventType.Warning, 0,
                                   "Updating file {0} for task {1}",
@@ -129,31 +129,31 @@ Friend NotInheritable Class TaskFileManager
                 fileName = Path.Combine(taskDirectory, fileName)
                 Using target As New FileStream(fileName, FileMode.Create,
                                               FileAccess.Write, FileShare.None)
-                    sz.CopyTo(target)
+                    zipStream.CopyTo(target)
                 End Using
 
                 ' CheckTaskFiles compares against this time, so it is set after the stream is
                 ' closed.
-                File.SetLastWriteTimeUtc(fileName, zEntry.DateTime)
+                File.SetLastWriteTimeUtc(fileName, entry.DateTime)
 
                 ' The test is case-sensitive, and only the last archive entry is kept.
                 If Path.GetExtension(fileName) = ".zip" Then
-                    ZipfileName = fileName
+                    uploadedZipFile = fileName
                 End If
 
-                zEntry = sz.GetNextEntry()
+                entry = zipStream.GetNextEntry()
             End While
 
             ' Old archives are removed only when this upload contained an archive. A failed delete
             ' is traced and the loop goes on.
-            If ZipfileName IsNot "" Then
-                For Each ZFile In ZipFileExist
+            If uploadedZipFile IsNot "" Then
+                For Each oldZipFile In existingZipFiles
                     Try
-                        If Not String.Equals(ZipfileName, ZFile, StringComparison.InvariantCultureIgnoreCase) Then
-                            File.Delete(ZFile)
+                        If Not String.Equals(uploadedZipFile, oldZipFile, StringComparison.InvariantCultureIgnoreCase) Then
+                            File.Delete(oldZipFile)
                         End If
                     Catch ex As Exception
-                        _trace.TraceEvent(TraceEventType.Warning, 0, "Error Delete File {0}.", ZFile)
+                        _trace.TraceEvent(TraceEventType.Warning, 0, "Error Delete File {0}.", oldZipFile)
                     End Try
 
                 Next

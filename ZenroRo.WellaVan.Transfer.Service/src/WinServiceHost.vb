@@ -417,18 +417,18 @@ Friend NotInheritable Class TransferService
             ''Timer for Reset Tasks
             _timerResetTasks = New Timers.Timer
 
-            Dim rdr As New System.Configuration.AppSettingsReader
+            Dim settingsReader As New System.Configuration.AppSettingsReader
 
-            Dim fValue As Boolean = False
+            Dim resetTimeRead As Boolean = False
 
             ' Reset Service 
             Try
-                Dim val As Object = rdr.GetValue("ResetServiceTime", GetType(String))
+                Dim val As Object = settingsReader.GetValue("ResetServiceTime", GetType(String))
                 _resetServiceTime = Convert.ToDateTime(val)
                 ' The flag is set only after the value is read and parsed. On any of the caught
                 ' failures the handler is still attached but the timer never starts, so no daily
                 ' reset happens.
-                fValue = True
+                resetTimeRead = True
 
                 ''
                 ''Since this is a daily thing if time is less than an hour then skip the next event
@@ -458,7 +458,7 @@ Friend NotInheritable Class TransferService
             End Try
 
             AddHandler _timerResetTasks.Elapsed, AddressOf OnTimedResetEvent
-            If fValue = True Then
+            If resetTimeRead = True Then
                 _timerResetTasks.Start()
                 _trace.TraceEvent(TraceEventType.Information, 0, "Service will restart at {0}.", _resetServiceTime)
             End If

@@ -203,14 +203,14 @@ Friend NotInheritable Class XmlManagerSerializer
                         _trace.TraceEvent(TraceEventType.Warning, 0, "Execution manager was not found in configurables.")
                     End If
                 Else
-                    For Each xml_item In _configurables
+                    For Each configurable In _configurables
                         ' Elements are matched by each configurable's ElementName with no
                         ' namespace. A configurable with no element is left untouched.
-                        Dim data As XElement = settingsData.Elements(xml_item.Value.ElementName).FirstOrDefault
+                        Dim data As XElement = settingsData.Elements(configurable.Value.ElementName).FirstOrDefault
                         If data Is Nothing Then
-                            _trace.TraceEvent(TraceEventType.Warning, 0, "Configuration data element {0} was missing.", xml_item.Value.ElementName)
+                            _trace.TraceEvent(TraceEventType.Warning, 0, "Configuration data element {0} was missing.", configurable.Value.ElementName)
                         Else
-                            xml_item.Value.Deserialize(data, Nothing)
+                            configurable.Value.Deserialize(data, Nothing)
                         End If
                     Next
                 End If
@@ -273,29 +273,29 @@ Friend NotInheritable Class XmlManagerSerializer
         Dim targetData As XElement = XElement.Load(fileName)
         ' Every element that is not a target or group is treated as plugin data. It is handled
         ' before any target is built, and names with no matching data serializer are skipped.
-        For Each target_data As XElement In targetData.Elements.
+        For Each dataElement As XElement In targetData.Elements.
                 Where(Function(e) Not String.Equals(e.Name.ToString(), "Target", StringComparison.Ordinal) AndAlso
                       Not String.Equals(e.Name.ToString(), "TargetGroup", StringComparison.Ordinal))
 
-            Dim serializer = GetTargetDataSerializer(target_data.Name.ToString)
+            Dim serializer = GetTargetDataSerializer(dataElement.Name.ToString)
             If serializer IsNot Nothing Then
-                serializer.Deserialize(target_data)
+                serializer.Deserialize(dataElement)
             End If
         Next
 
         'Deserialize targets (this should occur after the plugins are completed initializing).
-        For Each xml_target As XElement In targetData.Elements("Target")
+        For Each targetElement As XElement In targetData.Elements("Target")
             ' Value on an empty element sequence gives Nothing. A target with no Type then
             ' finds no serializer and is skipped with a warning.
-            Dim targetType As String = CStr(xml_target.Elements("Type").Value)
-            Dim target_serializer = GetTargetSerializer(targetType)
-            If target_serializer IsNot Nothing Then
+            Dim targetType As String = targetElement.Elements("Type").Value
+            Dim targetSerializer = GetTargetSerializer(targetType)
+            If targetSerializer IsNot Nothing Then
                 ' First throws when Info is missing or empty, and Guid.Parse throws on a bad
                 ' Id. Either aborts the whole file and sends loading to the backup.
                 targets.AddItem(New Target(targetType,
-                                                 target_serializer.Deserialize(xml_target.Elements("Info").First.Elements.First),
-                                                 Guid.Parse(xml_target.Elements("Id").Value.ToString)) With {
-                                                     .Name = xml_target.Elements("Name").Value
+                                                 targetSerializer.Deserialize(targetElement.Elements("Info").First.Elements.First),
+                                                 Guid.Parse(targetElement.Elements("Id").Value.ToString)) With {
+                                                     .Name = targetElement.Elements("Name").Value
                                                  })
             End If
         Next
@@ -316,7 +316,7 @@ Friend NotInheritable Class XmlManagerSerializer
     Private Sub DeserializeTasks(fileName As String, tasks As ITaskManager)
         Dim taskData As XElement = XElement.Load(fileName)
         For Each xmlTask As XElement In taskData.Elements("Task")
-            Dim type As String = CStr(xmlTask.Elements("Type").Value)
+            Dim type As String = xmlTask.Elements("Type").Value
             Dim taskSerializer = GetTaskSerializer(type)
             If taskSerializer IsNot Nothing Then
 
@@ -488,12 +488,12 @@ Friend NotInheritable Class XmlManagerSerializer
         Dim groups As IEnumerable(Of TargetGroup) = TargetGroup.ContainSort(items.OfType(Of TargetGroup))
         ' Every non-group target is written here whether or not a group contains it. Groups
         ' store only their children's Ids.
-        Dim unparented As IEnumerable(Of Target) = items.Where(Function(t) TypeOf t Is TargetGroup = False)
+        Dim nonGroupTargets As IEnumerable(Of Target) = items.Where(Function(t) TypeOf t Is TargetGroup = False)
 
         ' A target whose Type has no serializer is left out of the document. After the next
         ' save the file no longer holds it.
         Dim data As XElement = New XElement("Targets",
-            (From t In unparented
+            (From t In nonGroupTargets
              Let serial = GetTargetSerializer(t.Type)
              Where serial IsNot Nothing
              Select New XElement("Target",
@@ -582,7 +582,7 @@ Friend NotInheritable Class XmlManagerSerializer
     Private Shared Function SerializeBurstSchedule(schedule As BurstSchedule) As XElement
         Dim serializer As New RecurrenceSerializer()
 
-        Dim data As New XElement("Burst",
+        Return New XElement("Burst",
                                  New XElement("SendTime", schedule.SendTime.ToString(CultureInfo.InvariantCulture)),
                                  New XElement("RunTime", schedule.RunTime.ToString(CultureInfo.InvariantCulture)),
                                  New XElement("WaitToRun", schedule.WaitToRun),
@@ -592,20 +592,16 @@ Friend NotInheritable Class XmlManagerSerializer
                                                                New XAttribute("maxOccurrences", schedule.Recurrence.MaxOccurrences.ToString(CultureInfo.InvariantCulture)),
                                                                serializer.Visit(schedule.Recurrence)),
                                     Nothing))
-
-        Return data
     End Function
 
     Private Shared Function SerializeSustainedSchedule(schedule As SustainedSchedule) As XElement
-        Dim data As New XElement("Sustained", New XAttribute("updateFrequency", schedule.DisplayUpdateFrequency.ToString(Nothing, CultureInfo.InvariantCulture)),
+        Return New XElement("Sustained", New XAttribute("updateFrequency", schedule.DisplayUpdateFrequency.ToString(Nothing, CultureInfo.InvariantCulture)),
                                  New XElement("Periods", From p In schedule.ActivePeriods
                                                          Select New XElement("Period", New XAttribute("start", p.Start), New XAttribute("end", p.End))),
                                  New XElement("InactivePeriods", From p In schedule.InactivePeriods
                                                                  Select New XElement("Period", New XAttribute("start", p.Start.ToString(CultureInfo.InvariantCulture)),
                                                                                                New XAttribute("end", p.End.ToString(CultureInfo.InvariantCulture))))
                                 )
-
-        Return data
     End Function
 
     ''' <summary>
@@ -670,9 +666,7 @@ Friend NotInheritable Class XmlManagerSerializer
         ''' <param name="recurrence"></param>
         ''' <returns></returns>
         Protected Overrides Function Visit(recurrence As DailyRecurrence) As XElement
-            Dim data As XElement = New XElement("Daily", New XAttribute("span", recurrence.Span.ToString(CultureInfo.InvariantCulture)))
-
-            Return data
+            Return New XElement("Daily", New XAttribute("span", recurrence.Span.ToString(CultureInfo.InvariantCulture)))
         End Function
 
         ''' <summary>
@@ -681,7 +675,7 @@ Friend NotInheritable Class XmlManagerSerializer
         ''' <param name="recurrence"></param>
         ''' <returns></returns>
         Protected Overrides Function Visit(recurrence As WeeklyRecurrence) As XElement
-            Dim data As XElement = New XElement("Weekly", New XAttribute("span", recurrence.Span.ToString(CultureInfo.InvariantCulture)),
+            Return New XElement("Weekly", New XAttribute("span", recurrence.Span.ToString(CultureInfo.InvariantCulture)),
                                                           New XAttribute("Monday", recurrence.Monday),
                                                           New XAttribute("Tuesday", recurrence.Tuesday),
                                                           New XAttribute("Wednesday", recurrence.Wednesday),
@@ -689,8 +683,6 @@ Friend NotInheritable Class XmlManagerSerializer
                                                           New XAttribute("Friday", recurrence.Friday),
                                                           New XAttribute("Saturday", recurrence.Saturday),
                                                           New XAttribute("Sunday", recurrence.Sunday))
-
-            Return data
         End Function
 
         ''' <summary>
