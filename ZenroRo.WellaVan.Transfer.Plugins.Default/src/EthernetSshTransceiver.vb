@@ -129,15 +129,15 @@ Public MustInherit Class EthernetSshTransceiver
             Return ProgressObservable.Create(Of SftpTransferProgressChangedEventArgs, String)(
                 Function(obs)
                     Dim dead = False
-                    Dim sftptransferprogresschangedeventargs As EventHandler(Of SftpTransferProgressChangedEventArgs) =
+                    Dim progressHandler As EventHandler(Of SftpTransferProgressChangedEventArgs) =
                         Sub(sender, e) obs.OnProgress(e)
                     Dim detach As Action = Sub()
                                                dead = True
                                                RemoveHandler _client.TransferProgressChanged,
-                                                              sftptransferprogresschangedeventargs
+                                                              progressHandler
                                            End Sub
 
-                    AddHandler _client.TransferProgressChanged, sftptransferprogresschangedeventargs
+                    AddHandler _client.TransferProgressChanged, progressHandler
                     _client.GetFileAsync(remoteFileName, localFileName, Nothing).ContinueWith(
                         Sub(t As System.Threading.Tasks.Task)
                             detach()
@@ -180,15 +180,15 @@ Public MustInherit Class EthernetSshTransceiver
             Return Observable.Create(Of SftpTransferProgressChangedEventArgs)(
                 Function(obs)
                     Dim dead = False
-                    Dim sftptransferprogresschangedeventargs As EventHandler(Of SftpTransferProgressChangedEventArgs) =
+                    Dim progressHandler As EventHandler(Of SftpTransferProgressChangedEventArgs) =
                         Sub(sender, e) obs.OnNext(e)
                     Dim detach As Action = Sub()
                                                dead = True
                                                RemoveHandler _client.TransferProgressChanged,
-                                                              sftptransferprogresschangedeventargs
+                                                              progressHandler
                                            End Sub
 
-                    AddHandler _client.TransferProgressChanged, sftptransferprogresschangedeventargs
+                    AddHandler _client.TransferProgressChanged, progressHandler
                     Dim filedirectory = Path.GetDirectoryName(remoteFileName)
                     If Not String.IsNullOrEmpty(filedirectory) _
                         AndAlso Not _client.DirectoryExists(filedirectory) Then _client.CreateDirectory(filedirectory)
@@ -264,11 +264,11 @@ Public MustInherit Class EthernetSshTransceiver
             Try
                 If id.IndexOf("Standard-") = 0 And _standardPrivateKey Is Nothing Then
                     _standardPrivateKey = New SshPrivateKey(PrivateKeyFile, Nothing)
-                    DirectCast(_standardPrivateKey, SshPublicKey).Comment = id.Replace("Standard-", String.Empty)
+                    _standardPrivateKey.Comment = id.Replace("Standard-", String.Empty)
                 End If
                 If id.IndexOf("Custom-") = 0 And _customPrivateKey Is Nothing Then
                     _customPrivateKey = New SshPrivateKey(PrivateKeyFile, Nothing)
-                    DirectCast(_customPrivateKey, SshPublicKey).Comment = id.Replace("Custom-", String.Empty)
+                    _customPrivateKey.Comment = id.Replace("Custom-", String.Empty)
                 End If
             Catch ex As Exception
                 _trace.TraceEvent(TraceEventType.Warning, 0, "Error loading Client key {0}.", ex.Message)
@@ -287,10 +287,10 @@ Public MustInherit Class EthernetSshTransceiver
         If TestStatusReceivedEvent IsNot Nothing And pausetime > 0 Then Thread.Sleep(pausetime)
     End Sub
 
-    Protected Function TryConnect(client As Sftp, ipAddress As String, _port As Integer) As Boolean
+    Protected Function TryConnect(client As Sftp, ipAddress As String, sshPort As Integer) As Boolean
         Dim connected = False
         Try
-            _client.Connect(_ipAddress, _port)
+            _client.Connect(_ipAddress, sshPort)
             _client.Login("test", "test")
 
             'setup sshchannel 
@@ -312,7 +312,7 @@ Public MustInherit Class EthernetSshTransceiver
 
     Protected Function LoginConnection(userid As String, privateKey As SshPrivateKey) As Integer
         If privateKey Is Nothing Then Return (-2)
-        If userid = "" Then userid = CType(privateKey, SshPublicKey).Comment
+        If userid = "" Then userid = privateKey.Comment
         Try
             _client.Login(userid, privateKey)
         Catch ex As NetworkSessionException
@@ -406,8 +406,8 @@ Public MustInherit Class EthernetSshTransceiver
     Protected Function VerifyConnection(ByVal target As SshNetTargetInfo) As Boolean
 
         If _target IsNot Nothing Then
-            Dim getIPInfo As New SshNetDisplayCommandBuilder(1)
-            Dim result = SendCommand(getIPInfo.GetIPInfo())
+            Dim builder As New SshNetDisplayCommandBuilder(1)
+            Dim result = SendCommand(builder.GetIPInfo())
             If result Is Nothing OrElse result.Length < 11 Then
                 _trace.TraceEvent(TraceEventType.Warning, 0, "Invalid IP info response from Display.")
                 Return False
@@ -530,10 +530,10 @@ Public MustInherit Class EthernetSshTransceiver
 
                 ' Notify the parent thread 
                 If available > 0 Then
-                    Dim newrDataReceiveEventArgs As New SshNetDataReceivedEventArgs
-                    newrDataReceiveEventArgs.Count = available
-                    newrDataReceiveEventArgs.EventType = SshNetDataType.Chars
-                    RaiseEvent DataReceived(Me, newrDataReceiveEventArgs)
+                    Dim receivedArgs As New SshNetDataReceivedEventArgs
+                    receivedArgs.Count = available
+                    receivedArgs.EventType = SshNetDataType.Chars
+                    RaiseEvent DataReceived(Me, receivedArgs)
                 End If
             End If
         Loop Until terminate = True
@@ -652,8 +652,8 @@ Public MustInherit Class EthernetSshTransceiver
 
         'now process the received data 
         If data IsNot Nothing AndAlso data.Length <> 0 AndAlso Receiver IsNot Nothing Then
-            Dim length As Integer = data.Length - 1
-            For i As Integer = 0 To length
+            Dim lastIndex As Integer = data.Length - 1
+            For i As Integer = 0 To lastIndex
                 'process the data through the response processor this is where bytes are combined into the correct
                 'units of 8, 16, 32 etc.
                 Try
@@ -720,7 +720,6 @@ Public MustInherit Class EthernetSshTransceiver
     End Function
 
     ''' <summary>
-    ''' Changed see notes Jan 8 2013 in txtchanges
     ''' reset the AutoReset handle before writing
     ''' the responseproerror() resets the processes variable to force ut 
     ''' to wait for a response for every command

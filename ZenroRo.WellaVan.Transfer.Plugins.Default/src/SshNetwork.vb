@@ -261,8 +261,8 @@ Public NotInheritable Class SshNetwork
         startTestPort = _startPort
         endTestPort = _endPort
         If _portsPerChannel > 0 AndAlso _isRouter = True Then
-            Dim bankNum = (orgPort - _startPort) \ _portsPerChannel
-            startTestPort = _startPort + bankNum * _portsPerChannel
+            Dim channelIndex = (orgPort - _startPort) \ _portsPerChannel
+            startTestPort = _startPort + channelIndex * _portsPerChannel
             endTestPort = startTestPort + _portsPerChannel - 1
             Return True
         ElseIf _portsPerChannel < 1 Then

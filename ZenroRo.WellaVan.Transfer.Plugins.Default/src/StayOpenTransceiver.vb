@@ -239,7 +239,7 @@ Public MustInherit Class StayOpenTransceiver
 
     Private Sub ReceiveData(sender As Object, e As SerialDataReceivedEventArgs)
         Dim result As Byte()
-        Dim cleared As Boolean
+        Dim frameComplete As Boolean
         ' Only Chars events, or a poll passing none, are read; Eof events are ignored. Bytes are read under the port
         ' lock so a read cannot interleave with a write.
         If (e Is Nothing OrElse e.EventType = SerialData.Chars) AndAlso disposedValue = 0 Then
@@ -258,11 +258,11 @@ Public MustInherit Class StayOpenTransceiver
             ' frame. A failing byte is logged and the loop continues.
             For i As Integer = 0 To result.Length - 1
                 Try
-                    cleared = Receiver.ProcessResponseByte(result(i))
+                    frameComplete = Receiver.ProcessResponseByte(result(i))
                 Catch unhandledException As Exception
                     _trace.TraceEvent(TraceEventType.[Error], 0, "Unhandled exception: Source {0} - Message {1}", unhandledException.Source, unhandledException.Message)
                 End Try
-                If cleared Then
+                If frameComplete Then
                     ' Cleared before signalling; SendCommand sets it True only if it accepts
                     ' the frame, so a frame left False is treated as unsolicited.
                     responseSolicited = False
@@ -276,7 +276,7 @@ Public MustInherit Class StayOpenTransceiver
                         _receiverParked = 1
                         WaitHandle.SignalAndWait(ReceiveResponse, ProcessResponse)
                         _receiverParked = 0
-                    Catch e1 As ObjectDisposedException
+                    Catch ex As ObjectDisposedException
                         _trace.TraceEvent(TraceEventType.Warning, 0, "Received data from serial port after transceiver disposal.")
                         Exit For
                     End Try
@@ -405,20 +405,20 @@ Public MustInherit Class StayOpenTransceiver
         If operation Is Nothing Then
             Throw New ArgumentNullException("operation")
         End If
-        Dim del As Action(Of ISerialOperation, System.ComponentModel.AsyncOperation) =
+        Dim worker As Action(Of ISerialOperation, System.ComponentModel.AsyncOperation) =
                 AddressOf PerformAsyncOperationWorker
         ' CreateOperation captures the caller's synchronization context, so progress and
         ' completion are posted back to it; EndInvoke is passed as the callback to finish the
         ' delegate call.
-        del.BeginInvoke(operation,
+        worker.BeginInvoke(operation,
                         System.ComponentModel.AsyncOperationManager.CreateOperation(_operationId),
-                        AddressOf del.EndInvoke,
+                        AddressOf worker.EndInvoke,
                         Nothing)
     End Sub
 
     Private Sub PerformAsyncOperationWorker _
         (operation As ISerialOperation, asyncOp As System.ComponentModel.AsyncOperation)
-        Dim error1 As Exception = Nothing
+        Dim failure As Exception = Nothing
         ' Exceptions from Connect, SendCommand or the operation end the loop and are passed to
         ' OnCompleted as the error instead of escaping the worker thread.
         If Not IsCancelled Then
@@ -444,18 +444,18 @@ Public MustInherit Class StayOpenTransceiver
                             Exit While
                         End If
                         operation.ProcessResponse(current.Command, response)
-                    Catch e1 As TimeoutException When current.TimeoutFilter(e1)
+                    Catch ex As TimeoutException When current.TimeoutFilter(ex)
                     End Try
                 End While
             Catch ex As Exception
-                error1 = ex
+                failure = ex
             End Try
         End If
 
         ' Cancelled is read now, so a cancel after the last command still reports as
         ' cancelled.
         asyncOp.PostOperationCompleted(Sub(state) operation.OnCompleted(DirectCast(state, System.ComponentModel.AsyncCompletedEventArgs)),
-                                       New System.ComponentModel.AsyncCompletedEventArgs(error1,
+                                       New System.ComponentModel.AsyncCompletedEventArgs(failure,
                                                                                          IsCancelled,
                                                                                          asyncOp.UserSuppliedState))
 

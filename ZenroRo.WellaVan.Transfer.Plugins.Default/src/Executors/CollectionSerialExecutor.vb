@@ -183,8 +183,8 @@ Namespace Executors
                                 ' copy, so the archive sent to the display carries only files it
                                 ' lacks.
                                 For Each name As String In File.ReadLines(searchListPath).Select(Function(line) Path.GetFileName(line.Split(";"c)(3)).Trim())
-                                    Dim entry As Integer = zip.FindEntry(name, False)
-                                    If entry >= 0 Then zip.Delete(name)
+                                    Dim entryIndex As Integer = zip.FindEntry(name, False)
+                                    If entryIndex >= 0 Then zip.Delete(name)
                                 Next
                                 zip.CommitUpdate()
                             End Using
@@ -265,19 +265,19 @@ Namespace Executors
                     ReportProgress("Getting current configuration")
                     Dim currentParams As DisplayParameters = protocol.GetCurrentParams()
                     Dim searchDirs As String() = {"new"}
-                    Dim currentDir As String
-                    Dim newDir As String
+                    Dim idleDir As String
+                    Dim runningDir As String
                     ' A config path containing "current1" means the display runs from current1.
-                    ' The other directory, held in currentDir, is the one that gets the new
+                    ' The other directory, held in idleDir, is the one that gets the new
                     ' design, so the running files are never overwritten.
                     If currentParams.Config.IndexOf("current1", StringComparison.OrdinalIgnoreCase) >= 0 Then
                         ReportProgress("Running from current1.")
-                        currentDir = "current2"
-                        newDir = "current1"
+                        idleDir = "current2"
+                        runningDir = "current1"
                     Else
                         ReportProgress("Running from current2.")
-                        currentDir = "current1"
-                        newDir = "current2"
+                        idleDir = "current1"
+                        runningDir = "current2"
                     End If
 
                     ' The search list is the searchList.txt the transfer step sent. All files
@@ -288,17 +288,17 @@ Namespace Executors
 
                         protocol.DeleteDirectory("old2")
                         protocol.MoveDirectory("old1", "old2")
-                        protocol.MoveDirectory(currentDir, "old1")
-                        protocol.MoveDirectory("new", currentDir)
+                        protocol.MoveDirectory(idleDir, "old1")
+                        protocol.MoveDirectory("new", idleDir)
                     Else
-                        Dim searchDirectories As String() = {newDir}
+                        Dim searchDirectories As String() = {runningDir}
                         ' The running directory already holds the full set, so the design is
                         ' already live and nothing is restarted.
                         If protocol.FindFiles(SearchListFileName, FoundListFileName, searchDirectories) = fileInfos.Count Then
                             ReportProgress("Is Running " & currentParams.Config)
                             Return
                         End If
-                        searchDirectories = {currentDir}
+                        searchDirectories = {idleDir}
                         ' The idle directory must hold the full set, or there is nothing to start;
                         ' this is not retried.
                         If protocol.FindFiles(SearchListFileName, FoundListFileName, searchDirectories) <> fileInfos.Count Then
@@ -308,9 +308,9 @@ Namespace Executors
 
                     ' The path is built from the executable's directory, the target directory and
                     ' the CLT name. For example, executable "D:\player\run.exe" and entry
-                    ' "design.clt" with currentDir "current2" give
+                    ' "design.clt" with idleDir "current2" give
                     ' "D:\player\current2\design.clt".
-                    Dim currentConfigName As String = Path.Combine(Path.GetDirectoryName(currentParams.Executable), currentDir, Path.GetFileName(collectionName))
+                    Dim currentConfigName As String = Path.Combine(Path.GetDirectoryName(currentParams.Executable), idleDir, Path.GetFileName(collectionName))
                     ReportProgress(String.Format(CultureInfo.InvariantCulture, "Running new design at the display ({0})", currentConfigName))
 
                     protocol.RunProgram(currentParams.Executable, String.Format(CultureInfo.InvariantCulture, """-f{0}"" -s", currentConfigName))
@@ -362,16 +362,16 @@ Namespace Executors
     ''' Executable path and config path as reported by the display. Both are read-only once built.
     ''' </summary>
     Friend NotInheritable Class DisplayParameters
-        Private ReadOnly _exectuable As String
+        Private ReadOnly _executable As String
         Private ReadOnly _config As String
         Public Sub New(executable As String, config As String)
-            _exectuable = executable
+            _executable = executable
             _config = config
         End Sub
 
         Public ReadOnly Property Executable As String
             Get
-                Return _exectuable
+                Return _executable
             End Get
         End Property
 

@@ -59,10 +59,10 @@ Namespace Executors
 		''' back so later commands keep the default.
 		''' </summary>
 		Private Overloads Function SendCommand(command As DefaultPlugin.Targets.CommandData) As Byte()
-			Dim temp = Timeout
+			Dim oldTimeout = Timeout
 			Timeout = command.Timeout
 			Dim result = SendCommand(command.Data)
-			Timeout = temp
+			Timeout = oldTimeout
 			Return result
 		End Function
 
@@ -193,8 +193,7 @@ Namespace Executors
 				' The payload must contain at least one ';'. With fewer than two parts, the
 				' indexing below throws.
 				Dim versionParts = versionText.Split(New [Char]() {";"c})
-				Dim version As New DisplayParameters(versionParts(0), versionParts(1))
-				Return version
+				Return New DisplayParameters(versionParts(0), versionParts(1))
 			End Function
 
 			Public Sub MoveDirectory(source As String, destination As String) Implements IEthernetSshTransferProtocol.MoveDirectory
@@ -206,13 +205,13 @@ Namespace Executors
 			End Function
 
 			Public Sub RunProgram(fileName As String, args As String) Implements IEthernetSshTransferProtocol.RunProgram
-				Dim result = _owner._builder.RunProgram(fileName, args)
+				Dim command = _owner._builder.RunProgram(fileName, args)
 				' The command's timeout also covers every status poll made while waiting for
 				' completion. The previous value is restored afterwards.
-				Dim temp = _owner.Timeout
-				_owner.Timeout = result.Timeout
-				SendCommand(result.Data)
-				_owner.Timeout = temp
+				Dim oldTimeout = _owner.Timeout
+				_owner.Timeout = command.Timeout
+				SendCommand(command.Data)
+				_owner.Timeout = oldTimeout
 			End Sub
 
 			Public Function SendFile(localFileName As String, remoteFileName As String) As IObservable(Of FileTransferStatus) Implements IEthernetSshTransferProtocol.SendFile

@@ -199,12 +199,10 @@ Namespace Executors
             Public Function GetCurrentParams() As DisplayParameters Implements ISerialTransferProtocol.GetCurrentParams
                 Dim result = SendCommand(Me._owner._builder.GetCurrentParams())
                 ' The payload layout is the same as for FindFiles. The text must hold at least one
-                ' ';', otherwise arr(1) throws IndexOutOfRangeException. Fields after the second
+                ' ';', otherwise fields(1) throws IndexOutOfRangeException. Fields after the second
                 ' are ignored.
-                Dim arr = Encoding.ASCII.GetString(result, 7, result.Length - 8).Split(";"c)
-                Dim dispPar As DisplayParameters = New DisplayParameters(arr(0), arr(1))
-
-                Return dispPar
+                Dim fields = Encoding.ASCII.GetString(result, 7, result.Length - 8).Split(";"c)
+                Return New DisplayParameters(fields(0), fields(1))
 
             End Function
 

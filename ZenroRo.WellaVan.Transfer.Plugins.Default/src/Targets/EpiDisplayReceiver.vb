@@ -37,10 +37,10 @@ Friend NotInheritable Class EpiDisplayReceiver
             Throw New InvalidOperationException("No packet has been received.")
         End If
         Dim buffer(0 To _data.Length + 7) As Byte
-        buffer(0) = &HDE
-        buffer(1) = &HAD
-        buffer(2) = &HBE
-        buffer(3) = &HEF
+        buffer(0) = SshNetDisplayCommandBuilder.Header1
+        buffer(1) = SshNetDisplayCommandBuilder.Header2
+        buffer(2) = SshNetDisplayCommandBuilder.Header3
+        buffer(3) = SshNetDisplayCommandBuilder.Header4
         buffer(4) = _pakLength
         buffer(5) = _pakLength >> 8
         buffer(6) = _command

@@ -147,7 +147,7 @@ Public NotInheritable Class SerialDisplayCommandBuilder
         End If
         ' Frame: header, address, length, sequence, command, data, plus one byte not set here.
         Dim result As Byte() = New Byte((If(data IsNot Nothing, data.Length, 0) + 6) - 1) {}
-        result(0) = &H91
+        result(0) = Header
         result(1) = _address
         result(2) = CByte(result.Length - 3)
         ' Shared by every builder; Interlocked keeps concurrent callers from getting the same
@@ -247,23 +247,23 @@ Public NotInheritable Class SerialDisplayCommandBuilder
             While pos < writeData.Length
                 ' Each packet holds up to 200 payload bytes after one flag byte, so it stays under
                 ' the 250 byte limit.
-                Dim stuff As Byte() = New Byte(Math.Min((writeData.Length - pos), ChunkSize)) {}
+                Dim packetData As Byte() = New Byte(Math.Min((writeData.Length - pos), ChunkSize)) {}
                 If pos = 0 Then
                     ' Line numbers 1 to 18 fit in the low five bits, so the start, middle and end
                     ' flags can be Or-ed in. A payload of 200 bytes or fewer goes as a single
                     ' start packet.
-                    stuff(0) = lineNumber Or StartLine
+                    packetData(0) = lineNumber Or StartLine
                 ElseIf pos + ChunkSize >= writeData.Length Then
                     ' The end flag tells the board whether to inflate; it uses the same 500
                     ' character test as the compression. 450 characters give packets of 200, 200
                     ' and 50 bytes: start, middle, end.
-                    stuff(0) = lineNumber Or (If(data.Length < 500, EndLine, EndLineCompressed))
+                    packetData(0) = lineNumber Or (If(data.Length < 500, EndLine, EndLineCompressed))
                 Else
-                    stuff(0) = lineNumber Or MidLine
+                    packetData(0) = lineNumber Or MidLine
                 End If
-                Array.Copy(writeData, pos, stuff, 1, (stuff.Length - 1))
-                pos = pos + (stuff.Length - 1)
-                packets.Add(GetBytes(Command.LiveData, stuff))
+                Array.Copy(writeData, pos, packetData, 1, (packetData.Length - 1))
+                pos = pos + (packetData.Length - 1)
+                packets.Add(GetBytes(Command.LiveData, packetData))
             End While
             Return packets
         End If

@@ -81,7 +81,7 @@ Namespace Targets
                                                                                                        End Function).Select(Function(data) BuildTarget(outsideNetwork, data)))
                 ' Bank 17 is the hub board; HubSearchOperation opens its channels on bank 17 too.
                 ' Defer makes foundBanks be read at subscription time.
-                Dim searchForHubs = Observable.Defer(Function() QueryBank(17, foundBanks).SelectMany(Function(bank)
+                Dim searchForHubs = Observable.Defer(Function() QueryBank(BankBoardCommand.HubBank, foundBanks).SelectMany(Function(bank)
                                                                                                       ' The hub network is a separate network named after
                                                                                                       ' the port plus "Hub", for example "COM1Hub", and it
                                                                                                       ' is flagged as a hub.
@@ -598,7 +598,7 @@ Namespace Targets
 
 
                 ' Progress is 100 * channel \ 10; channel 3 gives 30 and channel 9 gives 90.
-                _current = New OperationCommand(BankBoardCommand.OpenChannel(17, _currentChannel), 100 * _currentChannel \ (MaxChannel + 1), _progress.WithChannel(_currentChannel).FormatMessage("Opening {0} hub channel {2}."))
+                _current = New OperationCommand(BankBoardCommand.OpenChannel(BankBoardCommand.HubBank, _currentChannel), 100 * _currentChannel \ (MaxChannel + 1), _progress.WithChannel(_currentChannel).FormatMessage("Opening {0} hub channel {2}."))
                 ' The inner search runs on bank 1 behind the hub, but its progress data carries
                 ' the hub channel in the Bank field. Hub targets therefore report the hub channel
                 ' as Bank. fastSearch is False here, so addresses 1 to 16 are polled on each
@@ -633,10 +633,9 @@ Namespace Targets
                 If response.Length = 5 Then
                     'If this is a "confirm x" response...
                     If response(1) = &HF1 Then
-                        ' 9 equals MaxChannel; keep the two in step. Forcing it skips the
-                        ' remaining channels, but the mux is still closed after the current inner
-                        ' search finishes.
-                        _currentChannel = 9
+                        ' Forcing MaxChannel skips the remaining channels, but the mux is still
+                        ' closed after the current inner search finishes.
+                        _currentChannel = MaxChannel
                     End If
 
                 ElseIf _currentChannelSearch IsNot Nothing Then
@@ -777,9 +776,9 @@ Namespace Targets
                 If response.Length = 5 Then
                     'If this is a "confirm x" response...
                     If response(1) = &HF1 Then
-                        ' 9 equals MaxChannel; keep the two in step. Forcing it ends the channel
-                        ' loop after the current channel search, then the bank is closed.
-                        _currentChannel = 9
+                        ' Forcing MaxChannel ends the channel loop after the current channel
+                        ' search, then the bank is closed.
+                        _currentChannel = MaxChannel
                     End If
 
                 ElseIf _currentChannelSearch IsNot Nothing Then
@@ -839,13 +838,13 @@ Namespace Targets
 
                 _currentAddress += CByte(1)
                 Dim builder = New SerialDisplayCommandBuilder(_currentAddress) 'We can use a single builder because we're performing one command at a time.
-                Dim enableDisplay = builder.ResetStatus()
+                Dim statusCommand = builder.ResetStatus()
                 ' Set before the command is handed out, so the owner uses this address's timeout
                 ' while waiting for its reply.
-                _owner.Timeout = enableDisplay.Timeout
+                _owner.Timeout = statusCommand.Timeout
                 ' Progress is 100 * (address - 1) \ max. With 16 addresses, address 1 gives 0 and
                 ' address 16 gives 93; a fast search always shows 0.
-                _current = New OperationCommand(enableDisplay.Data, 100 * (_currentAddress - 1) \ _maxAddress, _progress.WithAddress(_currentAddress).FormatMessage("Querying {0} bank {1} channel {2} address {3}."), Function(ex) True)
+                _current = New OperationCommand(statusCommand.Data, 100 * (_currentAddress - 1) \ _maxAddress, _progress.WithAddress(_currentAddress).FormatMessage("Querying {0} bank {1} channel {2} address {3}."), Function(ex) True)
 
                 Return True
             End Function

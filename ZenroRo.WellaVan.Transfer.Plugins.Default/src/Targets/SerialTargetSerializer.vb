@@ -31,10 +31,10 @@ Namespace Targets
             version As Version) As SerialTargetInfo
 
             Dim info = New SerialTargetInfo
-            Dim network As Guid
+            Dim networkId As Guid
             ' The Network element may hold a network Guid or a network name. A name must match
             ' exactly, case included. First() throws when no network has that name.
-            If Guid.TryParse(data.<Network>.Value, network) Then
+            If Guid.TryParse(data.<Network>.Value, networkId) Then
                 info.Network = _provider(Guid.Parse(data.<Network>.Value))
             Else
                 info.Network = _

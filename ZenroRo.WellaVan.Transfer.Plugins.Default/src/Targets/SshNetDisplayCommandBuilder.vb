@@ -262,18 +262,18 @@ Namespace Targets
             Do While i < buffer.Length
                 ' Each packet holds one flag byte plus up to 200 data bytes. A 450-byte buffer
                 ' gives chunks of 200, 200 and 50 bytes, flagged StartLine, MidLine and EndLine.
-                Dim newBuffer As Byte() = New Byte(Math.Min(buffer.Length - i, ChunkSize) + 1 - 1) {}
+                Dim packetData As Byte() = New Byte(Math.Min(buffer.Length - i, ChunkSize) + 1 - 1) {}
                 If i = 0 Then
-                    newBuffer(0) = lineNumber Or StartLine
+                    packetData(0) = lineNumber Or StartLine
                 ElseIf (i + ChunkSize) >= buffer.Length Then
                     ' The end flag uses the same data.Length test that decided on compression.
-                    newBuffer(0) = lineNumber Or If(data.Length < 500, EndLine, EndLineCompressed)
+                    packetData(0) = lineNumber Or If(data.Length < 500, EndLine, EndLineCompressed)
                 Else
-                    newBuffer(0) = lineNumber Or MidLine
+                    packetData(0) = lineNumber Or MidLine
                 End If
-                Array.Copy(buffer, i, newBuffer, 1, newBuffer.Length - 1)
-                i += (newBuffer.Length - 1)
-                result.Add(GetBytes(Command.LiveData, newBuffer))
+                Array.Copy(buffer, i, packetData, 1, packetData.Length - 1)
+                i += (packetData.Length - 1)
+                result.Add(GetBytes(Command.LiveData, packetData))
             Loop
             Return result
         End Function

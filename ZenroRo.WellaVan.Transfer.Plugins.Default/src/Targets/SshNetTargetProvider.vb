@@ -131,10 +131,10 @@ Namespace Targets
         Public Overrides Function CreateQueuePort(queueName As String) As ConfiguredPort
 
             ' queueName = "network;channel" for Router, "networkName;ipAddr" for Nonrouter
-            Dim arr As String() = queueName.Split(";")
+            Dim parts As String() = queueName.Split(";")
 
             ' The name is matched case-insensitively after trimming.
-            Dim network = Networks.FirstOrDefault(Function(n) String.Equals(n.Name, arr(0).Trim(), StringComparison.OrdinalIgnoreCase))
+            Dim network = Networks.FirstOrDefault(Function(n) String.Equals(n.Name, parts(0).Trim(), StringComparison.OrdinalIgnoreCase))
 
             ' create a new network if there is no network found
             If network Is Nothing Then
@@ -183,12 +183,12 @@ Namespace Targets
                         rangeMax = network.PortsPerChannel
                     End If
 
-                    Return Enumerable.Range(ipAddrLastOctet, rangeMax).Select(Function(port As Integer)
+                    Return Enumerable.Range(ipAddrLastOctet, rangeMax).Select(Function(lastOctet As Integer)
                                                                                   Return From result In Observable.Using(Of Either(Of String, Target), SshNetDiscovery)(Function()
-                                                                                                                                                                          ' Here the lambda's "port" is the host's last octet.
+                                                                                                                                                                          ' lastOctet is the host's last octet.
                                                                                                                                                                           ' Every host is probed at network.StartPort.
-                                                                                                                                                                          Dim ipParts = ipAddr(0) & "." & ipAddr(1) & "." & ipAddr(2) & "." & port.ToString
-                                                                                                                                                                          Return New SshNetDiscovery(network, ipParts, network.StartPort)
+                                                                                                                                                                          Dim hostAddress = ipAddr(0) & "." & ipAddr(1) & "." & ipAddr(2) & "." & lastOctet.ToString
+                                                                                                                                                                          Return New SshNetDiscovery(network, hostAddress, network.StartPort)
                                                                                                                                                                       End Function, Function(sd) sd.FindDisplays(sdp.FastSearch)) Select result
                                                                               End Function)
                 Else
@@ -216,15 +216,13 @@ Namespace Targets
                                        From obs In SearchNetwork(nName_Nw.network, sshParams)
                                        Select obs).Merge()
 
-            Dim progressObs = displayDiscoveryObs.AsProgress().DoResult(
+            Return displayDiscoveryObs.AsProgress().DoResult(
                 Sub(t As Target)
                     Dim targetInfo = DirectCast(t.Info, SshNetTargetInfo)
                     Dim ipAddr As String() = targetInfo.IpAddr.Split(".")
                     t.Name = String.Format(CultureInfo.InvariantCulture, "{0}_{1}_{2}_{3}", targetInfo.SshNetwork.Name, ipAddr(2), ipAddr(3), targetInfo.Address)
 
                 End Sub)
-
-            Return progressObs
         End Function
 
 

@@ -26,7 +26,7 @@ Namespace Targets
             ' The Network element may hold a network id or a network name; a Guid goes to the
             ' provider's indexer, anything else must match a name exactly (ordinal), and First
             ' throws when none does.
-            Dim info As New SshNetTargetInfo With {
+            Return New SshNetTargetInfo With {
                     .SshNetwork =
                     If(Guid.TryParse(data.<Network>.Value(), Nothing),
                         _provider(Guid.Parse(data.<Network>.Value())),
@@ -36,13 +36,11 @@ Namespace Targets
                     .IpAddr = data.<IpAddr>.Value(),
                     .Port = Integer.Parse(data.<Port>.Value(), CultureInfo.InvariantCulture),
                     .Address = Integer.Parse(data.<Address>.Value(), CultureInfo.InvariantCulture)}
-
-            Return info
         End Function
 
         Protected Overrides Function SerializeSpecific(info As SshNetTargetInfo) As XElement
             ' The network is always written by Id, so reading back takes the Guid branch.
-            Dim data = _
+            Return _
                 <SshNetTargetInfo>
                     <Network><%= info.SshNetwork.Id %></Network>
                     <MacAddr><%= info.MacAddr.ToString(CultureInfo.InvariantCulture) %></MacAddr>
@@ -50,8 +48,6 @@ Namespace Targets
                     <Port><%= info.Port.ToString(CultureInfo.InvariantCulture) %></Port>
                     <Address><%= info.Address.ToString(CultureInfo.InvariantCulture) %></Address>
                 </SshNetTargetInfo>
-
-            Return data
         End Function
 
 #Region " IXmlDataSerializer "
@@ -70,7 +66,7 @@ Namespace Targets
             _provider.ResetNetworks(
                 data.<Network>.Select(Function(n)
                                           Dim id As Guid
-                                          Dim ppc As Integer
+                                          Dim portsPerChannel As Integer
                                           ' A missing or unparseable id gets a new Guid, so
                                           ' targets saved with the old id will not match it.
                                           Return New SshNetwork(
@@ -79,7 +75,7 @@ Namespace Targets
                                               n.@ipAddr,
                                               Integer.Parse(n.@startPort, CultureInfo.InvariantCulture),
                                               Integer.Parse(n.@endPort, CultureInfo.InvariantCulture),
-                                              If(Integer.TryParse(n.@portsPerChannel, ppc), ppc, 2),
+                                              If(Integer.TryParse(n.@portsPerChannel, portsPerChannel), portsPerChannel, 2),
                                               Boolean.Parse(n.@isRouter))
                                       End Function))
 
@@ -88,11 +84,10 @@ Namespace Targets
         Private Function Serialize() As XElement Implements IXmlDataSerializer.Serialize
             ' The root element is named from ElementName, "Ethernet", the same name given in the
             ' class attribute.
-            Dim data =
+            Return _
                 <<%= CType(Me, IXmlDataSerializer).ElementName %>>
                     <%= _provider.Networks.Select(Function(n) <Network id=<%= n.Id %> name=<%= n.Name %> ipAddr=<%= n.IpAddr %> startPort=<%= n.StartPort.ToString(CultureInfo.InvariantCulture) %> endPort=<%= n.EndPort.ToString(CultureInfo.InvariantCulture) %> portsPerChannel=<%= n.PortsPerChannel.ToString(CultureInfo.InvariantCulture) %> isRouter=<%= n.IsRouter %>/>) %>
                 </>
-            Return data
         End Function
 
 #End Region

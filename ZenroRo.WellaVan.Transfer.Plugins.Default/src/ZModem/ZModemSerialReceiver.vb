@@ -172,11 +172,11 @@ Namespace ZModem
                 End If
 
                 If Me._upperNibble Then
-                    Me._hexAccum = CType(input << 4, Byte)
+                    Me._hexAccum = input << 4
                     Me._upperNibble = False
                     Return False
                 Else
-                    input = CType(Me._hexAccum Or input, Byte)
+                    input = Me._hexAccum Or input
                     Me._upperNibble = True
                 End If
             End If
@@ -230,17 +230,17 @@ Namespace ZModem
                     Me._index += 1
 
                     ' CRC-32 checksums are four bytes long, and all others are two.
-                    Dim complete = Me._format = HeaderFormat.Binary32
-                    If Me._index >= If(complete, 4, 2) Then
+                    Dim isCrc32 = Me._format = HeaderFormat.Binary32
+                    If Me._index >= If(isCrc32, 4, 2) Then
                         ' The parser is reset before the check, so a Binary32 header ends here
                         ' whether or not its CRC matches. A mismatch only returns False.
                         Me.Reset()
                         ' The checksum covers the command byte and the four data bytes.
-                        Dim crc = If(complete, CrcCalculator.Crc32(), CrcCalculator.Crc16())
+                        Dim crc = If(isCrc32, CrcCalculator.Crc32(), CrcCalculator.Crc16())
                         crc.Accumulate(CType(Me._command, Byte))
                         crc.Accumulate(Me._data, 0, 4)
 
-                        If complete Then
+                        If isCrc32 Then
                             ' BitConverter uses host byte order, so on little-endian hosts the
                             ' CRC-32 is read least significant byte first.
                             If crc.CurrentValue <> BitConverter.ToUInt32(Me._checksum, 0) Then
@@ -248,10 +248,10 @@ Namespace ZModem
                             End If
                             Return crc.CurrentValue = BitConverter.ToUInt32(Me._checksum, 0)
                         Else
-                            Dim bdata = BitConverter.GetBytes(crc.CurrentValue)
+                            Dim crcBytes = BitConverter.GetBytes(crc.CurrentValue)
                             ' The CRC-16 is compared high byte first. On little-endian hosts
-                            ' bdata(1) is the high byte and is matched against checksum(0).
-                            If bdata(1) = Me._checksum(0) AndAlso bdata(0) = Me._checksum(1) Then
+                            ' crcBytes(1) is the high byte and is matched against checksum(0).
+                            If crcBytes(1) = Me._checksum(0) AndAlso crcBytes(0) = Me._checksum(1) Then
                                 ' A valid hex header must still end with CR and LF before it
                                 ' counts as received.
                                 If Me._format = HeaderFormat.Hex16 Then
@@ -355,8 +355,8 @@ Namespace ZModem
         ''' <param name="value">The value to check.</param>
         Private Shared Function IsHexAscii(value As Integer) As Boolean
             ' Only '0' to '9' and lowercase 'a' to 'f' count as hex digits.
-            Return value >= CType(AscW("0"c), Integer) AndAlso value <= CType(AscW("9"c), Integer) OrElse
-                   value >= CType(AscW("a"c), Integer) AndAlso value <= CType(AscW("f"c), Integer)
+            Return value >= AscW("0"c) AndAlso value <= AscW("9"c) OrElse
+                   value >= AscW("a"c) AndAlso value <= AscW("f"c)
         End Function
 
         Private Enum HeaderState

@@ -10,7 +10,7 @@ Namespace ZModem
         ''' These bytes are escaped in every encoding mode. &amp;H18 is ZDLE itself, so an escape
         ''' byte in the data can never be taken for the start of an escape.
         ''' </summary>
-        Private Shared ReadOnly _requiredEncodingValues As Byte() = {&H10, &H11, &H13, &H18, &H90, &H91, &H93}
+        Private Shared ReadOnly _requiredEncodingValues As Byte() = {&H10, &H11, &H13, ZDLE, &H90, &H91, &H93}
 
         ''' <summary>
         ''' Creates a new encoding stream.
