@@ -193,16 +193,16 @@ Friend NotInheritable Class FlashViewer
         If FlashFile.Size.Height > 0 AndAlso FlashFile.Size.Width > 0 Then
             ' The available space comes from MaxWidth and MaxHeight minus padding. With the
             ' default infinite maximums the movie is never scaled.
-            Dim aWidth = Me.MaxWidth - Me.Padding.Left - Me.Padding.Right
-            Dim aHeight = Me.MaxHeight - Me.Padding.Top - Me.Padding.Bottom
+            Dim availableWidth = Me.MaxWidth - Me.Padding.Left - Me.Padding.Right
+            Dim availableHeight = Me.MaxHeight - Me.Padding.Top - Me.Padding.Bottom
 
             ' no need to scale the movie down.
-            If FlashFile.Size.Width <= aWidth AndAlso FlashFile.Size.Height <= aHeight Then
+            If FlashFile.Size.Width <= availableWidth AndAlso FlashFile.Size.Height <= availableHeight Then
                 flash.Height = CInt(FlashFile.Size.Height)
                 flash.Width = CInt(FlashFile.Size.Width)
             Else
                 ' scale down the movie
-                Dim ratio = Math.Min(aHeight / (FlashFile.Size.Height), aWidth / (FlashFile.Size.Width))
+                Dim ratio = Math.Min(availableHeight / (FlashFile.Size.Height), availableWidth / (FlashFile.Size.Width))
                 flash.Height = CInt(ratio * FlashFile.Size.Height)
                 flash.Width = CInt(ratio * FlashFile.Size.Width)
             End If
@@ -265,20 +265,20 @@ Public NotInheritable Class SourceComponentStatusConverter
             Return DependencyProperty.UnsetValue
         End If
 
-        Dim val As Integer
+        Dim statusValue As Integer
         Try
             ' A status that cannot convert to an integer yields UnsetValue.
-            val = CType(values(0), Integer)
+            statusValue = CType(values(0), Integer)
         Catch ex As InvalidCastException
             Return DependencyProperty.UnsetValue
         End Try
 
-        If val = SourceComponentStatus.Undefined Then
+        If statusValue = SourceComponentStatus.Undefined Then
             ' Undefined means outside an active period. A null start time formats as empty
             ' text.
             Return String.Format(culture, "Not in active period. Next period starts at: {0}", CType(values(1), DateTime?))
         Else
-            Return CType(val, SourceComponentStatus).ToString
+            Return CType(statusValue, SourceComponentStatus).ToString
         End If
     End Function
 

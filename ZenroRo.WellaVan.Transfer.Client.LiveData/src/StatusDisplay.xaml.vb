@@ -208,15 +208,15 @@ Partial Friend Class StatusDisplay
                         ' when it is inserted into the pattern.
                         match = Regex.Match(line, String.Format(CultureInfo.InvariantCulture, flashEntryPattern, currentClass))
                         If match.Success Then
-                            Dim locations = match.Groups(1).Value
-                            match = lineEntryPattern.Match(locations)
+                            Dim textValue = match.Groups(1).Value
+                            match = lineEntryPattern.Match(textValue)
                             While match.Success
                                 currentFile.AddLineUsed(Integer.Parse(match.Groups(1).Value, CultureInfo.InvariantCulture))
                                 match = match.NextMatch
                             End While
-                            locations = lineEntryPattern.Replace(locations, String.Empty)
-                            If Not String.IsNullOrEmpty(locations) Then
-                                currentFile.OtherVariables.Add(locations)
+                            textValue = lineEntryPattern.Replace(textValue, String.Empty)
+                            If Not String.IsNullOrEmpty(textValue) Then
+                                currentFile.OtherVariables.Add(textValue)
                             End If
                         End If
                     End If
@@ -292,7 +292,7 @@ Partial Friend Class StatusDisplay
 
     Public Sub [OnNext](ByVal value As TaskStatusEventArgs) Implements IObserver(Of TaskStatusEventArgs).OnNext
         If value IsNot Nothing Then
-            Dim status = TryCast(DirectCast(value, Object), LiveDataEventArgs)
+            Dim status = TryCast(value, LiveDataEventArgs)
             If status Is Nothing Then
                 ' this is a general status message
                 IsActive = value.Running

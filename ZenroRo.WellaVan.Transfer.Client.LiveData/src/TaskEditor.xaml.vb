@@ -129,13 +129,13 @@ Partial Friend Class TaskEditor
         End If
 
         Dim address As String = Nothing
-        Dim buttonName As String = TryCast(srcButton.Tag, String)
+        Dim buttonTag As String = TryCast(srcButton.Tag, String)
         ' Tags are compared ordinally. Any Tag other than "Input" or "Transform" leaves
         ' address Nothing, and the test ends silently.
-        If String.Equals(buttonName, "Input", StringComparison.Ordinal) Then
+        If String.Equals(buttonTag, "Input", StringComparison.Ordinal) Then
             ' First throws InvalidOperationException if the list is empty.
             address = source.Inputs.First
-        ElseIf String.Equals(buttonName, "Transform", StringComparison.Ordinal) Then
+        ElseIf String.Equals(buttonTag, "Transform", StringComparison.Ordinal) Then
             address = source.Transforms.First
         End If
         If String.IsNullOrWhiteSpace(address) Then
@@ -148,9 +148,9 @@ Partial Friend Class TaskEditor
             ' DirectCast throws InvalidCastException if the source is not a GenericSource.
             Dim src As GenericSource = DirectCast(source, GenericSource)
             Dim fileAddress As MaybeFileAddress = Nothing
-            If String.Equals(buttonName, "Input", StringComparison.Ordinal) Then
+            If String.Equals(buttonTag, "Input", StringComparison.Ordinal) Then
                 fileAddress = src.Input
-            ElseIf String.Equals(buttonName, "Transform", StringComparison.Ordinal) Then
+            ElseIf String.Equals(buttonTag, "Transform", StringComparison.Ordinal) Then
                 fileAddress = src.Transform
             End If
             If (fileAddress IsNot Nothing) AndAlso fileAddress.IsFile Then

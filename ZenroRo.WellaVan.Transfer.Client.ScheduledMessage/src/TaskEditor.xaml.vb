@@ -156,11 +156,11 @@ Friend Class TaskEditor
     ''' Takes the first period of the first message whose value and period are both present.
     ''' Returns 15 when no such period exists, including for a control with no messages.
     ''' </summary>
-    Private Shared Function GetFirstDuration(messages As IEnumerable(Of SchedulePeriod)) As Integer
-        Dim firstDuration = messages.FirstOrDefault()
+    Private Shared Function GetFirstDuration(periods As IEnumerable(Of SchedulePeriod)) As Integer
+        Dim firstPeriod = periods.FirstOrDefault()
 
-        If firstDuration IsNot Nothing Then
-            Return firstDuration.Duration
+        If firstPeriod IsNot Nothing Then
+            Return firstPeriod.Duration
         End If
 
         Return 15

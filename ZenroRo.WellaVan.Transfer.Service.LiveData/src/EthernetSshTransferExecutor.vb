@@ -63,9 +63,9 @@ Public NotInheritable Class EthernetSshTransferExecutor
                              Where lineNumber = 9 OrElse elem IsNot Nothing
                              Let packets = commandBuilder.LiveData(CType(lineNumber, Byte), GetElementString(elem)).ToList
 
-            Dim packetList = allPackets.SelectMany(Function(p) p.packets.Select(Function(packet, packetNumb) New With {
+            Dim packetList = allPackets.SelectMany(Function(p) p.packets.Select(Function(packet, packetIndex) New With {
                                 .LineNumber = p.lineNumber,
-                                .PacketNumber = packetNumb,
+                                .PacketNumber = packetIndex,
                                 .PacketCount = p.packets.Count,
                                 .Packet = packet
                               })).ToList

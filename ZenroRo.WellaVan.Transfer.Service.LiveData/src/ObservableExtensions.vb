@@ -86,7 +86,7 @@ Friend Module ObservableExtensions
             Dim waitingForData = New Subject(Of Unit)()
             ' Streams still expected to report in this round: 2 at start, then the number of
             ' uncompleted streams on each restart.
-            Dim doneSending As Integer
+            Dim pendingStreams As Integer
 
             ' Called on every value and on every completion of a stream's results; whichever
             ' call brings the counter to zero triggers emission.
@@ -94,7 +94,7 @@ Friend Module ObservableExtensions
             Sub()
                 ' Technically, if the source sequences are hot, the sequence
                 ' could re-enter here without the lock.
-                If Interlocked.Decrement(doneSending) = 0 Then
+                If Interlocked.Decrement(pendingStreams) = 0 Then
                     waitingForData.OnNext(Unit.Default)
                 End If
             End Sub
@@ -161,7 +161,7 @@ Friend Module ObservableExtensions
                         If Not cancellation.Token.IsCancellationRequested Then
                             ' Example: left completed and right open gives 0 + 1 = 1, so the
                             ' next right value alone triggers the next round.
-                            doneSending = CInt(If(leftStream.IsCompleted, 0, 1)) +
+                            pendingStreams = CInt(If(leftStream.IsCompleted, 0, 1)) +
                                           CInt(If(rightStream.IsCompleted, 0, 1))
 
                             ' Each round moves to the next observable in the enumerable; the
@@ -178,7 +178,7 @@ Friend Module ObservableExtensions
             ' report during subscription.
             If Not cancellation.Token.IsCancellationRequested Then
                 ' 2. Start the initial sources.
-                doneSending = 2
+                pendingStreams = 2
 
                 leftDisposable.Disposable = leftStream.GetNext(New ArgumentException("The left sequence contained no elements."))
                 rightDisposable.Disposable = rightStream.GetNext(New ArgumentException("The right sequence contained no elements."))
@@ -238,10 +238,10 @@ Friend Module ObservableExtensions
         Public Function GetNext(exception As Exception) As IDisposable
             ' Stays True until the first value arrives; a source that completes without a
             ' value becomes an error.
-            Dim gotValue = True
+            Dim awaitingValue = True
             Return GetNextObservable(exception).Subscribe(
                 Sub(l)
-                    gotValue = False
+                    awaitingValue = False
                     _results.OnNext(l)
                 End Sub,
                 Sub(ex)
@@ -251,7 +251,7 @@ Friend Module ObservableExtensions
                     _results.OnCompleted()
                 End Sub,
                 Sub()
-                    If gotValue Then
+                    If awaitingValue Then
                         ' Reaches the combined observer's OnError through the Results
                         ' subscription and ends the whole sequence.
                         _results.OnError(New InvalidOperationException("Source completed without providing data."))

@@ -160,9 +160,9 @@ Friend NotInheritable Class TaskExecutor
                                                                                                status.OnNext(LiveDataEventArgs.InputFailed(_task, source.Inputs.First(), New InvalidOperationException("No active periods")))
                                                                                            End Sub).TakeUntil(Stops)
                  Where _schedule.IsActive).SelectMany(Function(tick)
-                                                          Dim ip = From s In source.Inputs Select _providers.GetAsyncProvider(s).Do(Sub(sd) status.OnNext(LiveDataEventArgs.InputSuccess(_task, s, sd.Data)), Sub(ex) status.OnNext(LiveDataEventArgs.InputFailed(_task, s, ex)))
-                                                          Dim tp = From s In source.Transforms Select _providers.GetAsyncProvider(s).Do(Sub(sd) status.OnNext(LiveDataEventArgs.TransformSuccess(_task, s, sd.Data)), Sub(ex) status.OnNext(LiveDataEventArgs.TransformFailed(_task, s, ex)))
-                                                          Dim ae = ip.CombineWithBackups(tp, Function(input As SourceData, transform As SourceData) As XElement
+                                                          Dim inputs = From s In source.Inputs Select _providers.GetAsyncProvider(s).Do(Sub(sd) status.OnNext(LiveDataEventArgs.InputSuccess(_task, s, sd.Data)), Sub(ex) status.OnNext(LiveDataEventArgs.InputFailed(_task, s, ex)))
+                                                          Dim transforms = From s In source.Transforms Select _providers.GetAsyncProvider(s).Do(Sub(sd) status.OnNext(LiveDataEventArgs.TransformSuccess(_task, s, sd.Data)), Sub(ex) status.OnNext(LiveDataEventArgs.TransformFailed(_task, s, ex)))
+                                                          Dim combined = inputs.CombineWithBackups(transforms, Function(input As SourceData, transform As SourceData) As XElement
                                                                                                  Try
                                                                                                      Return XElement.Parse(_transforms.GetTransform(transform.Data).Transform(input.Data, transform.Data, source.AdditionalVariables))
                                                                                                  Catch ex As Exception
@@ -173,8 +173,7 @@ Friend NotInheritable Class TaskExecutor
                                                           ' Only the first successful input/transform
                                                           ' combination is used. Failed combinations are
                                                           ' dropped.
-                                                          Dim singleSuccess = (From e In ae Where e.Switch(Function(ex) False, Function(d) True) Take 1).Select(Function(e) e.Switch(Of XElement)(Function(ex) Nothing, Function(d) d)).Swallow()
-                                                          Return singleSuccess
+                                                          Return (From e In combined Where e.Switch(Function(ex) False, Function(d) True) Take 1).Select(Function(e) e.Switch(Of XElement)(Function(ex) Nothing, Function(d) d)).Swallow()
                                                       End Function, Function(tick, it) it).Where(Function(xe) xe IsNot Nothing).StartWith({New XElement("e", "")})
         Else
             ' Defer delays the failure report until subscription, so it repeats on every Start and
@@ -208,9 +207,9 @@ Friend NotInheritable Class TaskExecutor
                            ' Element returns only the first child with that name. Right's nodes
                            ' are appended there, and any other same-named children in left get
                            ' nothing.
-                           Dim ae As XElement = e.Element(c.Name)
-                           If ae IsNot Nothing Then
-                               ae.Add(c.Nodes)
+                           Dim existing As XElement = e.Element(c.Name)
+                           If existing IsNot Nothing Then
+                               existing.Add(c.Nodes)
                            Else
                                e.Add(c)
                            End If

@@ -43,12 +43,10 @@ Public NotInheritable Class TaskProvider
                 From d In cuts
                 Select d, guidEnd = d.localPath.IndexOf(Path.DirectorySeparatorChar)
 
-            Dim paths = _
+            Return _
                 From p In info
                 Where p.guidEnd > 0
                 Select Guid.Parse(p.d.localPath.Substring(0, p.guidEnd))
-
-            Return paths
 
         End Function
 
