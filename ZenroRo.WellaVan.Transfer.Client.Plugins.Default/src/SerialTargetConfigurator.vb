@@ -220,7 +220,7 @@ Public NotInheritable Class SerialTargetConfigurator
 #Region "Item Monitor Implementation"
 
     Public Sub ItemAdded(item As Target) Implements IItemMonitor(Of Target).ItemAdded
-        Dim info As SerialTargetInfo = TryCast((DirectCast(item, TransferItem)).Info, SerialTargetInfo)
+        Dim info As SerialTargetInfo = TryCast(item.Info, SerialTargetInfo)
 
         If info IsNot Nothing Then
             EnsureNetworksLoaded()

@@ -325,20 +325,20 @@ Friend Class SerialTestStatusDisplay
         End Sub
 
         Public Function Add(item As T) As TChange
-            Dim minuend As T
+            Dim baseline As T
             ' Once the queue is full, the oldest item leaves. With size 25, the 26th item is
             ' compared with the 1st, which spans 25 steps.
             If _queue.Count >= _windowSize Then
-                minuend = _queue.Dequeue()
+                baseline = _queue.Dequeue()
             ElseIf _queue.Count > 0 Then
                 ' While filling, every item is compared with the first one added.
-                minuend = _queue.Peek()
+                baseline = _queue.Peek()
             Else
                 ' The very first item is compared with the default value of T.
-                minuend = Nothing
+                baseline = Nothing
             End If
             _queue.Enqueue(item)
-            Return _changeCalculator(minuend, item)
+            Return _changeCalculator(baseline, item)
         End Function
     End Class
 

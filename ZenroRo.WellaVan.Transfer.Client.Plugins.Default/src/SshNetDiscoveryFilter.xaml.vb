@@ -46,15 +46,15 @@ Public Class SshNetDiscoveryFilter
     End Sub
 
     Public Function GetParameters() As SshNetDiscoveryParameters
-        Dim ids As IEnumerable(Of String)
+        Dim names As IEnumerable(Of String)
         ' With no list present, the parameters carry no network names.
         If lstNetworks Is Nothing Then
-            ids = Enumerable.Empty(Of String)()
+            names = Enumerable.Empty(Of String)()
         Else
             ' This query is lazy, so the selection is read only when the names are enumerated. No
             ' selection gives an empty sequence.
-            ids = lstNetworks.SelectedItems.OfType(Of SshNetwork).Select(Function(spi) spi.Name)
+            names = lstNetworks.SelectedItems.OfType(Of SshNetwork).Select(Function(network) network.Name)
         End If
-        Return New SshNetDiscoveryParameters(ids) With {.FastSearch = FastSearch}
+        Return New SshNetDiscoveryParameters(names) With {.FastSearch = FastSearch}
     End Function
 End Class

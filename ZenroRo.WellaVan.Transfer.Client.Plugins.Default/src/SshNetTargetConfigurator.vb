@@ -97,9 +97,8 @@ Public NotInheritable Class SshNetTargetConfigurator
     End Function
 
     Public Overrides Function CanSaveChanges(targets As IEnumerable(Of Target)) As String
-        ' Each target must be a TransferItem whose Info is an SshNetTargetInfo, or the casts
-        ' throw.
-        Dim infos = targets.Select(Function(t) DirectCast(t, TransferItem).Info).Cast(Of SshNetTargetInfo)()
+        ' Each target's Info must be an SshNetTargetInfo, or the cast throws.
+        Dim infos = targets.Select(Function(t) t.Info).Cast(Of SshNetTargetInfo)()
 
         Dim errors = infos.Where(Function(i) Not String.IsNullOrEmpty(i.Error)).[Select](Function(i) i.Error)
 
@@ -370,9 +369,8 @@ Public NotInheritable Class SshNetTargetConfigurator
 #Region "Item Monitor Implementation"
 
     Public Sub ItemAdded(item As Target) Implements IItemMonitor(Of Target).ItemAdded
-        ' Items whose Info is not an SshNetTargetInfo are ignored, but every item must be a
-        ' TransferItem.
-        Dim info As SshNetTargetInfo = TryCast((DirectCast(item, TransferItem)).Info, SshNetTargetInfo)
+        ' Items whose Info is not an SshNetTargetInfo are ignored.
+        Dim info As SshNetTargetInfo = TryCast(item.Info, SshNetTargetInfo)
 
         If info IsNot Nothing Then
             ' Force a load attempt even if an earlier edit set the skip flag.

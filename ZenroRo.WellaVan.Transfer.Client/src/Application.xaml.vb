@@ -63,9 +63,6 @@ Partial Friend Class Application
     End Property
 
     Public Sub ForceSingleInstanceApplication()
-        Dim thisProc As Process = Process.GetCurrentProcess()
-        'in case user started app from a shortcut:
-        thisProc = Process.GetCurrentProcess()
         Dim procCollection As Process() = Process.GetProcessesByName("Transfer")
         If procCollection.Length > 0 Then
 
@@ -307,8 +304,8 @@ Partial Friend Class Application
                                ElseIf tf.IsCanceled Then
                                    tcs.TrySetCanceled()
                                Else
-                                   Dim _second As Task = second()
-                                   _second.ContinueWith(Sub(ts)
+                                   Dim secondTask As Task = second()
+                                   secondTask.ContinueWith(Sub(ts)
                                                             If ts.IsFaulted Then
                                                                 tcs.TrySetException(ts.Exception.InnerExceptions)
                                                             ElseIf ts.IsCanceled Then

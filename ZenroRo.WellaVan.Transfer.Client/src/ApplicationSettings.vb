@@ -158,11 +158,11 @@ Friend NotInheritable Class ApplicationSettings
       result.WebDirectory = xml.Elements(XName.Get("WebDirectory", "")).ValueOrDefault(DefaultWebDirectory)
       ' TasksDisplay is optional; when it is absent the collection stays empty, and only the first
       ' such element is read.
-      Dim filtersXml As XElement = xml.Elements(XName.Get("TasksDisplay", "")).FirstOrDefault()
-      If filtersXml IsNot Nothing Then
+      Dim tasksDisplayXml As XElement = xml.Elements(XName.Get("TasksDisplay", "")).FirstOrDefault()
+      If tasksDisplayXml IsNot Nothing Then
          ' A task with a missing or malformed child makes Guid.Parse or Boolean.Parse throw, so no
          ' settings are returned.
-         For Each t As XElement In filtersXml.Elements(XName.Get("Task", ""))
+         For Each t As XElement In tasksDisplayXml.Elements(XName.Get("Task", ""))
             result._tasksDisplay.Add(New TaskDisplay(Guid.Parse(t.<Id>.Value), _
                Boolean.Parse(t.<ShowFull>.Value), _
                Boolean.Parse(t.<ShowInfo>.Value)))

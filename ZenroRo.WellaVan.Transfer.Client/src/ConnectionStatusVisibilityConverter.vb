@@ -26,23 +26,23 @@ Public NotInheritable Class ConnectionStatusVisibilityConverter
       Try
          ' A value that cannot be cast throws InvalidCastException, which is caught below and
          ' gives UnsetValue.
-         Dim sourceError As ConnectionStatus = CType(value, ConnectionStatus)
-         Dim parameterError As ConnectionStatus
+         Dim sourceStatus As ConnectionStatus = CType(value, ConnectionStatus)
+         Dim parameterStatus As ConnectionStatus
          ' A parameter set in XAML arrives as a string. Enum.TryParse takes a member name
          ' (case-sensitive) or a numeric string.
          Dim parameterString As String = TryCast(parameter, String)
 
          If parameterString IsNot Nothing Then
-            If Not [Enum].TryParse(parameterString, parameterError) Then
+            If Not [Enum].TryParse(parameterString, parameterStatus) Then
                Return DependencyProperty.UnsetValue
             End If
          Else
             ' A parameter that is neither a string nor castable to ConnectionStatus is also caught
             ' as InvalidCastException.
-            parameterError = CType(parameter, ConnectionStatus)
+            parameterStatus = CType(parameter, ConnectionStatus)
          End If
 
-         If sourceError = parameterError Then
+         If sourceStatus = parameterStatus Then
             Return Visibility.Visible
          Else
             ' Hidden rather than Collapsed, so the element keeps its layout space while not shown.

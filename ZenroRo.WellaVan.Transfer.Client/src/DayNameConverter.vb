@@ -23,10 +23,10 @@ Public NotInheritable Class DayNameConverter
                            ByVal targetType As Type, _
                            ByVal parameter As Object, _
                            ByVal culture As CultureInfo) As Object Implements IValueConverter.Convert
-      Dim sourceError As DayOfWeek
+      Dim day As DayOfWeek
       Try
          ' A value that cannot be cast to DayOfWeek gives UnsetValue instead of throwing.
-         sourceError = CType(value, DayOfWeek)
+         day = CType(value, DayOfWeek)
       Catch ex As InvalidCastException
          Return DependencyProperty.UnsetValue
       End Try
@@ -37,10 +37,10 @@ Public NotInheritable Class DayNameConverter
 
       ' Guards against integers outside DayOfWeek, for example 7 or -1, which would index past the
       ' array.
-      If sourceError < 0 OrElse sourceError >= dayNames.Length Then
+      If day < 0 OrElse day >= dayNames.Length Then
          Return DependencyProperty.UnsetValue
       Else
-         Return dayNames(sourceError)
+         Return dayNames(day)
       End If
    End Function
 

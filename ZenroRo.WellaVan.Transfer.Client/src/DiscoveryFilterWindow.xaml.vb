@@ -12,8 +12,6 @@ Partial Class DiscoveryFilterWindow
 	End Sub
 
 	Private Sub DiscoveryFilterWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
-		Dim dataContext = Me.DataContext
-
 		UpdateFilters()
 	End Sub
 

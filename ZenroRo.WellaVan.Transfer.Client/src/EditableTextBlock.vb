@@ -104,32 +104,32 @@ Public Class EditableTextBlock
 		' Changing IsEditable does not re-run the coercion of IsInEditMode, so an edit in
 		' progress is ended here explicitly.
 		If Not CBool(e.NewValue) Then
-			Dim parent As EditableTextBlock = TryCast(d, EditableTextBlock)
-			If parent IsNot Nothing Then
-				parent.IsInEditMode = False
+			Dim block As EditableTextBlock = TryCast(d, EditableTextBlock)
+			If block IsNot Nothing Then
+				block.IsInEditMode = False
 			End If
 		End If
 	End Sub
 
 	Private Shared Sub OnEditModeChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
-		Dim parent As EditableTextBlock = TryCast(d, EditableTextBlock)
-		If parent Is Nothing Then
+		Dim block As EditableTextBlock = TryCast(d, EditableTextBlock)
+		If block Is Nothing Then
 			Exit Sub
 		End If
 
 		If CBool(e.NewValue) Then
 			' Snapshot taken on entry so Escape can restore it.
-			parent._oldText = parent.Text
+			block._oldText = block.Text
 		End If
 	End Sub
 
 	Private Shared Function CoerceEditMode(d As DependencyObject, baseValue As Object) As Object
-		Dim parent As EditableTextBlock = TryCast(d, EditableTextBlock)
-		If parent Is Nothing Then
+		Dim block As EditableTextBlock = TryCast(d, EditableTextBlock)
+		If block Is Nothing Then
 			Return baseValue
 		End If
 
-		If parent.IsEditable Then
+		If block.IsEditable Then
 			Return baseValue
 		End If
 
@@ -137,22 +137,22 @@ Public Class EditableTextBlock
 	End Function
 
 	Private Shared Sub UpdateFormattedText(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
-		Dim parent As EditableTextBlock = TryCast(d, EditableTextBlock)
-		If parent Is Nothing Then
+		Dim block As EditableTextBlock = TryCast(d, EditableTextBlock)
+		If block Is Nothing Then
 			Exit Sub
 		End If
 
 		Dim formattedText As String
 
-		If String.IsNullOrEmpty(parent.TextFormat) Then
-			formattedText = parent.Text
+		If String.IsNullOrEmpty(block.TextFormat) Then
+			formattedText = block.Text
 		Else
 			' For example, TextFormat "Name: {0}" with Text "abc" gives "Name: abc". A
 			' malformed format string throws FormatException here.
-			formattedText = String.Format(CultureInfo.CurrentCulture, parent.TextFormat, parent.Text)
+			formattedText = String.Format(CultureInfo.CurrentCulture, block.TextFormat, block.Text)
 		End If
 
-		parent.SetValue(FormattedTextPropertyKey, formattedText)
+		block.SetValue(FormattedTextPropertyKey, formattedText)
 	End Sub
 
 	Public Overrides Sub OnApplyTemplate()

@@ -21,16 +21,16 @@ Friend NotInheritable Class GroupedTargetDisplay
 
         _name = name
         _control = configurator.CreateControl()
-        Dim ba As New List(Of Button)
+        Dim buttons As New List(Of Button)
         ' One button is built per additional action, labelled with the action's Name.
         For Each act In configurator.AdditionalActions()
             Dim b As New Button
             b.Content = act.Name
             ' Each loop pass has its own act variable, so every button invokes its own action.
             AddHandler b.Click, Sub(sender, e) act.Action.Invoke()
-            ba.Add(b)
+            buttons.Add(b)
         Next
-        _actions = ba.AsReadOnly()
+        _actions = buttons.AsReadOnly()
         _targets = targets
 
         ' ItemsSource is bound to the given sequence itself, so the control shows whatever

@@ -30,19 +30,19 @@ Public NotInheritable Class MonthNameConverter
     End Function
 
     Public Function ConvertBack(value As Object, targetType As System.Type, parameter As Object, culture As CultureInfo) As Object Implements System.Windows.Data.IValueConverter.ConvertBack
-        Dim m As String
+        Dim monthName As String
         Try
-            m = CStr(value)
+            monthName = CStr(value)
         Catch e As InvalidCastException
             Return DependencyProperty.UnsetValue
         End Try
-        If String.IsNullOrEmpty(m) Then
+        If String.IsNullOrEmpty(monthName) Then
             Return DependencyProperty.UnsetValue
         End If
         ' This searches the unfiltered array. Indices still line up because the empty slot,
         ' when present, is the thirteenth. The match is exact, so "March" gives 3 under en-US
         ' but "march" gives UnsetValue.
-        Dim index = Array.IndexOf(culture.DateTimeFormat.MonthNames, m)
+        Dim index = Array.IndexOf(culture.DateTimeFormat.MonthNames, monthName)
         If index >= 0 Then
             Return index + 1
         End If

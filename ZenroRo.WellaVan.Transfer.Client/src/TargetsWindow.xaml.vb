@@ -83,8 +83,8 @@ Partial Class TargetsWindow
 			Exit Sub
 		End If
 
-		Dim manager = DirectCast(Me.DataContext, TargetsViewModel)
-		manager.AddTarget(name)
+		Dim viewModel = DirectCast(Me.DataContext, TargetsViewModel)
+		viewModel.AddTarget(name)
 	End Sub
 
 	Private Sub OnCanExecuteDelete(ByVal sender As Object, ByVal e As CanExecuteRoutedEventArgs)

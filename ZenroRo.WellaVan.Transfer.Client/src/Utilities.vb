@@ -32,7 +32,7 @@ Friend Module Utilities
     Public Function HasVerticalOrientation(itemContainer As FrameworkElement) As Boolean
 
         ' We'll just assume a vertical orientation by default.
-        Dim _retVal As Boolean = True
+        Dim isVertical As Boolean = True
 
         If itemContainer IsNot Nothing Then
 
@@ -45,15 +45,15 @@ Friend Module Utilities
             ' InlineAssignHelper assigns and tests in one expression, so each cast result is
             ' kept for the Orientation read.
             If InlineAssignHelper(stackPanel, TryCast(parent, StackPanel)) IsNot Nothing Then
-                _retVal = stackPanel.Orientation = System.Windows.Controls.Orientation.Vertical
+                isVertical = stackPanel.Orientation = System.Windows.Controls.Orientation.Vertical
             Else
                 If InlineAssignHelper(wrapPanel, TryCast(parent, WrapPanel)) IsNot Nothing Then
-                    _retVal = wrapPanel.Orientation = System.Windows.Controls.Orientation.Vertical
+                    isVertical = wrapPanel.Orientation = System.Windows.Controls.Orientation.Vertical
                 End If
             End If
         End If
 
-        Return _retVal
+        Return isVertical
 
     End Function
 
@@ -90,8 +90,8 @@ Friend Module Utilities
             Else
                 ' Stops at the first manipulator that reports success, so a source is only
                 ' ever inserted into once.
-                For Each _impl In _manipulators
-                    If _impl.TryInsertItem(liveItemsSource, insertionIndex, itemToInsert) Then Return
+                For Each manipulator In _manipulators
+                    If manipulator.TryInsertItem(liveItemsSource, insertionIndex, itemToInsert) Then Return
                 Next
             End If
 
@@ -103,30 +103,30 @@ Friend Module Utilities
     ''' </summary>
     Public Function RemoveItemFromItemsControl(itemsControl As ItemsControl, itemToRemove As Object) As Integer
 
-        Dim _retVal As Integer = -1
+        Dim removedIndex As Integer = -1
 
         If itemToRemove IsNot Nothing Then
 
             ' Find which collection to remove from.
 
             ' Check to see of the ItemsControl is just showing a raw collection of UI.
-            _retVal = itemsControl.Items.IndexOf(itemToRemove)
+            removedIndex = itemsControl.Items.IndexOf(itemToRemove)
             ' The index comes from Items, which is the view order. For a CollectionView source
             ' it is replaced below by the index in SourceCollection.
-            If _retVal <> -1 Then
+            If removedIndex <> -1 Then
 
                 ' Otherwise we are databound and need to remove a piece of data from
                 ' the live collection underneath it.
                 Dim liveItemsSource = itemsControl.ItemsSource
 
                 If liveItemsSource Is Nothing Then
-                    itemsControl.Items.RemoveAt(_retVal)
+                    itemsControl.Items.RemoveAt(removedIndex)
                 Else
-                    ' _retVal is passed ByRef, so a manipulator can overwrite the returned
+                    ' removedIndex is passed ByRef, so a manipulator can overwrite the returned
                     ' index. The CollectionView manipulator writes -1 when the item is absent
                     ' from its source.
-                    For Each _impl In _manipulators
-                        If _impl.TryRemoveItem(liveItemsSource, itemToRemove, _retVal) Then Exit For
+                    For Each manipulator In _manipulators
+                        If manipulator.TryRemoveItem(liveItemsSource, itemToRemove, removedIndex) Then Exit For
                     Next
                 End If
 
@@ -134,7 +134,7 @@ Friend Module Utilities
 
         End If
 
-        Return _retVal
+        Return removedIndex
 
     End Function
 
@@ -210,19 +210,19 @@ Friend Module Utilities
 
             ' Finds IList(Of T) by name so the element type can be checked without knowing T
             ' at compile time.
-            Dim _listInterface As Type = itemsSource.[GetType]().[GetInterface]("IList`1")
-            If _listInterface Is Nothing Then Return False
+            Dim listInterface As Type = itemsSource.[GetType]().[GetInterface]("IList`1")
+            If listInterface Is Nothing Then Return False
             ' Expects a non-Nothing itemToInsert; GetType on Nothing would throw. The public
             ' callers already reject Nothing.
-            Return _listInterface.GetGenericArguments()(0).IsAssignableFrom(itemToInsert.[GetType]())
+            Return listInterface.GetGenericArguments()(0).IsAssignableFrom(itemToInsert.[GetType]())
         End Function
 
         Public Function TryInsertItem(itemsSource As Object, insertionIndex As Integer, itemToInsert As Object) As Boolean Implements IListManipulator.TryInsertItem
 
             Dim iListType As Type = itemsSource.[GetType]()
 
-            Dim _listInterface As Type = iListType.[GetInterface]("IList`1")
-            If _listInterface Is Nothing Then Return False
+            Dim listInterface As Type = iListType.[GetInterface]("IList`1")
+            If listInterface Is Nothing Then Return False
 
             ' Called through reflection, so an exception from Insert reaches the caller
             ' wrapped in a TargetInvocationException.
@@ -235,8 +235,8 @@ Friend Module Utilities
 
             Dim iListType As Type = itemsSource.[GetType]()
 
-            Dim _listInterface As Type = iListType.[GetInterface]("IList`1")
-            If _listInterface Is Nothing Then Return False
+            Dim listInterface As Type = iListType.[GetInterface]("IList`1")
+            If listInterface Is Nothing Then Return False
 
             iListType.[GetMethod]("RemoveAt").Invoke(itemsSource, New Object() {removalIndex})
             Return True
@@ -256,10 +256,10 @@ Friend Module Utilities
         End Sub
 
         Public Function CanInsertItem(itemsSource As Object, itemToInsert As Object) As Boolean Implements IListManipulator.CanInsertItem
-            Dim _collectionView = TryCast(itemsSource, CollectionView)
-            If _collectionView Is Nothing Then Return False
+            Dim view = TryCast(itemsSource, CollectionView)
+            If view Is Nothing Then Return False
 
-            Return Me._manipulators.Any(Function(m) m.CanInsertItem(_collectionView.SourceCollection, itemToInsert))
+            Return Me._manipulators.Any(Function(m) m.CanInsertItem(view.SourceCollection, itemToInsert))
         End Function
 
         ''' <summary>
@@ -267,24 +267,24 @@ Friend Module Utilities
         ''' accepted its SourceCollection. This still ends the outer search.
         ''' </summary>
         Public Function TryInsertItem(itemsSource As Object, insertionIndex As Integer, itemToInsert As Object) As Boolean Implements IListManipulator.TryInsertItem
-            Dim _collectionView = TryCast(itemsSource, CollectionView)
-            If _collectionView Is Nothing Then Return False
+            Dim view = TryCast(itemsSource, CollectionView)
+            If view Is Nothing Then Return False
 
             ' Puts the item into the source of the CollectionView
-            For Each _impl In Me._manipulators
-                If _impl.TryInsertItem(_collectionView.SourceCollection, insertionIndex, itemToInsert) Then Exit For
+            For Each manipulator In Me._manipulators
+                If manipulator.TryInsertItem(view.SourceCollection, insertionIndex, itemToInsert) Then Exit For
             Next
 
             Return True
         End Function
 
         Public Function TryRemoveItem(itemsSource As Object, itemToRemove As Object, ByRef removalIndex As Integer) As Boolean Implements IListManipulator.TryRemoveItem
-            Dim _collectionView = TryCast(itemsSource, CollectionView)
-            If _collectionView Is Nothing Then Return False
+            Dim view = TryCast(itemsSource, CollectionView)
+            If view Is Nothing Then Return False
 
             ' Recomputes the index against SourceCollection, because a sorted or filtered
             ' view's index can point at a different source item.
-            removalIndex = IndexOf(_collectionView.SourceCollection, itemToRemove)
+            removalIndex = IndexOf(view.SourceCollection, itemToRemove)
             ' An item missing from the source counts as handled, so no other manipulator tries
             ' to remove it.
             If removalIndex < 0 Then
@@ -292,8 +292,8 @@ Friend Module Utilities
             End If
 
             ' Removes the item from the source of the CollectionView
-            For Each _impl In Me._manipulators
-                If _impl.TryRemoveItem(_collectionView.SourceCollection, itemToRemove, removalIndex) Then Exit For
+            For Each manipulator In Me._manipulators
+                If manipulator.TryRemoveItem(view.SourceCollection, itemToRemove, removalIndex) Then Exit For
             Next
 
             Return True
@@ -305,12 +305,12 @@ Friend Module Utilities
         ''' </summary>
         Private Shared Function IndexOf(items As System.Collections.IEnumerable, item As Object) As Integer
             If item Is Nothing Then Return -1
-            Dim _index As Integer
+            Dim index As Integer
 
-            For Each _current In items
-                If item.Equals(_current) Then Return _index
+            For Each current In items
+                If item.Equals(current) Then Return index
 
-                _index += 1
+                index += 1
             Next
             Return -1
         End Function

@@ -11,7 +11,7 @@ Namespace Model
 
         Private _disposed As Boolean
 
-        Private ReadOnly _client As ChannelFactory(Of T)
+        Private ReadOnly _factory As ChannelFactory(Of T)
 
 #Region "Constructors"
         Protected Sub New(uri As String)
@@ -21,7 +21,7 @@ Namespace Model
             ' throws from New Uri.
             If String.IsNullOrEmpty(uri) Then Throw New ArgumentException("Uri cannot be blank.", "uri")
 
-            Me._client = New ChannelFactory(Of T)(WcfBindingHelper.CreateDefaultBinding(), WcfBindingHelper.CreateEndpoint(New Uri(uri)))
+            Me._factory = New ChannelFactory(Of T)(WcfBindingHelper.CreateDefaultBinding(), WcfBindingHelper.CreateEndpoint(New Uri(uri)))
 
         End Sub
 #End Region
@@ -38,7 +38,7 @@ Namespace Model
                 If disposing Then
 
                     Me._disposed = True
-                    If Me._client IsNot Nothing Then Me._client.AbortOrClose()
+                    If Me._factory IsNot Nothing Then Me._factory.AbortOrClose()
 
                 End If
 
@@ -56,24 +56,24 @@ Namespace Model
 
             If operation Is Nothing Then Throw New ArgumentNullException("operation")
 
-            Dim _client As T = Nothing
-            Dim _communicationObject As ICommunicationObject = Nothing
+            Dim channel As T = Nothing
+            Dim communicationObject As ICommunicationObject = Nothing
             Try
 
-                _client = Me._client.CreateChannel()
+                channel = Me._factory.CreateChannel()
                 ' T is expected to be the service contract. The channel returned by CreateChannel
                 ' implements ICommunicationObject, which gives Close and Abort.
-                _communicationObject = DirectCast(_client, ICommunicationObject)
+                communicationObject = DirectCast(channel, ICommunicationObject)
 
-                operation.Invoke(_client)
+                operation.Invoke(channel)
 
-                _communicationObject.Close()
+                communicationObject.Close()
 
             Catch ex As CommunicationException
 
                 ' A channel that failed is aborted rather than closed, because Close on a faulted
                 ' channel throws as well. Throw keeps the original stack trace.
-                If _communicationObject IsNot Nothing Then _communicationObject.Abort()
+                If communicationObject IsNot Nothing Then communicationObject.Abort()
 
                 Throw
 
@@ -85,25 +85,25 @@ Namespace Model
 
             If operation Is Nothing Then Throw New ArgumentNullException("operation")
 
-            Dim _client As T = Nothing
-            Dim _communicationObject As ICommunicationObject = Nothing
+            Dim channel As T = Nothing
+            Dim communicationObject As ICommunicationObject = Nothing
             Try
 
-                _client = Me._client.CreateChannel()
+                channel = Me._factory.CreateChannel()
 
-                _communicationObject = DirectCast(_client, ICommunicationObject)
+                communicationObject = DirectCast(channel, ICommunicationObject)
 
-                Dim _retVal As TResult = operation.Invoke(_client)
+                Dim result As TResult = operation.Invoke(channel)
 
                 ' The result is read before Close, so the returned value does not depend on the
                 ' channel still being open.
-                _communicationObject.Close()
+                communicationObject.Close()
 
-                Return _retVal
+                Return result
 
             Catch ex As CommunicationException
 
-                If _communicationObject IsNot Nothing Then _communicationObject.Abort()
+                If communicationObject IsNot Nothing Then communicationObject.Abort()
 
                 Throw
 

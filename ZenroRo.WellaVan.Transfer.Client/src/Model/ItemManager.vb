@@ -105,23 +105,23 @@ Namespace Model
             If propertyChain.Length = 1 Then
                 item.GetType().GetProperty(propertyChain(0)).SetValue(item, newValue, Nothing)
             Else
-                Dim obj As Object
+                Dim propertyValue As Object
                 Dim m = _indexerPattern.Match(propertyChain(0))
                 If m.Success Then
                     Dim propName = m.Groups(1).Value
                     ' A digit run too large for Integer makes Parse throw OverflowException.
                     Dim idx = Integer.Parse(m.Groups(2).Value, CultureInfo.InvariantCulture)
-                    obj = item.GetType().GetProperty(propName).GetValue(item, Nothing)
-                    obj = DirectCast(obj, IList)(idx)
+                    propertyValue = item.GetType().GetProperty(propName).GetValue(item, Nothing)
+                    propertyValue = DirectCast(propertyValue, IList)(idx)
                 Else
-                    obj = item.GetType().GetProperty(propertyChain(0)).GetValue(item, Nothing)
+                    propertyValue = item.GetType().GetProperty(propertyChain(0)).GetValue(item, Nothing)
                 End If
 
                 ' A VB array bound is the upper index, so this holds one fewer element than
                 ' propertyChain: the path minus its first segment.
                 Dim chain(propertyChain.Length - 1 - 1) As String
                 Array.Copy(propertyChain, 1, chain, 0, chain.Length)
-                SetPropertyValue(obj, newValue, chain)
+                SetPropertyValue(propertyValue, newValue, chain)
             End If
         End Sub
 

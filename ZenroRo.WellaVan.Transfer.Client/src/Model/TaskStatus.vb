@@ -363,10 +363,10 @@ Namespace Model
                 Dim selection = _fileSelector(_task.Info).Where(Function(tf) Not String.IsNullOrWhiteSpace(tf.OriginalName) AndAlso IO.File.Exists(tf.OriginalName))
 
                 ' Add file watchers to the selected files if this is a useful type.
-                Dim fileObervables = selection.Select(Function(tf) Observable.Timer(TimeSpan.FromSeconds(2), TimeSpan.FromSeconds(5)).Throttle(TimeSpan.FromSeconds(2)).Select(Function(u) IsFileModified(tf))).ToList()
-                If fileObervables.Count > 0 Then
+                Dim fileObservables = selection.Select(Function(tf) Observable.Timer(TimeSpan.FromSeconds(2), TimeSpan.FromSeconds(5)).Throttle(TimeSpan.FromSeconds(2)).Select(Function(u) IsFileModified(tf))).ToList()
+                If fileObservables.Count > 0 Then
                     ' Combine all file observables to indicate whether at least one file has been modified.
-                    _fileWatchers.Disposable = fileObervables.Aggregate(Function(l, r) l.CombineLatest(r, Function(lb, rb) lb Or rb)).Subscribe(CType(Sub(b) HasModifiedFile = b, Action(Of Boolean)))
+                    _fileWatchers.Disposable = fileObservables.Aggregate(Function(l, r) l.CombineLatest(r, Function(lb, rb) lb Or rb)).Subscribe(CType(Sub(b) HasModifiedFile = b, Action(Of Boolean)))
                 Else
                     ' Cancel any remaining file watchers.
                     _fileWatchers.Disposable = Disposable.Empty
@@ -424,7 +424,7 @@ Namespace Model
                     Next
                 Next
 
-                ' Remove the groups (this will dispose of their child objects)
+                ' Remove the groups (their child objects are not disposed here)
                 For Each tg In oldGroups
                     _targets.Remove(tg)
                 Next

@@ -81,15 +81,15 @@ Namespace ServiceClients
                     _factory = creator.Invoke
                 End If
 
-                Dim sc As T = Nothing
+                Dim channel As T = Nothing
                 ' This is set before the first trace so every message names this endpoint.
                 _traceUri = _factory.Endpoint.Address.Uri
                 Try
                     TraceWithUri(TraceEventType.Verbose, 0, "Attempting subscription to {0}.")
-                    sc = _factory.CreateChannel
-                    _subscribe.Invoke(sc)
+                    channel = _factory.CreateChannel
+                    _subscribe.Invoke(channel)
                     ' The Faulted handler is attached only after the subscribe call has succeeded.
-                    AddHandler DirectCast(sc, ICommunicationObject).Faulted, Sub(sender, e)
+                    AddHandler DirectCast(channel, ICommunicationObject).Faulted, Sub(sender, e)
                                                                                  ' After disposal a fault is only traced, so a
                                                                                  ' disposed subscription never reconnects.
                                                                                  If _disposable.IsDisposed Then
@@ -113,13 +113,13 @@ Namespace ServiceClients
                     Return System.Reactive.Disposables.Disposable.Create(
                         Sub()
                             TraceWithUri(TraceEventType.Verbose, 0, "Ending subscription to {0}.")
-                            Dim comm = DirectCast(sc, ICommunicationObject)
+                            Dim comm = DirectCast(channel, ICommunicationObject)
                             If comm.State = CommunicationState.Faulted Then
                                 TraceWithUri(TraceEventType.Warning, 0, "Subscription to {0} faulted, aborting.")
                                 comm.Abort()
                             ElseIf comm.State <> CommunicationState.Closed Then
                                 Try
-                                    _unsubscribe.Invoke(sc)
+                                    _unsubscribe.Invoke(channel)
                                     comm.Close()
                                     TraceWithUri(TraceEventType.Stop, 0, "Unsubscription from {0} succeeded, closing.")
                                 Catch ex As CommunicationException
@@ -148,10 +148,10 @@ Namespace ServiceClients
                     ' Only CommunicationException leads to a retry; other exceptions are not
                     ' caught here.
                     TraceWithUri(TraceEventType.Verbose, 0, "Subscription to {0} failed, rescheduling.")
-                    ' sc is Nothing when CreateChannel itself failed. A channel that was created
+                    ' channel is Nothing when CreateChannel itself failed. A channel that was created
                     ' is aborted, not closed.
-                    If sc IsNot Nothing Then
-                        Dim comm = DirectCast(sc, ICommunicationObject)
+                    If channel IsNot Nothing Then
+                        Dim comm = DirectCast(channel, ICommunicationObject)
                         comm.Abort()
                     End If
                     ' The SerialDisposable holds this schedule, so disposing it cancels the

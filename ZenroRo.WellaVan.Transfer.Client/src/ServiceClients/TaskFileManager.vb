@@ -30,11 +30,11 @@ Namespace ServiceClients
         Public Sub UpdateFiles(id As Guid, files As IEnumerable(Of TaskFile))
             Dim workingTaskFiles = files.Where(Function(tf) String.Equals(tf.OriginalComputer, Environment.MachineName, StringComparison.Ordinal) OrElse IsAvailableUncFile(tf)).ToArray()
             Dim addOrUpdate = CheckTaskFiles(id, Array.ConvertAll(workingTaskFiles, Function(tf) TaskFile.FromOriginalFile(tf.OriginalName)))
-            Dim files2 = addOrUpdate.ToDictionary(Function(f) f.OriginalName, Function(f) f, StringComparer.OrdinalIgnoreCase)
-            For Each tf In files.Where(Function(x) Not String.IsNullOrEmpty(x.OriginalName) AndAlso files2.ContainsKey(x.OriginalName))
-                files2(tf.OriginalName).CopyTo(tf)
+            Dim requestedFiles = addOrUpdate.ToDictionary(Function(f) f.OriginalName, Function(f) f, StringComparer.OrdinalIgnoreCase)
+            For Each tf In files.Where(Function(x) Not String.IsNullOrEmpty(x.OriginalName) AndAlso requestedFiles.ContainsKey(x.OriginalName))
+                requestedFiles(tf.OriginalName).CopyTo(tf)
             Next
-            UpdateTaskFiles(TaskFileData.Create(id, files2.Keys))
+            UpdateTaskFiles(TaskFileData.Create(id, requestedFiles.Keys))
         End Sub
 
         Private Shared Function IsAvailableUncFile(file As TaskFile) As Boolean

@@ -57,7 +57,6 @@ Friend Class AddTaskWindow
     End Property
 
     Private Sub AddTaskWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles MyBase.Loaded
-        Dim viewModel = DataContext
         ' Subscribed before the first navigation so the first page also gets the view model.
         AddHandler frmNav.Navigated, AddressOf SetPageDataContext
         Navigate(New Uri(ConfigPageAddress, UriKind.RelativeOrAbsolute), "", TargetPageName)

@@ -294,7 +294,7 @@ Partial Class MainWindow
 		' The placeholder CUSTID in the configured URL is replaced by the customer ID.
 		strUrl = strUrl.Replace("CUSTID", strCustomerID)
 
-		Dim strAllMynews As String = ""
+		Dim summary As String = ""
 		vm.LastTransferStatus = "Querying Web page at: " & DateTime.Now
 		' These are process-wide settings and apply to every later ServicePointManager request,
 		' not just this one.
@@ -313,15 +313,15 @@ Partial Class MainWindow
 			' When the count is zero the results list is ignored and only the error text decides
 			' the message.
 			If MyFileList.count > 0 Then
-				For Each files As CollectionInfo In MyFileList.results
+				For Each entry As CollectionInfo In MyFileList.results
 					Dim dt As DateTime
-					Dim strMyDate As String = files.last_updated
+					Dim strMyDate As String = entry.last_updated
 					' The last six characters are dropped before parsing, so a value shorter than
 					' six characters throws here and faults the whole download; entries whose date
 					' does not parse are skipped without a line in the summary.
 					Dim blnGoodDate As Boolean = DateTime.TryParseExact(strMyDate.Remove(strMyDate.Length - 6, 6), "yyyy:MM:dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.AllowWhiteSpaces, dt)
 					If blnGoodDate Then
-						Dim strFilename As String = strLocalDirectory & "\" & files.name
+						Dim strFilename As String = strLocalDirectory & "\" & entry.name
 						' Entries whose name resolves outside the local folder are skipped and get
 						' no line in the summary.
 						If Directory.Exists(strLocalDirectory) AndAlso IsInsideDirectory(strLocalDirectory, strFilename) Then
@@ -330,37 +330,37 @@ Partial Class MainWindow
 								' works because every download below stamps the file with the same
 								' parsed time.
 								If File.GetLastWriteTime(strFilename) = dt Then
-									vm.LastTransferStatus = "File already exists: " & files.name
-									strAllMynews &= "File already exists: " & files.name & vbCrLf
+									vm.LastTransferStatus = "File already exists: " & entry.name
+									summary &= "File already exists: " & entry.name & vbCrLf
 								Else
-									vm.LastTransferStatus = "Downloading file: " & files.name
-									Await client.DownloadFileTaskAsync(files.download, strFilename)
-									strAllMynews &= "Downloaded file: " & files.name & vbCrLf
-									vm.LastTransferStatus = "Downloaded file: " & files.name
+									vm.LastTransferStatus = "Downloading file: " & entry.name
+									Await client.DownloadFileTaskAsync(entry.download, strFilename)
+									summary &= "Downloaded file: " & entry.name & vbCrLf
+									vm.LastTransferStatus = "Downloaded file: " & entry.name
 									' Stamping the write time with the service's date is what lets
 									' the next run skip this file.
 									File.SetLastWriteTime(strFilename, dt)
 								End If
 							Else
-								vm.LastTransferStatus = "Downloading file: " & files.name
-								Await client.DownloadFileTaskAsync(files.download, strFilename)
-								strAllMynews &= "Downloaded file: " & files.name & vbCrLf
-								vm.LastTransferStatus = "Downloaded file: " & files.name
+								vm.LastTransferStatus = "Downloading file: " & entry.name
+								Await client.DownloadFileTaskAsync(entry.download, strFilename)
+								summary &= "Downloaded file: " & entry.name & vbCrLf
+								vm.LastTransferStatus = "Downloaded file: " & entry.name
 								File.SetLastWriteTime(strFilename, dt)
 							End If
 						End If
 					End If
 
-				Next files
+				Next entry
 			Else
 				If MyFileList.error.Contains("invalid request") Then
-					strAllMynews = "No data found for CustomerID: " & strCustomerID
+					summary = "No data found for CustomerID: " & strCustomerID
 				Else
-					strAllMynews = "Unknow error on request for list of files: " & strContentList
+					summary = "Unknow error on request for list of files: " & strContentList
 				End If
 			End If
 		End Using
-		Return strAllMynews
+		Return summary
 
 	End Function
 

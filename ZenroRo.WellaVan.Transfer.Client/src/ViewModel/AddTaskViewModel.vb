@@ -30,7 +30,7 @@ Namespace ViewModel
         Private ReadOnly _fileManager As TaskFileManager
         Private ReadOnly _executor As IExecutionManager
         Private ReadOnly _editingTask As Task
-        Private ReadOnly _annonymousGroup As TargetGroup
+        Private ReadOnly _anonymousGroup As TargetGroup
 
         Private _taskName As String
         Private ReadOnly _targets As ReadOnlyObservableCollection(Of TargetGroupSelector)
@@ -60,7 +60,7 @@ Namespace ViewModel
             _executor = executor
 
             Dim targetGroups = New ObservableCollection(Of TargetGroupSelector)()
-            For Each group In TargetGroup.GroupTargets(targets, _annonymousGroup)
+            For Each group In TargetGroup.GroupTargets(targets, _anonymousGroup)
                 targetGroups.Add(New TargetGroupSelector(group))
             Next
 
@@ -69,13 +69,13 @@ Namespace ViewModel
         End Sub
 
         Public Sub New(connectedStatusUpdate As Action(Of ConnectionStatus),
-                       editors As IEnumerable(Of Lazy(Of ITaskInfoConfigurator, ITransferItemMetadata)),
+                       configurators As IEnumerable(Of Lazy(Of ITaskInfoConfigurator, ITransferItemMetadata)),
                        targets As ObservableCollection(Of Target),
                        manager As TaskManager,
                        fileManager As TaskFileManager,
                        executor As IExecutionManager,
                        task As Task)
-            Me.New(connectedStatusUpdate, editors, targets, manager, fileManager, executor)
+            Me.New(connectedStatusUpdate, configurators, targets, manager, fileManager, executor)
 
             TaskName = task.Name
             ' SelectedType must be set before colour, schedule and info. Its setter resets all
@@ -297,7 +297,7 @@ Namespace ViewModel
                                       For Each target In targetChanges.Added
                                           ' The anonymous group's own Id is never passed to
                                           ' AddTarget.
-                                          If target <> _annonymousGroup.Id Then
+                                          If target <> _anonymousGroup.Id Then
                                               _manager.AddTarget(_editingTask.Id, target)
                                           End If
                                       Next
@@ -336,7 +336,7 @@ Namespace ViewModel
                                       End If
 
                                       For Each target In TargetSelector.GetSelected(Targets)
-                                          If target.Id <> _annonymousGroup.Id Then
+                                          If target.Id <> _anonymousGroup.Id Then
                                               _manager.AddTarget(task.Id, target.Id)
                                           End If
                                       Next

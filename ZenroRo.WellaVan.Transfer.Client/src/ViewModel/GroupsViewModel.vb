@@ -22,15 +22,15 @@ Namespace ViewModel
             Dim allGroup As TargetGroup = Nothing
             ' allGroup receives the All group found by GroupTargets. When there is none, an empty
             ' group is appended so the last-item rule still holds.
-            Dim targetList = TargetGroup.GroupTargets(targets, allGroup).ToList()
+            Dim groupList = TargetGroup.GroupTargets(targets, allGroup).ToList()
             If (allGroup Is Nothing) Then
-                targetList.Add(New TargetGroup())
-            ElseIf (targetList(targetList.Count - 1) IsNot allGroup) Then
-                targetList.Add(allGroup)
+                groupList.Add(New TargetGroup())
+            ElseIf (groupList(groupList.Count - 1) IsNot allGroup) Then
+                groupList.Add(allGroup)
             End If
             ' Groups are cloned so renames and membership changes stay off the originals until
             ' SaveChanges. The Target objects themselves are shared, not copied.
-            _groups = New ObservableCollection(Of TargetGroup)(targetList.Select(AddressOf CloneGroup))
+            _groups = New ObservableCollection(Of TargetGroup)(groupList.Select(AddressOf CloneGroup))
             Dim view As New ListCollectionView(_groups)
             ' The view sorts by name, ignoring case, with empty names last. Its order therefore
             ' differs from _groups, and only _groups keeps All at the end.
@@ -108,12 +108,12 @@ Namespace ViewModel
 
         Private Shared Function CloneGroup(group As TargetGroup) As TargetGroup
             If (group Is Nothing) Then Return Nothing
-            Dim grp As New TargetGroup(group.Id) With {.Name = group.Name}
+            Dim clone As New TargetGroup(group.Id) With {.Name = group.Name}
             For Each target In group.Children
-                grp.Children.Add(target)
+                clone.Children.Add(target)
             Next
 
-            Return grp
+            Return clone
         End Function
 
         Private Shared Function CheckNames(groups As IEnumerable(Of TargetGroup)) As Boolean

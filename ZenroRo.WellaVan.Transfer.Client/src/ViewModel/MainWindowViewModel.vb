@@ -257,12 +257,12 @@ Namespace ViewModel
 
             ' Starts False, so the first expanded task in display order stays open and every later
             ' one is collapsed. Example: expanded flags T, F, T, T become T, F, F, F.
-            Dim first As Boolean
+            Dim foundExpanded As Boolean
             For Each task In _tasks
-                If first Then
+                If foundExpanded Then
                     task.ShowFull = False
                 ElseIf task.ShowFull Then
-                    first = True
+                    foundExpanded = True
                 End If
             Next task
 

@@ -27,9 +27,9 @@ Friend NotInheritable Class TargetTestViewModel
 
         _name = name
         _display = display
-        ' The display must also implement IObserver, or CType throws. Status is marshalled to the
-        ' dispatcher because the control is a UI element.
-        _subscription = test.ObserveOnDispatcher().Subscribe(CType(display, IObserver(Of TestStatusEventArgs)))
+        ' The display is an IObserver of the test status. Status is marshalled to the dispatcher
+        ' because the control is a UI element.
+        _subscription = test.ObserveOnDispatcher().Subscribe(display)
     End Sub
 
     ''' <summary>

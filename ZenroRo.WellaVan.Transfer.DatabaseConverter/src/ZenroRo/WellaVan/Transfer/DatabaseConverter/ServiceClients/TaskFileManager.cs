@@ -24,11 +24,11 @@ namespace ZenroRo.WellaVan.Transfer.DatabaseConverter.ServiceClients
 		public void UpdateFiles(Guid id, IEnumerable<TaskFile> files) {
 			var workingTaskFiles = files.Where(tf => string.Equals(tf.OriginalComputer, Environment.MachineName, StringComparison.Ordinal) || IsAvailableUncFile(tf)).ToArray();
 			var addOrUpdate = CheckTaskFiles(id, Array.ConvertAll(workingTaskFiles, tf => TaskFile.FromOriginalFile(tf.OriginalName)));
-			var files2 = addOrUpdate.ToDictionary(f => f.OriginalName, f => f, StringComparer.OrdinalIgnoreCase);
-			foreach (var tf in files.Where(x => files2.ContainsKey(x.OriginalName))) {
-				files2[tf.OriginalName].CopyTo(tf);
+			var requestedFiles = addOrUpdate.ToDictionary(f => f.OriginalName, f => f, StringComparer.OrdinalIgnoreCase);
+			foreach (var tf in files.Where(x => requestedFiles.ContainsKey(x.OriginalName))) {
+				requestedFiles[tf.OriginalName].CopyTo(tf);
 			}
-			UpdateTaskFiles(TaskFileData.Create(id, files2.Keys));
+			UpdateTaskFiles(TaskFileData.Create(id, requestedFiles.Keys));
 		}
 
 		private static bool IsAvailableUncFile(TaskFile file)
