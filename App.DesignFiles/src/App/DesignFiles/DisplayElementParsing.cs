@@ -100,7 +100,7 @@ namespace App.DesignFiles
                 // can name a picture.
                 if (sortedLines.TailOrNull != null && sortedLines.HeadOrDefault.Item1 == 0)
                 {
-                    FSharpOption<FSharpList<string>> pictureMatch = Regex2.jm("^~(.+)$", sortedLines.HeadOrDefault.Item2);
+                    FSharpOption<FSharpList<string>> pictureMatch = Regex2.Captures("^~(.+)$", sortedLines.HeadOrDefault.Item2);
                     // The picture is taken only when the match gives back exactly one value, which
                     // is used as the file name.
                     if (pictureMatch != null && pictureMatch.Value.TailOrNull != null && pictureMatch.Value.TailOrNull.TailOrNull == null)

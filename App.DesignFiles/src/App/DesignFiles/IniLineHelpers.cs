@@ -500,7 +500,7 @@ namespace App.DesignFiles
 			if (isFlag)
 			{
 				ZenroRo.WellaVan.Designer.IniLine.Flag flagLine = (ZenroRo.WellaVan.Designer.IniLine.Flag)line;
-				Microsoft.FSharp.Core.FSharpOption<Microsoft.FSharp.Collections.FSharpList<string>> groups = ZenroRo.WellaVan.Designer.FSharp.Regex2.jm(keyStart, flagLine.item1);
+				Microsoft.FSharp.Core.FSharpOption<Microsoft.FSharp.Collections.FSharpList<string>> groups = ZenroRo.WellaVan.Designer.FSharp.Regex2.Captures(keyStart, flagLine.item1);
 				// An F# list is empty when its TailOrNull is null, so this only checks that the
 				// match produced at least one capture.
 				bool hasGroups = groups != null && groups.Value.TailOrNull != null;
@@ -525,7 +525,7 @@ namespace App.DesignFiles
 			if (isData)
 			{
 				ZenroRo.WellaVan.Designer.IniLine.Data dataLine = (ZenroRo.WellaVan.Designer.IniLine.Data)line;
-				Microsoft.FSharp.Core.FSharpOption<Microsoft.FSharp.Collections.FSharpList<string>> groups = ZenroRo.WellaVan.Designer.FSharp.Regex2.jm(keyStart, dataLine.item1);
+				Microsoft.FSharp.Core.FSharpOption<Microsoft.FSharp.Collections.FSharpList<string>> groups = ZenroRo.WellaVan.Designer.FSharp.Regex2.Captures(keyStart, dataLine.item1);
 				bool hasGroups = groups != null && groups.Value.TailOrNull != null;
 				if (hasGroups)
 				{
@@ -553,7 +553,7 @@ namespace App.DesignFiles
 			if (isFlag)
 			{
 				ZenroRo.WellaVan.Designer.IniLine.Flag flagLine = (ZenroRo.WellaVan.Designer.IniLine.Flag)line;
-				Microsoft.FSharp.Core.FSharpOption<Microsoft.FSharp.Collections.FSharpList<string>> groups = ZenroRo.WellaVan.Designer.FSharp.Regex2.jm(keyStart, flagLine.item1);
+				Microsoft.FSharp.Core.FSharpOption<Microsoft.FSharp.Collections.FSharpList<string>> groups = ZenroRo.WellaVan.Designer.FSharp.Regex2.Captures(keyStart, flagLine.item1);
 				bool hasGroups = groups != null && groups.Value.TailOrNull != null;
 				if (hasGroups)
 				{
@@ -582,7 +582,7 @@ namespace App.DesignFiles
 			if (isData)
 			{
 				ZenroRo.WellaVan.Designer.IniLine.Data dataLine = (ZenroRo.WellaVan.Designer.IniLine.Data)line;
-				Microsoft.FSharp.Core.FSharpOption<Microsoft.FSharp.Collections.FSharpList<string>> groups = ZenroRo.WellaVan.Designer.FSharp.Regex2.jm(keyStart, dataLine.item1);
+				Microsoft.FSharp.Core.FSharpOption<Microsoft.FSharp.Collections.FSharpList<string>> groups = ZenroRo.WellaVan.Designer.FSharp.Regex2.Captures(keyStart, dataLine.item1);
 				bool hasGroups = groups != null && groups.Value.TailOrNull != null;
 				if (hasGroups)
 				{
@@ -737,7 +737,7 @@ namespace App.DesignFiles
 				if (isNumber)
 				{
 					ZenroRo.WellaVan.Designer.IniLine.Number number = (ZenroRo.WellaVan.Designer.IniLine.Number)line;
-					Microsoft.FSharp.Core.FSharpOption<Microsoft.FSharp.Collections.FSharpList<string>> groups = ZenroRo.WellaVan.Designer.FSharp.Regex2.jm(this.keyStart, number.item1);
+					Microsoft.FSharp.Core.FSharpOption<Microsoft.FSharp.Collections.FSharpList<string>> groups = ZenroRo.WellaVan.Designer.FSharp.Regex2.Captures(this.keyStart, number.item1);
 					bool hasGroups = groups != null && groups.Value.TailOrNull != null;
 					if (hasGroups)
 					{
@@ -921,7 +921,7 @@ namespace App.DesignFiles
 				if (isNumber)
 				{
 					ZenroRo.WellaVan.Designer.IniLine.Number number = (ZenroRo.WellaVan.Designer.IniLine.Number)line;
-					Microsoft.FSharp.Core.FSharpOption<Microsoft.FSharp.Collections.FSharpList<string>> groups = ZenroRo.WellaVan.Designer.FSharp.Regex2.jm(this.keyStart, number.item1);
+					Microsoft.FSharp.Core.FSharpOption<Microsoft.FSharp.Collections.FSharpList<string>> groups = ZenroRo.WellaVan.Designer.FSharp.Regex2.Captures(this.keyStart, number.item1);
 					bool hasGroups = groups != null && groups.Value.TailOrNull != null;
 					if (hasGroups)
 					{

@@ -11,7 +11,7 @@ namespace ZenroRo.WellaVan.Designer.FSharp
     /// Matches input against pattern; Some of the captured groups (without the whole match) or
     /// None when it does not match.
     /// </summary>
-    internal static FSharpOption<FSharpList<string>> jm(string pattern, string input)
+    internal static FSharpOption<FSharpList<string>> Captures(string pattern, string input)
     {
       Match m = Regex.Match(input, pattern);
       if (!m.Success) return null;
