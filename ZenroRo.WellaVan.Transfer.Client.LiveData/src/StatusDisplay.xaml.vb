@@ -18,6 +18,7 @@ Partial Friend Class StatusDisplay
     Private ReadOnly _flashFiles As New ObservableCollection(Of FlashFile)
     Private ReadOnly _statusBuffer As New Queue(Of LiveDataEventArgs)
     Private ReadOnly _statusLock As New Object
+    Private ReadOnly _sourceHandlers As New List(Of KeyValuePair(Of INotifyPropertyChanged, PropertyChangedEventHandler))
     ''' <summary>
     ''' {0} is replaced by the current class. Only one digit is allowed after Text, so Text10 does
     ''' not match.
@@ -236,11 +237,20 @@ Partial Friend Class StatusDisplay
             Return
         End If
         SyncLock _statusLock
+            For Each hook In _sourceHandlers
+                RemoveHandler hook.Key.PropertyChanged, hook.Value
+            Next
+            _sourceHandlers.Clear()
             Dim oldStatuses = SourceStatuses
             Dim statuses = MirrorObservableCollection.Create(info.Sources,
                     Function(ByVal source As ISourceAddress)
                         Dim pair = New DataStatusPair(source.Inputs, source.Transforms)
-                        AddHandler DirectCast(source, INotifyPropertyChanged).PropertyChanged, HookStatusToAddress(pair)
+                        Dim notifier = DirectCast(source, INotifyPropertyChanged)
+                        Dim handler = HookStatusToAddress(pair)
+                        AddHandler notifier.PropertyChanged, handler
+                        SyncLock _statusLock
+                            _sourceHandlers.Add(New KeyValuePair(Of INotifyPropertyChanged, PropertyChangedEventHandler)(notifier, handler))
+                        End SyncLock
                         Return pair
                     End Function)
             ' A rebuilt pair keeps the old lights and errors when its first input and first
