@@ -85,7 +85,7 @@ Public Structure TimeOfWeek
             result = result.AddDays(7)
         End If
 
-        Return New DateTime(result.Year, result.Month, result.Day, Time.Hours, Time.Minutes, Time.Seconds)
+        Return New DateTime(result.Year, result.Month, result.Day, Time.Hours, Time.Minutes, Time.Seconds).AddDays(Time.Days)
     End Function
 
     Public Overrides Function ToString() As String
