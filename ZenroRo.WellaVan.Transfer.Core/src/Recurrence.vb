@@ -504,7 +504,8 @@ Public NotInheritable Class MonthlyRecurrence
     ''' <remarks>Note: Time component of the date is retained if applicable.</remarks>
     Public Overrides Function NextOccurrenceAfter(ByVal [date] As Date) As Date
         If Me.Day Is Nothing Then
-            Return [date].AddMonths(Me.Span)
+            Dim target = [date].AddMonths(Me.Span)
+            Return target.AddDays(Math.Min(Me.Number, Date.DaysInMonth(target.Year, target.Month)) - target.Day)
         Else
             ' Day of month increases by one week each iteration, depending on the first day requested.
 
@@ -515,7 +516,7 @@ Public NotInheritable Class MonthlyRecurrence
                 [next] = [next].AddDays(1)
             End While
 
-            While ((([next]).Day - 1) \ 7) < Me.Number - 1
+            While ((([next]).Day - 1) \ 7) < Me.Number - 1 AndAlso [next].AddDays(7).Month = [next].Month
                 [next] = [next].AddDays(7)
             End While
 
@@ -756,7 +757,7 @@ Public NotInheritable Class WeeklyRecurrence
     ''' <returns></returns>
     ''' <remarks>Note: Time component of the date is retained.</remarks>
     Public Overrides Function NextOccurrenceAfter(ByVal [date] As Date) As Date
-        ' NOTE: This takes the next selected day, regardless of span.
+        ' NOTE: This takes the next selected day, skipping span - 1 weeks at each new week.
 
         If Not Me.AnyDaySelected() Then
             Throw New InvalidOperationException("No days are selected for this recurrence.")
@@ -764,6 +765,9 @@ Public NotInheritable Class WeeklyRecurrence
 
         Do
             [date] = [date].AddDays(1)
+            If [date].DayOfWeek = DayOfWeek.Sunday Then
+                [date] = [date].AddDays(7 * (Me.Span - 1))
+            End If
             Select Case [date].DayOfWeek
                 Case DayOfWeek.Sunday
                     If Me.Sunday Then
@@ -902,13 +906,13 @@ Public NotInheritable Class YearlyRecurrence
             ' Increments by year.
 
             [date] = [date].AddYears(1)
-            Dim [next] As New Date([date].Year, [date].Month, 1, [date].Hour, [date].Minute, [date].Second)
+            Dim [next] As New Date([date].Year, Me.Month, 1, [date].Hour, [date].Minute, [date].Second)
 
             While [next].DayOfWeek <> Me.Day.Value
                 [next] = [next].AddDays(1)
             End While
 
-            While ((([next]).Day - 1) \ 7) < Me.Number - 1
+            While ((([next]).Day - 1) \ 7) < Me.Number - 1 AndAlso [next].AddDays(7).Month = [next].Month
                 [next] = [next].AddDays(7)
             End While
 
