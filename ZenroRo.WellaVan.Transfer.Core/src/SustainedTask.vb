@@ -31,17 +31,19 @@ Public NotInheritable Class SustainedTask
         ' The existing schedule instance is refilled rather than replaced, so anything holding
         ' Me.Schedule sees the new periods. IgnoreUpdateFrequency keeps its current value
         ' because its setter is private.
-        With DirectCast(Me.Schedule, SustainedSchedule)
-            .DisplayUpdateFrequency = newSchedule.DisplayUpdateFrequency
-            .ActivePeriods.Clear()
-            For Each ap In newSchedule.ActivePeriods
-                .ActivePeriods.Add(ap)
-            Next
-            .InactivePeriods.Clear()
-            For Each ip In newSchedule.InactivePeriods
-                .InactivePeriods.Add(ip)
-            Next
-        End With
+        If Not Object.ReferenceEquals(newSchedule, Me.Schedule) Then
+            With DirectCast(Me.Schedule, SustainedSchedule)
+                .DisplayUpdateFrequency = newSchedule.DisplayUpdateFrequency
+                .ActivePeriods.Clear()
+                For Each ap In newSchedule.ActivePeriods
+                    .ActivePeriods.Add(ap)
+                Next
+                .InactivePeriods.Clear()
+                For Each ip In newSchedule.InactivePeriods
+                    .InactivePeriods.Add(ip)
+                Next
+            End With
+        End If
 
         ' Raised once, after every period has been copied.
         MyBase.OnScheduleChanged()
