@@ -56,7 +56,7 @@ Public MustInherit Class TransferItem
             Return _name
         End Get
         Set(value As String)
-            If (Not String.Equals(value, _name, StringComparison.OrdinalIgnoreCase)) Then
+            If (Not String.Equals(value, _name, StringComparison.Ordinal)) Then
                 _name = value
                 OnPropertyChanged("Name")
             End If
