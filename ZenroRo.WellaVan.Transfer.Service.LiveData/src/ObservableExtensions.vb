@@ -131,10 +131,8 @@ Friend Module ObservableExtensions
             results.Add(waitingForData.Subscribe(
             Sub(u)
                 SyncLock combinables
-                    ' A round with no new pairs emits nothing and returns without restarting
-                    ' either stream.
-                    If combinables.Count = 0 Then Exit Sub
-
+                    ' A round with no new pairs emits nothing but still restarts or completes
+                    ' the streams.
                     For Each c In combinables
                         ' A combiner exception does not end the sequence; it is sent as an
                         ' InProgress value and the remaining pairs are still processed.
