@@ -94,7 +94,12 @@ Namespace Providers
             _trace.TraceEvent(TraceEventType.Information, 0, "Provider: Beginning HTTP request for {0} at {1:G}.", location, Date.Now)
 
             ' Synchronous web request.
-            Return ProcessResponse(DirectCast(request.GetResponse(), HttpWebResponse), request)
+            Try
+                Return ProcessResponse(DirectCast(request.GetResponse(), HttpWebResponse), request)
+            Catch ex As WebException
+                If ex.Response IsNot Nothing Then ex.Response.Close()
+                Throw
+            End Try
         End Function
 
     End Class
