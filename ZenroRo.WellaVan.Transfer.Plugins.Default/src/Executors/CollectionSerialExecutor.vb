@@ -205,7 +205,7 @@ Namespace Executors
                 Catch ex As Exception
                     ' Wraps with the step that failed, lowercased: "Error while finding matching
                     ' files", a newline, then the original message.
-                    Throw New Exception(String.Format("Error while {0}{1}{2}", _lastProgress.ToLower, Environment.NewLine, ex.Message), ex)
+                    Throw New Exception(String.Format("Error while {0}{1}{2}", If(_lastProgress, String.Empty).ToLower, Environment.NewLine, ex.Message), ex)
                 Finally
                     ' Runs on success, error and early exit alike.
                     If Not String.IsNullOrEmpty(tempDirectory) AndAlso Directory.Exists(tempDirectory) Then
