@@ -60,9 +60,11 @@ Namespace Executors
         Private Overloads Function SendCommand(command As CommandData) As Byte()
             Dim Oldtimeout = Timeout
             Timeout = command.Timeout
-            Dim res = SendCommand(command.Data)
-            Timeout = Oldtimeout
-            Return res
+            Try
+                Return SendCommand(command.Data)
+            Finally
+                Timeout = Oldtimeout
+            End Try
         End Function
 
         ''' <summary>
@@ -222,8 +224,11 @@ Namespace Executors
                 Dim oldTimeout = Me._owner.Timeout
                 Me._owner.Timeout = command.Timeout
 
-                SendCommand(command.Data)
-                Me._owner.Timeout = oldTimeout
+                Try
+                    SendCommand(command.Data)
+                Finally
+                    Me._owner.Timeout = oldTimeout
+                End Try
             End Sub
 
             Public Function SendFile(localFileName As String, remoteFileName As String) As IObservable(Of FileTransferStatus) Implements ISerialTransferProtocol.SendFile
