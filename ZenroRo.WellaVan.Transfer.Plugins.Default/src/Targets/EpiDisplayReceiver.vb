@@ -41,7 +41,7 @@ Friend NotInheritable Class EpiDisplayReceiver
         buffer(1) = SshNetDisplayCommandBuilder.Header2
         buffer(2) = SshNetDisplayCommandBuilder.Header3
         buffer(3) = SshNetDisplayCommandBuilder.Header4
-        buffer(4) = _pakLength
+        buffer(4) = CByte(_pakLength And &HFF)
         buffer(5) = _pakLength >> 8
         buffer(6) = _command
         Array.Copy(_data, 0, buffer, 7, _data.Length)
