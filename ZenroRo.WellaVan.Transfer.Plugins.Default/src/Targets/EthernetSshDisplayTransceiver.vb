@@ -9,7 +9,7 @@ Namespace Targets
         Private Shared ReadOnly _trace As New TraceSource("ZenroRo.WellaVan.Transfer.Service.Target")
 
         Protected Sub New(ipAddress As String, port As Integer, handleReceive As Boolean)
-            MyBase.New(ipAddress, port, True)
+            MyBase.New(ipAddress, port, handleReceive)
             Receiver = New EpiDisplayReceiver
             ' Default of 10 tries, which OperationMaxTries can override later.
             MaxTries = 10
