@@ -201,6 +201,7 @@ Namespace Targets
                                                      obs.OnCompleted()
                                                  End Sub)
                         Try
+                            isRunning = True
                             Me.PerformAsyncOperation(factory(wrappedObs))
                             'Apparently there is a race condition where if this sub is generating a lot of stuff
                             'through an event, it can cause an unauthorized access exception to be thrown.
@@ -294,7 +295,7 @@ Namespace Targets
             Public Function MoveNext() As Boolean Implements IEnumerator.MoveNext
                 If _disposed Then Throw New ObjectDisposedException("MultiRateOperation")
 
-                If _currentBaudIndex >= SerialNetwork.AllowedBaudRates.Count Then
+                If _currentOperation Is Nothing AndAlso _currentBaudIndex >= SerialNetwork.AllowedBaudRates.Count Then
                     Return False
                 End If
 
@@ -304,6 +305,7 @@ Namespace Targets
                     End If
                     If _currentOperation IsNot Nothing Then
                         _currentOperation.Dispose()
+                        _currentOperation = Nothing
                     End If
 
                     ' Stop at the first rate that produced any result; later rates are not tried.
