@@ -189,16 +189,11 @@ Namespace Targets
                                     .SelectMany(Function(r)
                                                     Return Observable.Using(Function() New SerialDiscovery(DirectCast(r, SerialPort)),
                                                                             Function(sd)
-                                                                                Return sd.FindDisplays(newParameters.FastSearch) _
-                                                                                    .Do(Sub(target)
-                                                                                        End Sub,
-                                                                                        Sub(ex)
-                                                                                            transmissionCompleted.Invoke(arg.handle)
-                                                                                        End Sub,
-                                                                                        Sub()
-                                                                                            transmissionCompleted.Invoke(arg.handle)
-                                                                                        End Sub)
-                                                                            End Function)
+                                                                                Return sd.FindDisplays(newParameters.FastSearch)
+                                                                            End Function) _
+                                                        .Finally(Sub()
+                                                                     transmissionCompleted.Invoke(arg.handle)
+                                                                 End Sub)
                                                 End Function,
                                                 Function(r, target) target)
                             End Function))),
