@@ -81,9 +81,9 @@ Namespace ZModem
         ''' <param name="count">The number of bytes to write.</param>
         Public Overrides Sub Write(buffer() As Byte, offset As Integer, count As Integer)
             If buffer Is Nothing Then Throw New ArgumentNullException("buffer")
-            ' An offset equal to the buffer length is rejected even when count is zero.
-            If offset < 0 OrElse offset >= buffer.Length Then
-                Throw New ArgumentOutOfRangeException("offset", "Offset must be non-negative and less than the length of the buffer.")
+            ' An offset equal to the buffer length is accepted when count is zero.
+            If offset < 0 OrElse offset > buffer.Length Then
+                Throw New ArgumentOutOfRangeException("offset", "Offset must be non-negative and not greater than the length of the buffer.")
             End If
             If count < 0 Then Throw New ArgumentOutOfRangeException("count", "Count cannot be negative.")
             If offset + count > buffer.Length Then
