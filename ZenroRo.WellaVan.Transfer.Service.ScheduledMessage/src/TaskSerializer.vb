@@ -34,10 +34,10 @@ Public NotInheritable Class TaskSerializer
 
             ' Bounds, Duration and the four bounds attributes are required for each control.
             Dim boundsElement As XElement = elem.Elements("Bounds").First
-            c.Bounds = New Rect(Integer.Parse(boundsElement.@left, CultureInfo.InvariantCulture),
-                                Integer.Parse(boundsElement.@top, CultureInfo.InvariantCulture),
-                                Integer.Parse(boundsElement.@width, CultureInfo.InvariantCulture),
-                                Integer.Parse(boundsElement.@height, CultureInfo.InvariantCulture))
+            c.Bounds = New Rect(Double.Parse(boundsElement.@left, CultureInfo.InvariantCulture),
+                                Double.Parse(boundsElement.@top, CultureInfo.InvariantCulture),
+                                Double.Parse(boundsElement.@width, CultureInfo.InvariantCulture),
+                                Double.Parse(boundsElement.@height, CultureInfo.InvariantCulture))
 
             ' A missing PreserveMessages element reads as False.
             c.PreserveExistingMessages = elem.Elements("PreserveMessages").ParseOrDefault(Of Boolean)(AddressOf Boolean.Parse, False)
