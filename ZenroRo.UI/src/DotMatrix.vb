@@ -206,6 +206,7 @@ Partial Public Class DotMatrix
 
     Private Sub CreateControl(row As Integer, column As Integer)
         Dim button As New Primitives.ToggleButton() With {.Template = DotTemplate}
+        button.IsChecked = Dots.GetDot(row, column)
         AddHandler button.Checked, AddressOf ToggleButtonCheckedChanged
         AddHandler button.Unchecked, AddressOf ToggleButtonCheckedChanged
         ' A disabled button ignores clicks, which is how ChangeOnClick False makes the grid
@@ -253,6 +254,7 @@ Partial Public Class DotMatrix
 
         ' From this point, changes made directly in Dots, not just clicks, are mirrored onto
         ' the buttons.
+        RemoveHandler Dots.DotChanged, AddressOf DotChanged
         AddHandler Dots.DotChanged, AddressOf DotChanged
     End Sub
 
