@@ -33,6 +33,8 @@ Public Class FilteredTextBox
       ' the input. Pasted text arrives through the pasting event instead.
       Me.AddHandler(UIElement.PreviewTextInputEvent, New TextCompositionEventHandler(AddressOf Me.ProcessTextInput))
       Me.AddHandler(DataObject.PastingEvent, New DataObjectPastingEventHandler(AddressOf Me.ProcessTextPaste))
+      ' A typed space raises no PreviewTextInput, so it is checked on key down.
+      Me.AddHandler(UIElement.PreviewKeyDownEvent, New KeyEventHandler(AddressOf Me.ProcessKeyDown))
    End Sub
 
    ''' <summary>
@@ -74,6 +76,12 @@ Public Class FilteredTextBox
    Private Sub ProcessTextInput(sender As Object, e As TextCompositionEventArgs)
       ' One disallowed character rejects the whole composition.
       e.Handled = Not Me.TextAllowed(e.Text)
+   End Sub
+
+   Private Sub ProcessKeyDown(sender As Object, e As KeyEventArgs)
+      If e.Key = Key.Space AndAlso Not Me.TextAllowed(" ") Then
+         e.Handled = True
+      End If
    End Sub
 
    Private Sub ProcessTextPaste(sender As Object, e As DataObjectPastingEventArgs)
