@@ -4,6 +4,7 @@ Imports System.Globalization
 Imports System.Linq
 Imports System.Windows
 Imports System.Windows.Controls
+Imports System.Windows.Threading
 
 ''' <summary>
 ''' LabeledGridView is a GridView which injects a row label to its results.
@@ -112,6 +113,7 @@ Public Class LabeledGridView
 
       ' Remove missing items
       For idx As Integer = 0 To missingItems.Count - 1
+         ReleaseValue(itemContents(missingItems(idx)))
          itemContents.Remove(missingItems(idx))
       Next
    End Sub
@@ -123,8 +125,8 @@ Public Class LabeledGridView
    Private Sub ValueChanged(ByVal sender As Object, ByVal e As PropertyChangedEventArgs)
       Dim lv As LabeledValue = TryCast(sender, LabeledValue)
       If e.PropertyName = "Value" Then
-         ' The index written back is the wrapper's position in orderedItems, which is the order in
-         ' which PrepareItem first wrapped values. Wrappers not in that list are ignored.
+         ' Wrappers no longer in orderedItems are ignored. The index written back is taken from
+         ' the row's container further below.
          Dim idx As Integer = orderedItems.FindIndex(Function(lv2) lv2 Is lv)
 
          If idx < 0 Then Return
@@ -138,6 +140,14 @@ Public Class LabeledGridView
             If lvi Is Nothing Then Return
 
             Dim itemGroup As ItemsControl = ItemsControl.ItemsControlFromItemContainer(lvi)
+            If itemGroup Is Nothing OrElse itemGroup.ItemsSource Is Nothing Then Return
+
+            idx = itemGroup.ItemContainerGenerator.IndexFromContainer(lvi)
+            Dim sourceList As IList = TryCast(itemGroup.ItemsSource, IList)
+            If sourceList IsNot Nothing AndAlso (itemGroup.Items.SortDescriptions.Count > 0 OrElse itemGroup.Items.Filter IsNot Nothing) Then
+               idx = sourceList.IndexOf(itemGroup.ItemContainerGenerator.ItemFromContainer(lvi))
+            End If
+            If idx < 0 Then Return
 
             ' Only arrays and generic collections implementing IList(Of T) are written back, and
             ' other sources keep their old value. Convert.ChangeType throws when the value cannot
@@ -184,6 +194,7 @@ Public Class LabeledGridView
 
          ' A reused container replaces its old mapping instead of throwing on a duplicate key.
          If itemContents.ContainsKey(item) Then
+            ReleaseValue(itemContents(item))
             itemContents(item) = lv
          Else
             itemContents.Add(item, lv)
@@ -191,15 +202,44 @@ Public Class LabeledGridView
       End If
 
       MyBase.PrepareItem(item)
+      ScheduleLabelUpdate()
 
    End Sub
 
+   Protected Overrides Sub ClearItem(ByVal item As ListViewItem)
+      Dim lv As LabeledValue = Nothing
+      If itemContents.TryGetValue(item, lv) Then
+         ReleaseValue(lv)
+         itemContents.Remove(item)
+      End If
+      MyBase.ClearItem(item)
+      ScheduleLabelUpdate()
+   End Sub
+
+   Private Sub ReleaseValue(ByVal lv As LabeledValue)
+      RemoveHandler lv.PropertyChanged, AddressOf ValueChanged
+      orderedItems.Remove(lv)
+   End Sub
+
+   Private Sub ScheduleLabelUpdate()
+      If labelsPending Then Return
+      labelsPending = True
+      Dispatcher.BeginInvoke(DispatcherPriority.Background, New Action(AddressOf RunPendingLabelUpdate))
+   End Sub
+
+   Private Sub RunPendingLabelUpdate()
+      labelsPending = False
+      UpdateLabels()
+   End Sub
+
+   Private labelsPending As Boolean
+
    ''' <summary>
-   ''' Maps each container to its wrapper. Entries are pruned only in UpdateLabels.
+   ''' Maps each container to its wrapper. Entries are pruned in ClearItem and UpdateLabels.
    ''' </summary>
    Private itemContents As New Dictionary(Of ListViewItem, LabeledValue)
    ''' <summary>
-   ''' Only grows, because wrappers are never removed from it.
+   ''' Wrappers are removed from it when their container is cleared or re-wrapped.
    ''' </summary>
    Private orderedItems As New List(Of LabeledValue)
 
