@@ -38,7 +38,9 @@ Public Class NavigableListView
 
 			' Each pass starts from the control found in the previous row, so rows whose
 			' matching control is not focusable are skipped.
+			Dim previous As Control
 			Do
+				previous = current
 				current = FindChildInNextRow(current, direction)
 
 				If current IsNot Nothing AndAlso current.Focusable = True Then
@@ -47,7 +49,7 @@ Public Class NavigableListView
 					Return
 				End If
 
-			Loop While current IsNot Nothing
+			Loop While current IsNot Nothing AndAlso current IsNot previous
 
 		End If
 	End Sub
@@ -98,20 +100,22 @@ Public Class NavigableListView
 			Dim contentPresenter As ContentPresenter
 			Dim dt As DataTemplate
 
-			' Every child of the row presenter is expected to be a ContentPresenter; any other
-			' child throws InvalidCastException.
+			' Children of the row presenter that are not a ContentPresenter are skipped.
 			For x As Integer = 0 To VisualTreeHelper.GetChildrenCount(presenter) - 1
-				contentPresenter = DirectCast(VisualTreeHelper.GetChild(presenter, x), ContentPresenter)
+				contentPresenter = TryCast(VisualTreeHelper.GetChild(presenter, x), ContentPresenter)
+				If contentPresenter Is Nothing Then
+					Continue For
+				End If
 				If contentPresenter.ContentTemplateSelector IsNot Nothing Then
 					dt = contentPresenter.ContentTemplateSelector.SelectTemplate(contentPresenter.Content, presenter)
 				Else
 					dt = contentPresenter.ContentTemplate
 				End If
 
-				' A cell without a template ends the search of the whole row, not just that
+				' A cell without a template is skipped and the search goes on to the next
 				' cell.
 				If dt Is Nothing Then
-					Return Nothing
+					Continue For
 				End If
 				' The name is looked up in the template's namescope on this cell; a named
 				' element that is not a Control throws.
