@@ -232,6 +232,10 @@ Public Class MirrorObservableCollection(Of TSource, TItem)
     ''' Clearing forgets every replaced index, since none of those positions exist afterwards.
     ''' </summary>
     Protected Overrides Sub ClearItems()
+        If Not _performingMirroring Then _
+            Throw New InvalidOperationException(
+           String.Format(Globalization.CultureInfo.InvariantCulture, My.Resources.MirrorOnlyOperation,
+                             "clear"))
         MyBase.ClearItems()
         _newItemsIndices.Clear()
     End Sub
