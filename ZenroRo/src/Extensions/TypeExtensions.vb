@@ -26,8 +26,10 @@ Namespace Extensions
         Public Function CanAssignToInterface(this As Type, targetType As Type) As Boolean
             CheckTypes(this, targetType)
             If Not targetType.IsInterface Then Throw New ArgumentOutOfRangeException("targetType", "Target type must be an interface type.")
-            ' The interface is looked up by its full name.
-            Return this.GetInterface(targetType.FullName) IsNot Nothing
+            ' The interface is matched by identity, or by full name, which also lets an open generic
+            ' definition such as IList`1 match any closed IList(Of T).
+            Return this Is targetType OrElse Array.IndexOf(this.GetInterfaces(), targetType) >= 0 OrElse
+                this.GetInterface(targetType.FullName) IsNot Nothing
         End Function
 
         Private Sub CheckTypes(this As Type, targetType As Type)
