@@ -31,28 +31,30 @@ Namespace Logging.Email
         End Sub
 
         Protected Sub SendMessage(ByVal subject As String, ByVal body As String, ByVal ParamArray files() As String)
-            Dim message As New MailMessage()
-            ' The sender is the current user's directory e-mail address, so sending depends on the
-            ' running account having one.
-            message.From = New MailAddress(UserPrincipal.Current.EmailAddress)
-            message.[To].Add(_toAddress)
-            message.Subject = subject
-            message.Body = body
+            Using message As New MailMessage()
+                ' The sender is the current user's directory e-mail address, so sending depends on the
+                ' running account having one.
+                message.From = New MailAddress(UserPrincipal.Current.EmailAddress)
+                message.[To].Add(_toAddress)
+                message.Subject = subject
+                message.Body = body
 
-            If files IsNot Nothing AndAlso files.Length > 0 Then
-                For Each f As String In files
-                    ' Each file is opened as an attachment when added, so every path must exist
-                    ' and be readable.
-                    message.Attachments.Add(New Attachment(f))
-                Next
-            End If
+                If files IsNot Nothing AndAlso files.Length > 0 Then
+                    For Each f As String In files
+                        ' Each file is opened as an attachment when added, so every path must exist
+                        ' and be readable.
+                        message.Attachments.Add(New Attachment(f))
+                    Next
+                End If
 
-            Dim client As New SmtpClient("mail.example")
-            ' Authenticates with the running user's Windows credentials. Send is synchronous, and
-            ' any failure propagates to the caller.
-            client.UseDefaultCredentials = True
-            client.DeliveryMethod = SmtpDeliveryMethod.Network
-            client.Send(message)
+                Using client As New SmtpClient("mail.example")
+                    ' Authenticates with the running user's Windows credentials. Send is synchronous, and
+                    ' any failure propagates to the caller.
+                    client.UseDefaultCredentials = True
+                    client.DeliveryMethod = SmtpDeliveryMethod.Network
+                    client.Send(message)
+                End Using
+            End Using
         End Sub
 
         Public Sub CopyLog(ByVal destination As String, ByVal eraseSource As Boolean) Implements ILogger.CopyLog
