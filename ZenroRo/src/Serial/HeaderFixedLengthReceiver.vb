@@ -168,10 +168,10 @@ Namespace Serial
         ''' Clears the buffer to zeros and forces the next frame to begin with a fresh header match.
         ''' </summary>
         Public Sub Reset() Implements ISerialReceiver.Reset
-            state = ReceiveState.Header
-            dataIndex = 0
-
             SyncLock receiveLock
+                state = ReceiveState.Header
+                dataIndex = 0
+
                 Array.Clear(receiveData, 0, receiveData.Length)
             End SyncLock
         End Sub
