@@ -39,7 +39,7 @@ Namespace Serial
         Private header As Byte
 
         Public Sub New()
-            ' Limits of 0 to 255 accept every possible length byte.
+            ' Limits of 0 to 255 accept every nonzero length byte.
             Me.New(0, 255, ValidateAll())
         End Sub
 
@@ -156,7 +156,7 @@ Namespace Serial
                     Case ReceiveState.Length
                         ' A length outside the limits abandons this header. The rejected length
                         ' byte is not retried as a header; the search resumes with the next byte.
-                        If input >= MinLength AndAlso input <= MaxLength Then
+                        If input >= MinLength AndAlso input <= MaxLength AndAlso input > 0 Then
                             ' Special case a response is just a header and a checksum, so skip data
                             If input = 1 Then
                                 state = ReceiveState.Checksum
@@ -209,11 +209,10 @@ Namespace Serial
         ''' length byte arrives.
         ''' </summary>
         Public Sub Reset() Implements ISerialReceiver.Reset
-            state = ReceiveState.Header
-            header = 0
-            receiveIndex = 0
-
             SyncLock receiveLock
+                state = ReceiveState.Header
+                header = 0
+                receiveIndex = 0
                 receiveData = Nothing
             End SyncLock
         End Sub
