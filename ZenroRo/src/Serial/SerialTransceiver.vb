@@ -52,10 +52,10 @@ Namespace Serial
                     ' disposedValue is set only afterwards.
                     If IsOperationInProgress Then CancelAsync()
 
+                    ' Disconnect runs outside _portLock, so a receive thread waiting for that lock
+                    ' can finish while Disconnect waits for it.
+                    Disconnect()
                     SyncLock _portLock
-                        ' Disconnect takes _portLock again; Monitor locks are reentrant, so the
-                        ' nested SyncLock on this thread does not block.
-                        Disconnect()
                         _port.Dispose()
                     End SyncLock
 
