@@ -6,8 +6,8 @@ Imports ZenroRo.Common
 Imports System.Globalization
 
 ''' <summary>
-''' Deserialization does not run the constructor or field initializers, so only the Controls
-''' setter re-attaches handlers when a collection is assigned.
+''' Deserialization does not run the constructor or field initializers, so the Controls and
+''' Collection setters re-attach handlers when a value is assigned.
 ''' </summary>
 <DataContract()>
 Public NotInheritable Class ScheduledMessageTaskInfo : Implements IRunnableTaskInfo, INotifyPropertyChanged
@@ -73,7 +73,13 @@ Public NotInheritable Class ScheduledMessageTaskInfo : Implements IRunnableTaskI
             Return _collection
         End Get
         Private Set(value As TaskFile)
+            If _collection IsNot Nothing Then
+                RemoveHandler _collection.PropertyChanged, AddressOf OnCollectionPropertyChanged
+            End If
             _collection = value
+            If _collection IsNot Nothing Then
+                AddHandler _collection.PropertyChanged, AddressOf OnCollectionPropertyChanged
+            End If
         End Set
     End Property
 
