@@ -174,6 +174,7 @@ Public NotInheritable Class SshNetTargetConfigurator
                     existing.IpAddr = net.IpAddr
                     existing.StartPort = net.StartPort
                     existing.EndPort = net.EndPort
+                    existing.PortsPerChannel = net.PortsPerChannel
                     existing.IsRouter = net.IsRouter
                 Else
                     _networks.Add(net)
@@ -232,7 +233,11 @@ Public NotInheritable Class SshNetTargetConfigurator
 
             ' A failed call can leave the channel faulted, so a new subscribed client is
             ' built. This also clears the skip flag, so the next call tries again.
-            ResetClient()
+            Try
+                ResetClient()
+            Catch resetEx As CommunicationException
+                _trace.TraceEvent(TraceEventType.[Error], 0, message, Environment.NewLine, resetEx)
+            End Try
         End Try
     End Sub
 
@@ -377,7 +382,11 @@ Public NotInheritable Class SshNetTargetConfigurator
             _skipPortLoadingCheck = False
             EnsurePortsLoaded()
 
-            ' info.SshNetwork must not be Nothing here.
+            ' An info without a network has nothing to match.
+            If info.SshNetwork Is Nothing Then
+                Return
+            End If
+
             Dim existing As SshNetwork = _networks.FirstOrDefault(Function(n) n.Id = info.SshNetwork.Id)
 
             ' Unknown networks are added. A known Id replaces the info's object, so all
