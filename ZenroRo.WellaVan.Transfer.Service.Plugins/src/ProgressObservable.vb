@@ -30,14 +30,16 @@ Public Module ProgressObservable
         If result Is Nothing Then
             result = Observable.Empty(Of TResult)()
         End If
-        ' Both sources forward OnCompleted, so the combined stream ends when either source
-        ' completes. Values the other source sends after that are ignored by the Observable.Create
-        ' wrapper.
+        ' Only the result source forwards OnCompleted, so the combined stream ends when the result
+        ' source completes. Values the progress source sends after that are ignored by the
+        ' Observable.Create wrapper.
         Return Create(Of TProgress, TResult)(
             Function(pobs As IProgressObserver(Of TProgress, TResult))
                 ' Disposing the returned subscription detaches from both sources together.
                 Dim disposable = New CompositeDisposable(2)
-                disposable.Add(progress.Subscribe(AddressOf pobs.OnProgress, AddressOf pobs.OnError, AddressOf pobs.OnCompleted))
+                disposable.Add(progress.Subscribe(AddressOf pobs.OnProgress, AddressOf pobs.OnError,
+                    Sub()
+                    End Sub))
                 disposable.Add(result.Subscribe(AddressOf pobs.OnResult, AddressOf pobs.OnError, AddressOf pobs.OnCompleted))
                 Return disposable
             End Function
