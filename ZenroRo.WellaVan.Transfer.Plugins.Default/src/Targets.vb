@@ -876,8 +876,8 @@ Namespace ZModem
 
         Private Sub New(ByVal info As SerializationInfo, ByVal context As StreamingContext)
             MyBase.New(info, context)
-            _expected = CType(info.GetValue("Expected", GetType(Command)), Command)
-            _actual = CType(info.GetValue("Actual", GetType(Command)), Command)
+            _expected = CType(info.GetByte("Expected"), Command)
+            _actual = CType(info.GetByte("Actual"), Command)
         End Sub
 
         Public Overrides Sub GetObjectData(ByVal info As SerializationInfo, ByVal context As StreamingContext)
