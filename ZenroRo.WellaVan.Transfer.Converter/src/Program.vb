@@ -12,13 +12,6 @@ Module Program
     Private _options As CommandLineArgs
     Private _saver As IDataSaver
     Private _taskFiles As New List(Of Tuple(Of Guid, TaskFile))
-    Private ReadOnly _defaultLiveDataTaskData As New TaskData(
-        "Live Data",
-        <LiveData></LiveData>,
-        <Sustained updateFrequency=<%= TimeSpan.FromMinutes(15).ToString() %>>
-            <Periods/>
-            <InactivePeriods/>
-        </Sustained>)
 
     Function Main(ByVal args() As String) As Integer
         ' Any argument starting with "/" or "\" followed by "?" or "h", or starting with "-?",
@@ -232,15 +225,15 @@ Module Program
                 End Using
             Catch ex As DirectoryNotFoundException
                 Console.Error.WriteLine("Live data task file {0} not found.", task.CollectionFilename)
-                ' Every missing or unreadable .ldt yields this same shared instance, with no
+                ' Every missing or unreadable .ldt yields a new default instance, with no
                 ' sources and a 15-minute update frequency.
-                Return _defaultLiveDataTaskData
+                Return NewDefaultLiveDataTaskData()
             Catch ex As FileNotFoundException
                 Console.Error.WriteLine("Live data task file {0} not found.", task.CollectionFilename)
-                Return _defaultLiveDataTaskData
+                Return NewDefaultLiveDataTaskData()
             Catch ex As XmlException
                 Console.Error.WriteLine("Live data task file {0} invalid.", task.CollectionFilename)
-                Return _defaultLiveDataTaskData
+                Return NewDefaultLiveDataTaskData()
             End Try
 
             Return New TaskData(
@@ -291,6 +284,16 @@ Module Program
         Else
             Throw New ArgumentException("The specified v1 task cannot be converted to the v2 format.")
         End If
+    End Function
+
+    Private Function NewDefaultLiveDataTaskData() As TaskData
+        Return New TaskData(
+            "Live Data",
+            <LiveData></LiveData>,
+            <Sustained updateFrequency=<%= TimeSpan.FromMinutes(15).ToString() %>>
+                <Periods/>
+                <InactivePeriods/>
+            </Sustained>)
     End Function
 
     Private Function BuildBurstSchedule(ByVal task As Task) As XElement
