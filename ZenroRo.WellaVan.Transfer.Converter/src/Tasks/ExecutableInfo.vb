@@ -89,12 +89,13 @@ Namespace Tasks
             Dim nowUtcTime = DateTime.UtcNow
 
             Dim result = format
+            Dim offset = 0
             While (match.Success)
                 Dim tokenName = match.Groups(1).Value
                 Dim find As String
                 Dim tokenFormat As String = Nothing
                 If tokenName.Contains(":") Then
-                    Dim parts = tokenName.Split(":"c)
+                    Dim parts = tokenName.Split(New Char() {":"c}, 2)
                     find = parts(0)
                     tokenFormat = parts(1)
                 Else
@@ -105,7 +106,9 @@ Namespace Tasks
                 Dim replace As Func(Of DateTime, DateTime, String, String) = Nothing
                 ' Unknown token names are left in the text unchanged.
                 If _replacements.TryGetValue(find, replace) Then
-                    result = result.Replace(match.Groups(0).Value, replace(nowTime, nowUtcTime, tokenFormat))
+                    Dim value = replace(nowTime, nowUtcTime, tokenFormat)
+                    result = result.Remove(match.Index + offset, match.Length).Insert(match.Index + offset, value)
+                    offset += value.Length - match.Length
                 End If
 
                 match = match.NextMatch()
