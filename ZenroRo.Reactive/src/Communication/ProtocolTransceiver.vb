@@ -134,6 +134,8 @@ Partial Public Class ProtocolTransceiver
 		End SyncLock
 
 		If cancellationToken.IsCancellationRequested Then
+			' Cancel also clears the pending command.
+			pending.Cancel()
 			Return ZenroRo.Extensions.TaskExtensions.Canceled(Of Byte())()
 		End If
 		' If the token is already cancelled, Register runs Cancel at once.
