@@ -106,6 +106,7 @@ Namespace Communication
             End Try
 
             ' IsOpen reports False after Close because it checks for Nothing first.
+            _socket.Dispose()
             _socket = Nothing
         End Sub
 
