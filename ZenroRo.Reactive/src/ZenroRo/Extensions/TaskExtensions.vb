@@ -321,6 +321,7 @@ Public Module TaskExtensions
         task.ContinueWith(Sub(finished)
                               ' task and finished are the same object here, so either one can be
                               ' checked.
+                              Try
                               If task.IsFaulted Then
                                   ' The selected exception replaces the AggregateException and
                                   ' becomes the result's only inner exception.
@@ -330,6 +331,11 @@ Public Module TaskExtensions
                               Else
                                   ret.TrySetResult(resultSelector(finished.Result))
                               End If
+                              Catch ex As Exception
+                                  ' A throw from a selector, or a Nothing exception, faults ret
+                                  ' so it always completes.
+                                  ret.TrySetException(ex)
+                              End Try
                           End Sub, TaskContinuationOptions.ExecuteSynchronously)
 
         Return ret.Task
