@@ -27,9 +27,9 @@ Public NotInheritable Class CastConverter
       If value Is Nothing Then
          Return DependencyProperty.UnsetValue
       ElseIf targetType.IsAssignableFrom(value.GetType()) Then
-         ' Only reached when the value already is, or derives from, the target type. A derived
-         ' type that is not IConvertible makes ChangeType throw InvalidCastException.
-         Return Global.System.Convert.ChangeType(value, targetType, culture)
+         ' Only reached when the value already is, or derives from, the target type, so it is
+         ' returned as is.
+         Return value
       Else
          ' Unrelated types are not converted, for example an Integer bound to a String target
          ' gives UnsetValue.
