@@ -16,8 +16,10 @@ Friend Module ClientExtensions
          Try
             client.Close()
          Catch ex As CommunicationException
-            ' Only CommunicationException is caught; any other exception from Close, such as
-            ' TimeoutException, reaches the caller.
+            ' Only CommunicationException and TimeoutException are caught; any other exception
+            ' from Close reaches the caller.
+            client.Abort()
+         Catch ex As TimeoutException
             client.Abort()
          End Try
       End If
