@@ -212,7 +212,9 @@ Public Class EditableTextBlock
 	Private Sub EnterEditMode(sender As Object, e As Input.MouseButtonEventArgs) Handles Me.MouseDoubleClick
 		' Cleared before entering edit mode so a flag left from an earlier session cannot end
 		' this one early.
-		_editReceivedFocus = False
+		If Not IsInEditMode Then
+			_editReceivedFocus = False
+		End If
 		IsInEditMode = True
 	End Sub
 End Class
