@@ -60,8 +60,9 @@ Namespace Model
             TraceSource.TraceEvent(TraceEventType.Information, 0, "Item {0} added", id)
             ' The notification carries only the Id, so the full item is fetched from the server.
             Dim item = TryClientOperation(Function(client) client.GetItem(id))
-            ' A known Id raises ItemReplaced; a new one goes through AddItem and raises ItemAdded.
-            If _items.ContainsKey(id) Then
+            ' A known Id raises ItemReplaced; a new one, or a Nothing reply, goes through AddItem,
+            ' which raises ItemAdded only for a real item.
+            If item IsNot Nothing AndAlso _items.ContainsKey(id) Then
                 _items(id) = item
                 RaiseEvent ItemReplaced(Me, New TransferItemEventArgs(Of T)(item))
             Else
