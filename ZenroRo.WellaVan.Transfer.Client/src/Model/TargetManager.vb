@@ -103,9 +103,9 @@ Friend NotInheritable Class TargetManager
             If _disposed Then
                 Throw New ObjectDisposedException("TargetDiscoveryCallback")
             End If
-            ' A Subject does not replay, so an observer sees only progress raised after it
+            ' A ReplaySubject replays, so an observer also sees progress raised before it
             ' subscribes.
-            Dim subject = New Subject(Of String)
+            Dim subject = New ReplaySubject(Of String)
             SyncLock _lock
                 _subscribers.Add(subject)
             End SyncLock
@@ -153,28 +153,34 @@ Friend NotInheritable Class TargetManager
     Private ReadOnly _callback As New TargetDiscoveryCallback
     Private ReadOnly _discoverClient As DuplexChannelFactory(Of ITargetDiscovery)
     Private _discoverChannel As ICommunicationObject
+    Private ReadOnly _discoverLock As New Object
 
     Public Function Discover(parameters As IEnumerable(Of TargetDiscoveryParameters)) As IObservable(Of String)
         If _disposed Then
             Throw New ObjectDisposedException("TargetManager")
         End If
-        If _discoverChannel Is Nothing OrElse _discoverChannel.State <> CommunicationState.Opened Then
-            _discoverChannel = DirectCast(_discoverClient.CreateChannel(), ICommunicationObject)
-            ' Dropping the faulted channel lets the next Discover build a new one.
-            AddHandler _discoverChannel.Faulted, Sub(sender, e) CleanupDiscoverChannel()
-            ' Progress is ignored here. This subscription closes the channel when the server
-            ' reports a discovery error, while completion leaves the channel open for reuse.
-            _callback.AsObservable.Subscribe(Sub(v) Return, AddressOf CleanupDiscoverChannel)
-        End If
+        Dim channel As ICommunicationObject
+        SyncLock _discoverLock
+            If _discoverChannel Is Nothing OrElse _discoverChannel.State <> CommunicationState.Opened Then
+                _discoverChannel = DirectCast(_discoverClient.CreateChannel(), ICommunicationObject)
+                ' Dropping the faulted channel lets the next Discover build a new one.
+                AddHandler _discoverChannel.Faulted, Sub(sender, e) CleanupDiscoverChannel()
+            End If
+            channel = _discoverChannel
+        End SyncLock
+        ' Progress is ignored here. This subscription closes the channel when the server
+        ' reports a discovery error, while completion leaves the channel open for reuse.
+        _callback.AsObservable.Subscribe(Sub(v) Return, AddressOf CleanupDiscoverChannel)
+        Dim result = _callback.AsObservable()
         Try
-            DirectCast(_discoverChannel, ITargetDiscovery).Discover(parameters)
+            DirectCast(channel, ITargetDiscovery).Discover(parameters)
         Catch ex As CommunicationException
             ' Drop the channel after a communication failure and let the caller see the original
             ' exception.
             CleanupDiscoverChannel()
             Throw
         End Try
-        Return _callback.AsObservable()
+        Return result
     End Function
 
     ''' <summary>
@@ -182,9 +188,13 @@ Friend NotInheritable Class TargetManager
     ''' Discover opens a new one.
     ''' </summary>
     Private Sub CleanupDiscoverChannel()
-        If Not _discoverChannel Is Nothing Then
-            _discoverChannel.AbortOrClose()
+        Dim channel As ICommunicationObject
+        SyncLock _discoverLock
+            channel = _discoverChannel
             _discoverChannel = Nothing
+        End SyncLock
+        If Not channel Is Nothing Then
+            channel.AbortOrClose()
         End If
     End Sub
 #End Region
