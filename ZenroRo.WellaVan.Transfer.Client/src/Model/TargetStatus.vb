@@ -66,6 +66,7 @@ Namespace Model
                     If _subscription IsNot Nothing Then
                         _subscription.Dispose()
                     End If
+                    RemoveHandler _target.PropertyChanged, AddressOf TargetPropertyChanged
                 End If
             End If
             ' Later Dispose calls find the flag set and do nothing more.
