@@ -22,8 +22,8 @@ Friend NotInheritable Class TaskManager
             Throw New ArgumentNullException("targets")
         End If
 
-        _eventSubscription = EventSourceFactory.Create(Of ITaskEventSource)(Me, $"{uri}/Events", Sub(s) s.Subscribe(), Sub(s) s.Unsubscribe())
         _targets = targets
+        _eventSubscription = EventSourceFactory.Create(Of ITaskEventSource)(Me, $"{uri}/Events", Sub(s) s.Subscribe(), Sub(s) s.Unsubscribe())
         ' With no sink, target events are applied locally but not forwarded.
         _itaskEventSink = Nothing
     End Sub
@@ -157,6 +157,9 @@ Friend NotInheritable Class TaskManager
         If ItemExists(id) Then
             ' A schedule change for a task not in the local store is ignored.
             Item(id).UpdateSchedule(schedule)
+            If _itaskEventSink IsNot Nothing Then
+                _itaskEventSink.OnScheduleChanged(id, schedule)
+            End If
         End If
     End Sub
 #End Region
