@@ -101,6 +101,9 @@ Namespace Model
         Private Sub Dispose(disposing As Boolean)
             If Not disposedValue Then
                 If disposing Then
+                    RemoveHandler _task.InfoPropertyChanged, AddressOf TaskInfoPropertyChanged
+                    RemoveHandler _task.Targets.CollectionChanged, AddressOf TaskTargetsCollectionChanged
+
                     For Each d In _subscriptions
                         d.Dispose()
                     Next
@@ -324,6 +327,7 @@ Namespace Model
                         If groupStatus.Children(targetStatusIndex).Id = value.Item1 Then
                             ' The entry is replaced rather than updated, so a target that already
                             ' shows the placeholder status picks up its real progress stream here.
+                            groupStatus.Children(targetStatusIndex).Dispose()
                             groupStatus.Children(targetStatusIndex) = New TargetStatus(_task.Id, target, value.Item2)
                             _trace.TraceEvent(TraceEventType.Information, 0, "Added target {0} to task status {1}", New Object() {value.Item1, _task.Id})
                             Return
@@ -417,6 +421,7 @@ Namespace Model
 
                         For targetIndex = 0 To tg.Children.Count - 1
                             If tg.Children(targetIndex).Id = id Then
+                                tg.Children(targetIndex).Dispose()
                                 tg.Children.RemoveAt(targetIndex)
                                 Exit For
                             End If
@@ -424,9 +429,10 @@ Namespace Model
                     Next
                 Next
 
-                ' Remove the groups (their child objects are not disposed here)
+                ' Remove the groups and dispose them, which disposes their child entries too
                 For Each tg In oldGroups
                     _targets.Remove(tg)
+                    tg.Dispose()
                 Next
             End If
 
