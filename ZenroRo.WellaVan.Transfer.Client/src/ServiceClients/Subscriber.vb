@@ -109,7 +109,7 @@ Namespace ServiceClients
 
                     ' A faulted channel is aborted because Close would throw on it. Otherwise
                     ' unsubscribe runs on the still-open channel before Close, and any
-                    ' CommunicationException falls back to Abort.
+                    ' CommunicationException or TimeoutException falls back to Abort.
                     Return System.Reactive.Disposables.Disposable.Create(
                         Sub()
                             TraceWithUri(TraceEventType.Verbose, 0, "Ending subscription to {0}.")
@@ -122,7 +122,7 @@ Namespace ServiceClients
                                     _unsubscribe.Invoke(channel)
                                     comm.Close()
                                     TraceWithUri(TraceEventType.Stop, 0, "Unsubscription from {0} succeeded, closing.")
-                                Catch ex As CommunicationException
+                                Catch ex As Exception When TypeOf ex Is CommunicationException OrElse TypeOf ex Is TimeoutException
                                     TraceWithUri(TraceEventType.Warning, 0, "Unsubscription from {0} failed, aborting.")
                                     comm.Abort()
                                 End Try
@@ -138,15 +138,15 @@ Namespace ServiceClients
                                 Try
                                     _factory.Close()
                                     TraceWithUri(TraceEventType.Verbose, 0, "Channel factory for {0} closed.")
-                                Catch ex As CommunicationException
+                                Catch ex As Exception When TypeOf ex Is CommunicationException OrElse TypeOf ex Is TimeoutException
                                     TraceWithUri(TraceEventType.Verbose, 0, "Channel factory for {0} close failed, aborting.")
                                     _factory.Abort()
                                 End Try
                             End If
                         End Sub)
-                Catch ex As CommunicationException
-                    ' Only CommunicationException leads to a retry; other exceptions are not
-                    ' caught here.
+                Catch ex As Exception When TypeOf ex Is CommunicationException OrElse TypeOf ex Is TimeoutException
+                    ' Only CommunicationException and TimeoutException lead to a retry; other
+                    ' exceptions are not caught here.
                     TraceWithUri(TraceEventType.Verbose, 0, "Subscription to {0} failed, rescheduling.")
                     ' channel is Nothing when CreateChannel itself failed. A channel that was created
                     ' is aborted, not closed.
