@@ -185,7 +185,10 @@ Friend Module Utilities
     Private NotInheritable Class NonGenericListManipulator : Implements IListManipulator
 
         Public Function CanInsertItem(itemsSource As Object, itemToInsert As Object) As Boolean Implements IListManipulator.CanInsertItem
-            Return TypeOf itemsSource Is System.Collections.IList
+            If Not TypeOf itemsSource Is System.Collections.IList Then Return False
+            ' A list that is also IList(Of T) only accepts items assignable to T.
+            Dim listInterface As Type = itemsSource.[GetType]().[GetInterface]("IList`1")
+            Return listInterface Is Nothing OrElse listInterface.GetGenericArguments()(0).IsAssignableFrom(itemToInsert.[GetType]())
         End Function
 
         Public Function TryInsertItem(itemsSource As Object, insertionIndex As Integer, itemToInsert As Object) As Boolean Implements IListManipulator.TryInsertItem
