@@ -45,9 +45,9 @@ Friend Class BurstScheduleEditor
         _definedRecurrences.Add(RecurrenceSelectionKind.Weekly, Recurrence.Weekly(1, tod.DayOfWeek = DayOfWeek.Sunday, tod.DayOfWeek = DayOfWeek.Monday, tod.DayOfWeek = DayOfWeek.Tuesday, tod.DayOfWeek = DayOfWeek.Wednesday, tod.DayOfWeek = DayOfWeek.Thursday, tod.DayOfWeek = DayOfWeek.Friday, tod.DayOfWeek = DayOfWeek.Saturday))
         _definedRecurrences.Add(RecurrenceSelectionKind.MonthlySpan, Recurrence.Monthly(1, tod.Day))
         ' Integer division: day 9 gives 1 + 1 = 2, and day 20 gives 1 + 2 = 3.
-        _definedRecurrences.Add(RecurrenceSelectionKind.MonthlyDayOfWeek, Recurrence.Monthly(1, 1 + tod.Day \ 7, tod.DayOfWeek))
+        _definedRecurrences.Add(RecurrenceSelectionKind.MonthlyDayOfWeek, Recurrence.Monthly(1, 1 + (tod.Day - 1) \ 7, tod.DayOfWeek))
         _definedRecurrences.Add(RecurrenceSelectionKind.YearlySpan, Recurrence.Yearly(tod.Month, tod.Day))
-        _definedRecurrences.Add(RecurrenceSelectionKind.YearlyDayOfWeek, Recurrence.Yearly(tod.Month, 1 + tod.Day \ 7, tod.DayOfWeek))
+        _definedRecurrences.Add(RecurrenceSelectionKind.YearlyDayOfWeek, Recurrence.Yearly(tod.Month, 1 + (tod.Day - 1) \ 7, tod.DayOfWeek))
     End Sub
 
     Private Sub BurstScheduleEditor_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
@@ -92,6 +92,10 @@ Friend Class BurstScheduleEditor
         If Schedule IsNot Nothing Then
             If String.Equals(e.PropertyName, NameOf(Schedule.Recurrence), StringComparison.Ordinal) Then
                 SelectRecurrenceType()
+                If Schedule.Recurrence IsNot Nothing Then
+                    RemoveHandler Schedule.Recurrence.PropertyChanged, AddressOf RecurrencePropertyChanged
+                    AddHandler Schedule.Recurrence.PropertyChanged, AddressOf RecurrencePropertyChanged
+                End If
                 UpdateEndSelection()
             ElseIf String.Equals(e.PropertyName, NameOf(Schedule.SendTime), StringComparison.Ordinal) Then
                 ' While linked, a new send time is copied to the run time. The RunTime change then
@@ -127,7 +131,7 @@ Friend Class BurstScheduleEditor
 
 
     Private Sub rdoRecurringRun_Checked(sender As Object, e As RoutedEventArgs) Handles rdoRecurringRun.Checked
-        If Schedule Is Nothing OrElse Schedule.Recurrence Is Nothing Then
+        If Schedule IsNot Nothing AndAlso Schedule.Recurrence Is Nothing Then
             ' A recurrence that already exists, for example one set at load, is kept. Only a
             ' switch from single run creates the weekly default.
             UpdateRecurrence(RecurrenceSelectionKind.Weekly)
@@ -356,7 +360,7 @@ Friend Class BurstScheduleEditor
     End Sub
 
     Private Sub rdoEndDate_Checked(sender As Object, e As RoutedEventArgs) Handles rdoEndDate.Checked
-        If Schedule IsNot Nothing AndAlso Schedule.Recurrence IsNot Nothing Then
+        If Schedule IsNot Nothing AndAlso Schedule.Recurrence IsNot Nothing AndAlso Not _changingEnd Then
             ' The end date starts as the start day with its time removed.
             Schedule.Recurrence.EndDate = Schedule.Recurrence.StartDate.Date
         End If
