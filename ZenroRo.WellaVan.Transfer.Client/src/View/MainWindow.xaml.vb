@@ -107,7 +107,7 @@ Partial Class MainWindow
     Private Sub btnAbout_Click(sender As Object, e As RoutedEventArgs) Handles btnAbout.Click
         Dim dialog As New AboutWindow() With {.Description = My.Resources.AboutWindowDescription}
 
-        Dim decoder = New IconBitmapDecoder(New Uri("pack://application:,,/Translator.ico", UriKind.RelativeOrAbsolute), BitmapCreateOptions.None, BitmapCacheOption.Default)
+        Dim decoder = New IconBitmapDecoder(New Uri("pack://application:,,,/Translator.ico", UriKind.RelativeOrAbsolute), BitmapCreateOptions.None, BitmapCacheOption.Default)
         ' The largest frame of the icon is used for the dialog image.
         Dim maxHeight = decoder.Frames.Max(Function(f) f.Height)
         dialog.Image = decoder.Frames.First(Function(f) f.Height = maxHeight)
