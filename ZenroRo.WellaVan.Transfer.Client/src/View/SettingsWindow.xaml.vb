@@ -184,6 +184,8 @@ Partial Class SettingsWindow
             MessageBox.Show(My.Resources.Resources.FileWriteSecurityExceptionMessage, PathHelper.MessageBoxTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
         Catch ex As UnauthorizedAccessException
             MessageBox.Show(My.Resources.Resources.FileWriteSecurityExceptionMessage, PathHelper.MessageBoxTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
+        Catch ex As CommunicationException
+            MessageBox.Show("The logs could not be copied because the service could not be reached.", PathHelper.MessageBoxTitle, MessageBoxButton.OK, MessageBoxImage.Error)
         End Try
     End Sub
 
@@ -199,6 +201,9 @@ Partial Class SettingsWindow
                     Return
                 Catch ex As UnauthorizedAccessException
                     MessageBox.Show(My.Resources.Resources.FileReadSecurityExceptionMessage, PathHelper.MessageBoxTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
+                    Return
+                Catch ex As CommunicationException
+                    MessageBox.Show("The logs could not be uploaded because the service could not be reached.", PathHelper.MessageBoxTitle, MessageBoxButton.OK, MessageBoxImage.Error)
                     Return
                 End Try
                 ' The name carries the UTC time to the second, so uploads made in different
@@ -247,7 +252,7 @@ Partial Class SettingsWindow
 
     Private Shared Sub ZipLogFiles(vm As SettingsViewModel, stream As Stream, directory As String)
         ' The file list is taken once, so logs created while zipping are not included.
-        Dim files() As String = IO.Directory.GetFiles(directory, "*.log")
+        Dim files() As String = If(Not String.IsNullOrWhiteSpace(directory) AndAlso IO.Directory.Exists(directory), IO.Directory.GetFiles(directory, "*.log"), New String() {})
         Using zip As ZipOutputStream = New ZipOutputStream(stream)
             ' The zip must not close the caller's stream when it is disposed. UploadLog still
             ' reads the MemoryStream afterwards, and a closed MemoryStream cannot be written out.
@@ -260,19 +265,20 @@ Partial Class SettingsWindow
                 End Using
             Next
             If Not vm.LogManager Is Nothing Then
-                ' If the service drops out partway, the archive still holds the client entries and
-                ' any service entries already written.
-                Try
-                    Dim logs As String() = vm.LogManager.GetLogNames()
-                    For Each log In logs
-                        Using data As Stream = vm.LogManager.GetLogData(log)
-                            PutNextEntry(zip, "Service\" & log & ".log", data)
-                        End Using
-                    Next
-                    PutNextEntry(zip, "Service\tasks.xml", vm.LogManager.GetTaskData)
-                    PutNextEntry(zip, "Service\targets.xml", vm.LogManager.GetTargetData)
-                Catch ex As CommunicationException
-                End Try
+                ' If the service drops out partway, the error is passed to the caller, which reports
+                ' the failure and keeps the logs.
+                Dim logs As String() = vm.LogManager.GetLogNames()
+                For Each log In logs
+                    Using data As Stream = vm.LogManager.GetLogData(log)
+                        PutNextEntry(zip, "Service\" & log & ".log", data)
+                    End Using
+                Next
+                Using taskData As Stream = vm.LogManager.GetTaskData
+                    PutNextEntry(zip, "Service\tasks.xml", taskData)
+                End Using
+                Using targetData As Stream = vm.LogManager.GetTargetData
+                    PutNextEntry(zip, "Service\targets.xml", targetData)
+                End Using
             End If
         End Using
     End Sub
@@ -288,7 +294,7 @@ Partial Class SettingsWindow
     Private Shared Sub DeleteLogFiles(vm As SettingsViewModel, directory As String)
         ' Keeps the two most recently written client logs and deletes the rest. A file that cannot
         ' be deleted, for example one that is still locked, is skipped without a message.
-        For Each info In (From name In IO.Directory.GetFiles(directory, "*.log") Select New IO.FileInfo(name)).OrderByDescending(Function(fileInfo) fileInfo.LastWriteTime).Skip(2)
+        For Each info In (From name In If(Not String.IsNullOrWhiteSpace(directory) AndAlso IO.Directory.Exists(directory), IO.Directory.GetFiles(directory, "*.log"), New String() {}) Select New IO.FileInfo(name)).OrderByDescending(Function(fileInfo) fileInfo.LastWriteTime).Skip(2)
             Try
                 IO.File.Delete(info.FullName)
             Catch ex As UnauthorizedAccessException
