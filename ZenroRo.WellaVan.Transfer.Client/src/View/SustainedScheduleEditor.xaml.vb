@@ -41,6 +41,7 @@ Namespace View
 		''' Initialises a new instance of the SustainedScheduleEditor object
 		''' </summary>
 		Public Sub New()
+			Selections = GenerateSelectionArray()
 			InitializeComponent()
 		End Sub
 
@@ -48,6 +49,7 @@ Namespace View
 		''' Handle load events
 		''' </summary>
 		Private Sub SustainedScheduleEditor_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+			If grdPeriods.Children.OfType(Of ToggleButton)().Any() Then Return
 
 			' The header row and label column come first, so day d sits in row d and slot s in
 			' column s.
@@ -201,6 +203,7 @@ Namespace View
 					' Every cell in the dragged rectangle takes the opposite of the state of the
 					' cell where the press started.
 					_animationValue = Not btn.IsChecked.Value
+					Input.Mouse.Capture(Me, Input.CaptureMode.SubTree)
 					' Marking the press as handled stops the ToggleButton from toggling itself;
 					' the cells only change in SaveChanges on mouse up.
 					e.Handled = True
@@ -242,6 +245,7 @@ Namespace View
 				End If
 				_downPoint = New Point(-1, -1)
 				_dragPoint = New Point(-1, -1)
+				Me.ReleaseMouseCapture()
 				e.Handled = True
 			End If
 		End Sub
