@@ -58,7 +58,7 @@ Namespace ViewModel
         End Sub
 
         Public Function RemoveGroup(group As TargetGroup) As Boolean
-            If (_groups.Remove(group)) Then
+            If (_groups.Count > 0 AndAlso group IsNot _groups(_groups.Count - 1) AndAlso _groups.Remove(group)) Then
                 ' Targets of a removed group move to the All group so none are dropped.
                 Dim newAllGroup = _groups(_groups.Count - 1)
                 For Each target In group.Children
