@@ -63,7 +63,7 @@ Namespace ViewModel
                                                                       ' Only a task without a saved entry is collapsed
                                                                       ' here, and only when some task already in the
                                                                       ' mirror is expanded.
-                                                                      If _tasks.Where(Function(x) x.ShowFull).Count > 0 Then
+                                                                      If _tasks IsNot Nothing AndAlso _tasks.Where(Function(x) x.ShowFull).Count > 0 Then
                                                                           status.ShowFull = False
                                                                       End If
                                                                   End If
@@ -83,6 +83,9 @@ Namespace ViewModel
 
             ' Perform extra logic to monitor task status elements
             AddHandler _tasks.CollectionChanged, AddressOf OnTaskCollectionChanged
+            For Each status In _tasks
+                AddHandler status.PropertyChanged, AddressOf OnTaskStatusPropertyChanged
+            Next status
         End Sub
 
         ''' <summary>
@@ -296,6 +299,7 @@ Namespace ViewModel
         End Sub
 
         Private Sub OnTaskCollectionChanged(sender As Object, e As NotifyCollectionChangedEventArgs)
+            If e.Action = NotifyCollectionChangedAction.Move Then Return
             If e.OldItems IsNot Nothing Then
                 ' Removed or replaced statuses are unhooked and disposed here, so they are not
                 ' used after leaving the mirror.
