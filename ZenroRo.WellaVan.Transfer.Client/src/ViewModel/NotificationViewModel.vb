@@ -5,14 +5,14 @@ Imports ZenroRo.WellaVan.Transfer.Core.Services
 
 Namespace ViewModel
     ''' <summary>
-    ''' Holds the live notification XML for editing, plus a deep copy taken at load that is used to
-    ''' detect unsaved changes.
+    ''' Holds the live notification XML for editing, plus a deep copy taken at load and after each
+    ''' save that is used to detect unsaved changes.
     ''' </summary>
     Friend NotInheritable Class NotificationViewModel
         Inherits ViewModelBase
 
         Private ReadOnly _notificationManager As INotificationManager
-        Private ReadOnly _originalNotificationConfiguration As XElement
+        Private _originalNotificationConfiguration As XElement
         Private ReadOnly _notificationConfiguration As XElement
 
         Public Sub New(notificationManager As INotificationManager)
@@ -43,13 +43,14 @@ Namespace ViewModel
 
         ''' <summary>
         ''' Sends only when the XML differs from the baseline, and only CommunicationException is
-        ''' caught here. The baseline is not refreshed, so a later call sends the same changes
-        ''' again.
+        ''' caught here. After a successful send the baseline is refreshed to a copy of what was
+        ''' sent.
         ''' </summary>
         Public Sub Save()
             Try
                 If Not XNode.DeepEquals(_notificationConfiguration, _originalNotificationConfiguration) Then
                     _notificationManager.UpdateConfiguration(_notificationConfiguration)
+                    _originalNotificationConfiguration = New XElement(_notificationConfiguration)
                 End If
             Catch ex As CommunicationException
                 MessageBox.Show("Notification settings could not be updated.", PathHelper.MessageBoxTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
@@ -73,6 +74,7 @@ Namespace ViewModel
                 If (saveBeforeTest = MessageBoxResult.Yes) Then
                     Try
                         _notificationManager.UpdateConfiguration(_notificationConfiguration)
+                        _originalNotificationConfiguration = New XElement(_notificationConfiguration)
                     Catch ex As CommunicationException
                         MessageBox.Show("Notification settings could not be saved.", PathHelper.MessageBoxTitle, MessageBoxButton.OK, MessageBoxImage.Error)
                         Return
