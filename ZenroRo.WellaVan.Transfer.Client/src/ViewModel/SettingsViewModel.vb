@@ -165,8 +165,10 @@ Namespace ViewModel
 
             _settings.AllowMultipleExpanded = _allowMultipleExpanded
             _settings.CustomerID = CustomerID
+            _settings.WebUrlCE = _webUrlCE
+            _settings.WebDirectory = _webDirectory
 
-            Dim updatedBaseAddress = Regex.Replace(_settings.ServiceBaseAddress, "://[^/]+/", String.Format(CultureInfo.InvariantCulture, "://{0}:{1}/", _host, _port))
+            Dim updatedBaseAddress = If(String.IsNullOrEmpty(_host) OrElse String.IsNullOrEmpty(_port), _settings.ServiceBaseAddress, Regex.Replace(_settings.ServiceBaseAddress, "://[^/]+/", String.Format(CultureInfo.InvariantCulture, "://{0}:{1}/", _host, _port)))
             ' The restart notice appears only when the address text actually changed. This
             ' comparison is ordinal and case-sensitive.
             If Not String.Equals(_settings.ServiceBaseAddress, updatedBaseAddress) Then
