@@ -274,11 +274,13 @@ Friend NotInheritable Class ExecutionManager
     Public Function GetCurrentTransferStatus() As IEnumerable(Of TransferProgressEventArgs) Implements IExecutionManager.GetCurrentTransferStatus
         ' Only targets with a recorded status are included. ToArray returns a snapshot rather
         ' than a live view.
-        Return _runningTasks.SelectMany(
-            Function(taskKv)
-                Return From targetKv In taskKv.Value.CurrentStatuses
-                       Where targetKv.Value IsNot Nothing Select New TransferProgressEventArgs(taskKv.Key, targetKv.Key, targetKv.Value)
-            End Function).ToArray()
+        SyncLock _runLock
+            Return _runningTasks.SelectMany(
+                Function(taskKv)
+                    Return From targetKv In taskKv.Value.CurrentStatuses
+                           Where targetKv.Value IsNot Nothing Select New TransferProgressEventArgs(taskKv.Key, targetKv.Key, targetKv.Value)
+                End Function).ToArray()
+        End SyncLock
     End Function
 
     Public Function GetCurrentTaskStatus() As IEnumerable(Of TaskStatusEventArgs) Implements IExecutionManager.GetCurrentTaskStatus
@@ -508,8 +510,9 @@ Friend NotInheritable Class ExecutionManager
     Private Function StartScheduledTransfer(task As Task, targets As IEnumerable(Of Target), immediate As Boolean, isUntargeted As Boolean) As IObservable(Of TransferProgressEventArgs)
         If immediate Then
             ' An empty schedule yields Date.MinValue here, which never passes the comparison,
-            ' so immediate stays set.
-            If task.Schedule.RunTimes().FirstOrDefault() >= Date.Now.AddSeconds(3) Then
+            ' so immediate stays set. A run already due within three seconds needs no extra one.
+            Dim firstRun = task.Schedule.RunTimes().FirstOrDefault()
+            If firstRun >= Date.Now AndAlso firstRun < Date.Now.AddSeconds(3) Then
                 immediate = False
             End If
         End If
@@ -800,8 +803,8 @@ Friend NotInheritable Class ExecutionManager
         [Stop](id, False)
         SyncLock _runLock
             _runningTasks.Remove(id)
+            _taskExecutors.Remove(id)
         End SyncLock
-        _taskExecutors.Remove(id)
     End Sub
 
     Private Sub OnTargetChanged(id As Guid)
@@ -1022,11 +1025,13 @@ Friend NotInheritable Class ExecutionManager
 
         Sub TargetRemoved(taskId As Guid, targetId As Guid) Implements ITaskEventSink.TargetRemoved
             Dim rs As RunStatus = Nothing
-            If _owner._runningTasks.TryGetValue(taskId, rs) Then
-                ' The status is dropped first so the removed target no longer appears in
-                ' GetCurrentTransferStatus.
-                rs.RemoveTargetStatus(targetId)
-            End If
+            SyncLock _owner._runLock
+                If _owner._runningTasks.TryGetValue(taskId, rs) Then
+                    ' The status is dropped first so the removed target no longer appears in
+                    ' GetCurrentTransferStatus.
+                    rs.RemoveTargetStatus(targetId)
+                End If
+            End SyncLock
             _owner.OnTaskChanged(taskId)
         End Sub
     End Class
