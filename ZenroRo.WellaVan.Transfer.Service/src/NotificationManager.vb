@@ -48,9 +48,8 @@ Friend NotInheritable Class NotificationManager
 
         _taskMonitors = ToDictionary(taskMonitors, Function(m) m.TaskType, Function(m) m.NotificationType, StringComparer.OrdinalIgnoreCase)
         _targetMonitors = ToDictionary(targetMonitors, Function(m) m.TargetType, Function(m) m.NotificationType, StringComparer.OrdinalIgnoreCase)
-        ' The key is the default tuple equality, so task and target types match case-sensitively
-        ' here, unlike the other maps.
-        _transferMonitors = ToDictionary(transferMonitors, Function(m) Tuple.Create(m.TaskType, m.TargetType), Function(m) m.NotificationType, EqualityComparer(Of Tuple(Of String, String)).Default)
+        ' The key compares task and target types ignoring case, like the other maps.
+        _transferMonitors = ToDictionary(transferMonitors, Function(m) Tuple.Create(m.TaskType, m.TargetType), Function(m) m.NotificationType, New TypePairComparer())
         ' Two notifiers with the same type, differing only in case, make this throw. Reading Value
         ' creates every notifier now.
         _notifiers = notifiers.ToDictionary(Function(l) l.Metadata.NotificationType, Function(l) l.Value, StringComparer.OrdinalIgnoreCase)
@@ -146,9 +145,11 @@ Friend NotInheritable Class NotificationManager
                 plugin.Deserialize(data, session)
             Catch ex As Exception
                 _trace.TraceEvent(TraceEventType.[Error], 0, "Notification configuration could not be updated because: {0}", ex)
-                ' Plugins already deserialized keep their new settings. No save event is raised
-                ' and the old pipeline stays running.
-                Exit Sub
+                ' Plugins already deserialized keep their new settings, so they are saved and the
+                ' pipeline is rebuilt before the error is passed to the caller.
+                OnSaveDataChanged()
+                RestartNotifications()
+                Throw
             End Try
         Next
 
@@ -210,4 +211,20 @@ Friend NotInheritable Class NotificationManager
 
         Return dictionary
     End Function
+
+    Private NotInheritable Class TypePairComparer
+        Implements IEqualityComparer(Of Tuple(Of String, String))
+
+        Public Overloads Function Equals(x As Tuple(Of String, String), y As Tuple(Of String, String)) As Boolean Implements IEqualityComparer(Of Tuple(Of String, String)).Equals
+            If x Is Nothing OrElse y Is Nothing Then Return x Is y
+            Return StringComparer.OrdinalIgnoreCase.Equals(x.Item1, y.Item1) AndAlso StringComparer.OrdinalIgnoreCase.Equals(x.Item2, y.Item2)
+        End Function
+
+        Public Overloads Function GetHashCode(obj As Tuple(Of String, String)) As Integer Implements IEqualityComparer(Of Tuple(Of String, String)).GetHashCode
+            If obj Is Nothing Then Return 0
+            Dim h1 = If(obj.Item1 Is Nothing, 0, StringComparer.OrdinalIgnoreCase.GetHashCode(obj.Item1))
+            Dim h2 = If(obj.Item2 Is Nothing, 0, StringComparer.OrdinalIgnoreCase.GetHashCode(obj.Item2))
+            Return h1 Xor (h2 * 31)
+        End Function
+    End Class
 End Class
