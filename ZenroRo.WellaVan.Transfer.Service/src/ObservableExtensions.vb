@@ -179,20 +179,22 @@ Module ObservableExtensions
         If retryCountSelector Is Nothing Then Throw New ArgumentNullException("retryCountSelector")
         If beforeResubscribe Is Nothing Then Throw New ArgumentNullException("beforeResubscribe")
         If retryCount = 0 Then Return source
-        Dim isFound As Boolean = False
-        ' Do sits before RetryIf, so predicate sees the raw source values before
-        ' retryCountSelector transforms them.
-        Return source.Do(Sub(v)
-                             If predicate(v) Then
-                                 isFound = True
-                             End If
-                         End Sub).RetryIf(Function() isFound, retryCount, retryCountSelector, Sub()
-                                                                                                  ' The flag is cleared before every attempt,
-                                                                                                  ' including the first, so each attempt is judged
-                                                                                                  ' only on its own values.
-                                                                                                  isFound = False
-                                                                                                  beforeResubscribe()
-                                                                                              End Sub)
+        Return Observable.Defer(Function()
+            Dim isFound As Boolean = False
+            ' Do sits before RetryIf, so predicate sees the raw source values before
+            ' retryCountSelector transforms them.
+            Return source.Do(Sub(v)
+                                 If predicate(v) Then
+                                     isFound = True
+                                 End If
+                             End Sub).RetryIf(Function() isFound, retryCount, retryCountSelector, Sub()
+                                                                                                      ' The flag is cleared before every attempt,
+                                                                                                      ' including the first, so each attempt is judged
+                                                                                                      ' only on its own values.
+                                                                                                      isFound = False
+                                                                                                      beforeResubscribe()
+                                                                                                  End Sub)
+        End Function)
     End Function
 
     ''' <summary>
@@ -244,7 +246,7 @@ Module ObservableExtensions
         Else
             ' Observable.Timer emits a single 0 and completes. A due time already past fires as
             ' soon as possible.
-            Return Observable.Timer(dueTime)
+            Return Observable.Timer(dueTime, scheduler)
         End If
     End Function
     ''' <summary>
