@@ -53,7 +53,7 @@ Friend NotInheritable Class TransferQueueManager
       Dim queue As RunningPriorityQueue(Of QueueNamedSubject) = _queues(queueName)
       ' Only items still waiting are compared. The running item has already been dequeued, so a
       ' request matching it is queued again.
-      If (queue.Any(Function(qns) qns.Task = taskId AndAlso qns.Target = targetId AndAlso qns.Kind = kind)) Then
+      If (queue.Any(Function(qns) Not qns.IsCompleted AndAlso qns.Task = taskId AndAlso qns.Target = targetId AndAlso qns.Kind = kind)) Then
         ' Callers get Nothing rather than a handle for a duplicate.
         Return Nothing
       End If
@@ -86,13 +86,21 @@ Friend NotInheritable Class TransferQueueManager
       ' Disposing a second subscription on the same handle comes back here. This check keeps it
       ' from dequeuing and starting another transmission.
       If (namedSubject.IsCompleted) Then Return
+      Dim queue As RunningPriorityQueue(Of QueueNamedSubject) = _queues(namedSubject.QueueName)
+      ' A handle still waiting in the queue is only completed; it is skipped when its turn comes.
+      Dim isWaiting As Boolean = queue.Any(Function(qns) qns Is namedSubject)
       _trace.TraceEvent(TraceEventType.Stop, 0, "Transmission complete from queue {0} to {1} for {2}", namedSubject.QueueName, namedSubject.Target, namedSubject.Task)
       namedSubject.OnCompleted()
+      If (isWaiting) Then Return
 
-      Dim queue As RunningPriorityQueue(Of QueueNamedSubject) = _queues(namedSubject.QueueName)
-      If (queue.Count > 0) Then
+      Dim nextHandle As QueueNamedSubject = Nothing
+      Do While (nextHandle Is Nothing AndAlso queue.Count > 0)
+        nextHandle = queue.Dequeue()
+        If (nextHandle.IsCompleted) Then nextHandle = Nothing
+      Loop
+      If (nextHandle IsNot Nothing) Then
         'If we have more in the queue, start it!
-        StartNextTransmission(queue.Dequeue(), queue.Port)
+        StartNextTransmission(nextHandle, queue.Port)
       Else
         'We have nothing more to send, kill the connection
         queue.HasRunningTransfer = False
