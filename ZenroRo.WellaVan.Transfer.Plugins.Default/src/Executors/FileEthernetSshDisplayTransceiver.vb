@@ -61,9 +61,11 @@ Namespace Executors
 		Private Overloads Function SendCommand(command As DefaultPlugin.Targets.CommandData) As Byte()
 			Dim oldTimeout = Timeout
 			Timeout = command.Timeout
-			Dim result = SendCommand(command.Data)
-			Timeout = oldTimeout
-			Return result
+			Try
+				Return SendCommand(command.Data)
+			Finally
+				Timeout = oldTimeout
+			End Try
 		End Function
 
 		''' <summary>
@@ -210,8 +212,11 @@ Namespace Executors
 				' completion. The previous value is restored afterwards.
 				Dim oldTimeout = _owner.Timeout
 				_owner.Timeout = command.Timeout
-				SendCommand(command.Data)
-				_owner.Timeout = oldTimeout
+				Try
+					SendCommand(command.Data)
+				Finally
+					_owner.Timeout = oldTimeout
+				End Try
 			End Sub
 
 			Public Function SendFile(localFileName As String, remoteFileName As String) As IObservable(Of FileTransferStatus) Implements IEthernetSshTransferProtocol.SendFile
