@@ -69,7 +69,7 @@ Namespace Model
 
                 communicationObject.Close()
 
-            Catch ex As CommunicationException
+            Catch ex As Exception When TypeOf ex Is CommunicationException OrElse TypeOf ex Is TimeoutException
 
                 ' A channel that failed is aborted rather than closed, because Close on a faulted
                 ' channel throws as well. Throw keeps the original stack trace.
@@ -101,7 +101,7 @@ Namespace Model
 
                 Return result
 
-            Catch ex As CommunicationException
+            Catch ex As Exception When TypeOf ex Is CommunicationException OrElse TypeOf ex Is TimeoutException
 
                 If communicationObject IsNot Nothing Then communicationObject.Abort()
 
