@@ -79,7 +79,7 @@ Public NotInheritable Class SerialTargetConfigurator
             ports = _client.GetSerialPorts().ToList()
         Catch ex As CommunicationException
             ShowError("An error occurred while attempting to load the serial ports.{0}{1}", "Serial Port Load Failed", ex)
-            ResetClient()
+            TryResetClient()
         End Try
 
         Return New SerialDiscoveryFilter(ports)
@@ -111,13 +111,24 @@ Public NotInheritable Class SerialTargetConfigurator
             Next
         Catch ex As CommunicationException
             ShowError("An error occurred while attempting to load the serial networks.{0}{1}", "Serial Network Load Failed", ex)
-            ResetClient()
+            TryResetClient()
         End Try
     End Sub
 
     Private Shared Sub ShowError(message As String, caption As String, ex As CommunicationException)
         MessageBox.Show(String.Format(CultureInfo.CurrentCulture, message, Environment.NewLine, ex.Message), caption, MessageBoxButton.OK, MessageBoxImage.Error)
         _trace.TraceEvent(TraceEventType.[Error], 0, message, Environment.NewLine, ex)
+    End Sub
+
+    ''' <summary>
+    ''' Called after a failed call: a service that is still unreachable is only traced.
+    ''' </summary>
+    Private Sub TryResetClient()
+        Try
+            ResetClient()
+        Catch ex As CommunicationException
+            _trace.TraceEvent(TraceEventType.[Error], 0, "The service could not be reached again.{0}{1}", Environment.NewLine, ex)
+        End Try
     End Sub
 
     Private Sub ResetClient()
@@ -224,6 +235,10 @@ Public NotInheritable Class SerialTargetConfigurator
 
         If info IsNot Nothing Then
             EnsureNetworksLoaded()
+            ' An info without a network has nothing to match.
+            If info.Network Is Nothing Then
+                Return
+            End If
 
             ' A known Id replaces the info's object, so all targets of a network share one instance.
             Dim existing As SerialNetwork = _networks.FirstOrDefault(Function(n) n.Id = info.Network.Id)
