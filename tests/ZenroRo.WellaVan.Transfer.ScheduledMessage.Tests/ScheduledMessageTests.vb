@@ -51,6 +51,9 @@ Public Class ScheduledMessageTests
         Assert.Equal(15, c.Duration)
         Assert.Equal(New Rect(10, 20, 320, 240), c.Bounds)
         Assert.True(c.PreserveExistingMessages)
+        ' Fractional bounds load back as they were saved.
+        c.Bounds = New Rect(10.5, 20, 320.25, 240)
+        Assert.Equal(c.Bounds, DirectCast(serializer.Value.Deserialize(serializer.Value.Serialize(loaded)), ScheduledMessageTaskInfo).Controls.Single().Bounds)
 
         ' A zero poll rate is saved for an unpolled task and loads as unpolled.
         info.Polled = False
