@@ -201,6 +201,10 @@ Public Class ServiceTests
             Assert.True(WaitFor(Function() events.Has("Transfer sent job to t")), events.ToString())
             execution.SkipRun(task.Id)
             Assert.True(events.Has("Transfer Run skipped by user"), events.ToString())
+            ' Run immediately sends at once, although the next run is an hour away.
+            events.Events.Clear()
+            execution.RunImmediately(task.Id)
+            Assert.True(WaitFor(Function() events.Has("Transfer sent job to t")), events.ToString())
             execution.Stop(task.Id)
             Assert.True(events.Has("Transfer Stopped by user"), events.ToString())
             Assert.Contains(execution.GetCurrentTaskStatus(), Function(s) s.Task = task.Id AndAlso Not s.Running)
