@@ -1,6 +1,4 @@
 Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
 
 ''' <summary>
 ''' One Ethernet display of stubs/displays/standin.py on 127.0.0.1 (SSH login test/test, the frame
@@ -16,10 +14,9 @@ Friend NotInheritable Class StandInDisplay
     Public ReadOnly Port As Integer
 
     Public Sub New(rotary As Integer)
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Port = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
+        ' Below the range the system gives to port 0 and to outgoing connections, so no test running
+        ' beside this one takes the port before the stand-in binds it.
+        Port = New Random(Guid.NewGuid().GetHashCode()).Next(20000, 32000)
         Dim script = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "standin.py")
         ' Debian's python3, which has asyncssh.
         Dim python = If(File.Exists("/usr/bin/python3"), "/usr/bin/python3", "python3")

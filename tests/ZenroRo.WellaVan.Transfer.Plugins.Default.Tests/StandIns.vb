@@ -45,14 +45,14 @@ Friend NotInheritable Class StandIn
     End Sub
 
     ''' <summary>
-    ''' Free ports in a row on 127.0.0.1.
+    ''' Free ports in a row on 127.0.0.1, below the range the system gives to port 0 and to outgoing
+    ''' connections: a test running beside this one takes none of them before the stand-in, which
+    ''' binds them about a second later.
     ''' </summary>
     Public Shared Function FreePorts(count As Integer) As Integer()
+        Dim random As New Random(Guid.NewGuid().GetHashCode())
         Do
-            Dim probe As New TcpListener(IPAddress.Loopback, 0)
-            probe.Start()
-            Dim ports = Enumerable.Range(DirectCast(probe.LocalEndpoint, IPEndPoint).Port, count).ToArray()
-            probe.Stop()
+            Dim ports = Enumerable.Range(random.Next(20000, 32000), count).ToArray()
             Try
                 For Each port In ports
                     Dim listener As New TcpListener(IPAddress.Loopback, port)
