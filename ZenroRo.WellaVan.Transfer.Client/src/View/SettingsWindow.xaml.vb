@@ -250,9 +250,16 @@ Partial Class SettingsWindow
         Return False
     End Function
 
+    ''' <summary>
+    ''' The client logs; none where the directory is blank or missing, which LogsExist allows.
+    ''' </summary>
+    Private Shared Function ClientLogFiles(directory As String) As String()
+        Return If(Not String.IsNullOrWhiteSpace(directory) AndAlso IO.Directory.Exists(directory), IO.Directory.GetFiles(directory, "*.log"), New String() {})
+    End Function
+
     Private Shared Sub ZipLogFiles(vm As SettingsViewModel, stream As Stream, directory As String)
         ' The file list is taken once, so logs created while zipping are not included.
-        Dim files() As String = If(Not String.IsNullOrWhiteSpace(directory) AndAlso IO.Directory.Exists(directory), IO.Directory.GetFiles(directory, "*.log"), New String() {})
+        Dim files() As String = ClientLogFiles(directory)
         Using zip As ZipOutputStream = New ZipOutputStream(stream)
             ' The zip must not close the caller's stream when it is disposed. UploadLog still
             ' reads the MemoryStream afterwards, and a closed MemoryStream cannot be written out.
@@ -294,7 +301,7 @@ Partial Class SettingsWindow
     Private Shared Sub DeleteLogFiles(vm As SettingsViewModel, directory As String)
         ' Keeps the two most recently written client logs and deletes the rest. A file that cannot
         ' be deleted, for example one that is still locked, is skipped without a message.
-        For Each info In (From name In If(Not String.IsNullOrWhiteSpace(directory) AndAlso IO.Directory.Exists(directory), IO.Directory.GetFiles(directory, "*.log"), New String() {}) Select New IO.FileInfo(name)).OrderByDescending(Function(fileInfo) fileInfo.LastWriteTime).Skip(2)
+        For Each info In (From name In ClientLogFiles(directory) Select New IO.FileInfo(name)).OrderByDescending(Function(fileInfo) fileInfo.LastWriteTime).Skip(2)
             Try
                 IO.File.Delete(info.FullName)
             Catch ex As UnauthorizedAccessException
