@@ -322,15 +322,15 @@ Public Module TaskExtensions
                               ' task and finished are the same object here, so either one can be
                               ' checked.
                               Try
-                              If task.IsFaulted Then
-                                  ' The selected exception replaces the AggregateException and
-                                  ' becomes the result's only inner exception.
-                                  ret.TrySetException(exceptionSelector(finished.Exception))
-                              ElseIf task.IsCanceled Then
-                                  ret.TrySetCanceled()
-                              Else
-                                  ret.TrySetResult(resultSelector(finished.Result))
-                              End If
+                                  If task.IsFaulted Then
+                                      ' The selected exception replaces the AggregateException and
+                                      ' becomes the result's only inner exception.
+                                      ret.TrySetException(exceptionSelector(finished.Exception))
+                                  ElseIf task.IsCanceled Then
+                                      ret.TrySetCanceled()
+                                  Else
+                                      ret.TrySetResult(resultSelector(finished.Result))
+                                  End If
                               Catch ex As Exception
                                   ' A throw from a selector, or a Nothing exception, faults ret
                                   ' so it always completes.
