@@ -21,11 +21,38 @@ Namespace Serialization
         End Sub
 
         Public Overrides Function CreateSerializer(ByVal type As Type, ByVal name As String, ByVal ns As String, ByVal knownTypes As IList(Of Type)) As XmlObjectSerializer
-            Return New NetDataContractSerializer(name, ns)
+            Return New NetDataContractSerializer(name, ns) With {.Binder = New NetworkSerializationBinder()}
         End Function
 
         Public Overrides Function CreateSerializer(ByVal type As Type, ByVal name As XmlDictionaryString, ByVal ns As XmlDictionaryString, ByVal knownTypes As IList(Of Type)) As XmlObjectSerializer
-            Return New NetDataContractSerializer(name, ns)
+            Return New NetDataContractSerializer(name, ns) With {.Binder = New NetworkSerializationBinder()}
+        End Function
+
+    End Class
+
+    ''' <summary>
+    ''' Binds only the program's own types and the framework's plain data types, collections and exceptions,
+    ''' so that a message can't name a type whose creation runs code.
+    ''' </summary>
+    Friend NotInheritable Class NetworkSerializationBinder
+        Inherits SerializationBinder
+
+        Private Shared ReadOnly DataTypes As String() = {"System.Object", "System.String", "System.Decimal", "System.DateTime", "System.DateTimeOffset", "System.TimeSpan", "System.Guid", "System.Version", "System.Uri", "System.Nullable`1", "System.DBNull", "System.Windows.Rect", "System.Windows.Media.Color"}
+        Private Shared ReadOnly DataNamespaces As String() = {"System.Collections", "System.Collections.Generic", "System.Collections.ObjectModel", "System.Collections.Specialized"}
+
+        Public Overrides Function BindToType(ByVal assemblyName As String, ByVal typeName As String) As Type
+            Dim type As Type = Type.GetType(typeName & ", " & assemblyName, True)
+            If Not IsDataType(type) Then
+                Throw New SerializationException(String.Format("The type {0} may not be sent.", type.FullName))
+            End If
+            Return type
+        End Function
+
+        Private Shared Function IsDataType(ByVal type As Type) As Boolean
+            If type.IsArray Then Return IsDataType(type.GetElementType())
+            If type.IsGenericType AndAlso Not type.IsGenericTypeDefinition Then Return IsDataType(type.GetGenericTypeDefinition()) AndAlso type.GetGenericArguments().All(AddressOf IsDataType)
+            Return type.Assembly.GetName().Name.StartsWith("ZenroRo") OrElse type.IsPrimitive OrElse type.IsEnum OrElse GetType(Exception).IsAssignableFrom(type) OrElse
+                DataTypes.Contains(type.FullName) OrElse (type.IsSerializable AndAlso DataNamespaces.Contains(type.Namespace))
         End Function
 
     End Class
