@@ -155,8 +155,8 @@ Friend Class SerialTestStatusDisplay
 
     Public Property DisplayStatus As LinkStatus
         Get
-            ' This checks the stored bank field, not the hub-adjusted BankStatus.
-            If _bankStatus = LinkStatus.Broken Then
+            ' A Broken hub or bank masks the display's own reading.
+            If BankStatus = LinkStatus.Broken Then
                 Return LinkStatus.Broken
             Else
                 Return _displayStatus

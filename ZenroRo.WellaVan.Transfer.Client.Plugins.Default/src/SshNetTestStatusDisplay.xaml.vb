@@ -125,7 +125,7 @@ Friend Partial Class SshNetTestStatusDisplay
                 Return
             End If
 
-            ' The display getter reads the stored bank status, so entering or leaving Broken
+            ' The display getter reads the bank status, so entering or leaving Broken
             ' notifies it again.
             Dim shortCircuitOccurred As Boolean = (_bankStatus = LinkStatus.Broken OrElse value = LinkStatus.Broken)
 
@@ -150,8 +150,8 @@ Friend Partial Class SshNetTestStatusDisplay
 
     Public Property DisplayStatus As LinkStatus
         Get
-            ' A Broken stored bank status masks the display's own status.
-            If _bankStatus = LinkStatus.Broken Then
+            ' A Broken hub or bank masks the display's own status.
+            If BankStatus = LinkStatus.Broken Then
                 Return LinkStatus.Broken
             Else
                 Return _displayStatus
