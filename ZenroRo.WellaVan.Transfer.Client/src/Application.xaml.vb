@@ -333,8 +333,12 @@ Partial Friend Class Application
                                                       ElseIf tf.IsCanceled Then
                                                           tcs.TrySetCanceled()
                                                       Else
-                                                          second(tf.Result)
-                                                          tcs.TrySetResult(New Object())
+                                                          Try
+                                                              second(tf.Result)
+                                                              tcs.TrySetResult(New Object())
+                                                          Catch ex As Exception
+                                                              tcs.TrySetException(ex)
+                                                          End Try
                                                       End If
                                                   End Sub, _taskContext.Value) 'Do on the context (which should be the UI Context)
         Return tcs.Task
