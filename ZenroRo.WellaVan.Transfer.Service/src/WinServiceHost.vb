@@ -296,19 +296,18 @@ Friend NotInheritable Class TransferService
         Catch ex As Exception
             _trace.TraceEvent(TraceEventType.Critical, 0, "An unknown exception occurred while starting tasks back up:{0}{1}", Environment.NewLine, ex)
             Throw
+        Finally
+            ''reset clock to new interval and start clock
+            _resetServiceTime = _resetServiceTime.AddDays(1)
+
+            ' The interval is measured from now, not a fixed 24 hours, so the 10 second pause and the
+            ' restart time don't shift later resets. Example: a reset due at 02:00 that finishes at
+            ' 02:00:12 waits 23:59:48.
+            Dim diff As TimeSpan = _resetServiceTime - System.DateTime.Now
+            _timerResetTasks.Interval = (diff.TotalMilliseconds)
+            _timerResetTasks.Start()
+            _trace.TraceEvent(TraceEventType.Information, 0, "Service will restart at {0}.", _resetServiceTime)
         End Try
-
-
-        ''reset clock to new interval and start clock
-        _resetServiceTime = _resetServiceTime.AddDays(1)
-
-        ' The interval is measured from now, not a fixed 24 hours, so the 10 second pause and the
-        ' restart time don't shift later resets. Example: a reset due at 02:00 that finishes at
-        ' 02:00:12 waits 23:59:48.
-        Dim diff As TimeSpan = _resetServiceTime - System.DateTime.Now
-        _timerResetTasks.Interval = (diff.TotalMilliseconds)
-        _timerResetTasks.Start()
-        _trace.TraceEvent(TraceEventType.Information, 0, "Service will restart at {0}.", _resetServiceTime)
 
     End Sub
 
