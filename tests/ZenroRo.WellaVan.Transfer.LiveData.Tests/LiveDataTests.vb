@@ -186,6 +186,9 @@ Public Class LiveDataTests
             Assert.Equal({"Sending line 1 packet 1 of 1.", "Sending line 2 packet 1 of 1.", "Sending line 3 packet 1 of 1.", "Sending line 9 packet 1 of 1."},
                          progress.Select(Function(p) p.Message).Where(Function(m) m IsNot Nothing AndAlso m.StartsWith("Sending line")).Distinct())
         End Using
+        ' A long line that deflates into one packet goes as the end packet that says it is compressed.
+        Dim longLine = New String("a"c, 500)
+        Assert.Equal({1 Or &HA0, 1 Or &HA0}, {CInt(New SshNetDisplayCommandBuilder(3).LiveData(1, longLine).Single()(8)), CInt(New SerialDisplayCommandBuilder(3).LiveData(1, longLine).Single()(5))})
 
         Assert.True(updates > 0)
         SyncLock statuses

@@ -248,10 +248,10 @@ Public NotInheritable Class SerialDisplayCommandBuilder
                 ' Each packet holds up to 200 payload bytes after one flag byte, so it stays under
                 ' the 250 byte limit.
                 Dim packetData As Byte() = New Byte(Math.Min((writeData.Length - pos), ChunkSize)) {}
-                If pos = 0 Then
+                If pos = 0 AndAlso pos + ChunkSize < writeData.Length Then
                     ' Line numbers 1 to 18 fit in the low five bits, so the start, middle and end
                     ' flags can be Or-ed in. A payload of 200 bytes or fewer goes as a single
-                    ' start packet.
+                    ' end packet, which tells the board whether to inflate.
                     packetData(0) = lineNumber Or StartLine
                 ElseIf pos + ChunkSize >= writeData.Length Then
                     ' The end flag tells the board whether to inflate; it uses the same 500

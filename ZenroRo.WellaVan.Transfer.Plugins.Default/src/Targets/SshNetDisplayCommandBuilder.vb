@@ -263,7 +263,7 @@ Namespace Targets
                 ' Each packet holds one flag byte plus up to 200 data bytes. A 450-byte buffer
                 ' gives chunks of 200, 200 and 50 bytes, flagged StartLine, MidLine and EndLine.
                 Dim packetData As Byte() = New Byte(Math.Min(buffer.Length - i, ChunkSize) + 1 - 1) {}
-                If i = 0 Then
+                If i = 0 AndAlso (i + ChunkSize) < buffer.Length Then
                     packetData(0) = lineNumber Or StartLine
                 ElseIf (i + ChunkSize) >= buffer.Length Then
                     ' The end flag uses the same data.Length test that decided on compression.
