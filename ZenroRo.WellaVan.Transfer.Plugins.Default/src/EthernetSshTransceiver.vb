@@ -496,8 +496,8 @@ Public MustInherit Class EthernetSshTransceiver
                             End If
                         End If
                     Next
-                    Throw New ReceiveFailedException("Did Not find Display at any port.")
                 End If
+                Throw New ReceiveFailedException("Did Not find Display at any port.")
             End SyncLock
         Else
             If connect = 1 Then
@@ -513,28 +513,35 @@ Public MustInherit Class EthernetSshTransceiver
     Private Sub ThreadHandler()
         Dim terminate As Boolean = False
         Dim pollerror As Boolean
+        ' The channel this thread was started for; a reconnect's channel gets a thread of its own.
+        Dim channel = _sshChannel
 
         Do
             Dim available As Integer
-            If _sshChannel IsNot Nothing Then
-                ' poll the stream for new data every 80 milliseconds 
-                pollerror = _sshChannel.Poll(80000, Rebex.Net.SocketSelectMode.SelectRead)
+            If channel IsNot Nothing Then
+                Try
+                    ' poll the stream for new data every 80 milliseconds 
+                    pollerror = channel.Poll(80000, Rebex.Net.SocketSelectMode.SelectRead)
 
-                ' get the available data in the ssh stream 
+                    ' get the available data in the ssh stream 
 
-                available = _sshChannel.GetAvailable()
+                    available = channel.GetAvailable()
 
-                If pollerror = True And available = 0 Then
+                    If pollerror = True And available = 0 Then
+                        terminate = True
+                    End If
+
+                    ' Notify the parent thread 
+                    If available > 0 Then
+                        Dim receivedArgs As New SshNetDataReceivedEventArgs
+                        receivedArgs.Count = available
+                        receivedArgs.EventType = SshNetDataType.Chars
+                        RaiseEvent DataReceived(Me, receivedArgs)
+                    End If
+                Catch ex As Exception When channel.State <> SshChannelState.Open
+                    ' Disconnect, Dispose or a reconnect closed the channel under this thread.
                     terminate = True
-                End If
-
-                ' Notify the parent thread 
-                If available > 0 Then
-                    Dim receivedArgs As New SshNetDataReceivedEventArgs
-                    receivedArgs.Count = available
-                    receivedArgs.EventType = SshNetDataType.Chars
-                    RaiseEvent DataReceived(Me, receivedArgs)
-                End If
+                End Try
             End If
         Loop Until terminate = True
     End Sub

@@ -27,6 +27,13 @@ Public Class DisplayTransferTests
 
                         RunTask(svc, "Code Update", "update.zip", target)
                         Assert.Equal("""temp/setup.exe"" ", File.ReadAllLines(displayFile("programs.log")).Single())
+
+                        ' A router network with no ports per channel searches no other port for a display that fails the check.
+                        Dim port = DirectCast(target.Info, SshNetTargetInfo).Port, networks = svc.Part(Of Targets.SshNetTargetProvider)(), router = Guid.NewGuid()
+                        networks.UpdateNetwork(router, "Router", "127.0.0.1", port, port, 0, True)
+                        Dim other = svc.Part(Of TargetManager)().Create("Ethernet", "Hall", New SshNetTargetInfo With {.SshNetwork = networks.GetNetworks().Single(Function(n) n.Id = router), .IpAddr = "127.0.0.1", .Port = port, .Address = 9})
+                        events = RunTask(svc, "Code Update", "update.zip", other)
+                        Assert.True(events.Has("Transfer Did Not find Display at any port. - Retry 1"), events.ToString())
                     End Sub)
     End Sub
 
