@@ -22,7 +22,7 @@ Friend NotInheritable Class TaskExecutor
     Private ReadOnly _providers As DataProviderFactory
     Private ReadOnly _transforms As DataTransformFactory
     Private _updater As New SerialDisposable
-    Private ReadOnly _lastStatuses As New List(Of LiveDataEventArgs)
+    Private _lastStatuses As New List(Of LiveDataEventArgs)
     Private _running As Boolean
 
 
@@ -88,27 +88,30 @@ Friend NotInheritable Class TaskExecutor
         allstatuses.Add(statuses)
 
         Dim subs As New CompositeDisposable()
-        _lastStatuses.Clear()
+        ' The rebuilt subscriptions get a list of their own, so the ones being replaced, still running
+        ' on their timers, write only to the old one.
+        Dim lastStatuses As New List(Of LiveDataEventArgs)
         ' Two status slots per source: input at index*2, transform at index*2+1. One display slot
         ' follows at the end. For 3 sources that is 7 slots, with display at index 6.
         For i = 0 To sources.Count - 1
             ' Copies the loop variable so each lambda keeps its own index instead of the final
             ' loop value.
             Dim index As Integer = i
-            _lastStatuses.Add(Nothing)
-            _lastStatuses.Add(Nothing)
+            lastStatuses.Add(Nothing)
+            lastStatuses.Add(Nothing)
             subs.Add(sources(i).Status.Subscribe(Sub(v)
                                                      If v.Component = SourceComponent.Input Then
-                                                         _lastStatuses(index * 2) = v
+                                                         lastStatuses(index * 2) = v
                                                      Else
-                                                         _lastStatuses(index * 2 + 1) = v
+                                                         lastStatuses(index * 2 + 1) = v
                                                      End If
                                                  End Sub))
         Next
-        _lastStatuses.Add(Nothing)
+        lastStatuses.Add(Nothing)
         subs.Add(statuses.Subscribe(Sub(v)
-                                        _lastStatuses(_lastStatuses.Count - 1) = v
+                                        lastStatuses(lastStatuses.Count - 1) = v
                                     End Sub))
+        _lastStatuses = lastStatuses
 
         OnStatusSourceChanged(Observable.Merge(allstatuses))
         ' Each Start pushes an empty string, so the display is cleared when the task starts.
