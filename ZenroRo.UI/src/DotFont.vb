@@ -131,12 +131,12 @@ Public Class DotFont
     End Sub
 
     Public Sub Save(ByVal stream As Stream)
-        ' Entries are written sorted by character. Codes of 128 and above are written as hex,
-        ' for example 200 as "0xC8", which is a form Load reads back.
+        ' Entries are written sorted by character. Codes of 128 to 255 are written as hex, for
+        ' example 200 as "0xC8", and higher codes as the character itself; Load reads both back.
         Dim root As XElement = <DotMatrixFont Rows=<%= rows %> Columns=<%= columns %>>
                                             <%= From kv In fontData _
                                                 Order By kv.Key _
-                                                Select <Dots Character=<%= If(Convert.ToByte(kv.Key) >= 128, String.Format(CultureInfo.InvariantCulture, "0x{0:X}", Convert.ToByte(kv.Key)), CStr(kv.Key)) %>><%= kv.Value.ToString() %></Dots> %>
+                                                Select <Dots Character=<%= If(Convert.ToInt32(kv.Key) >= 128 AndAlso Convert.ToInt32(kv.Key) <= 255, String.Format(CultureInfo.InvariantCulture, "0x{0:X}", Convert.ToInt32(kv.Key)), CStr(kv.Key)) %>><%= kv.Value.ToString() %></Dots> %>
                                         </DotMatrixFont>
 
         ' CloseOutput False leaves the caller's stream open; Flush writes out buffered output

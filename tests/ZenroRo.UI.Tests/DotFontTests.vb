@@ -7,6 +7,7 @@ Public Class DotFontTests
         Dim font As New DotFont(3, 2)
         font.SetDots("A"c, Dots.Parse("01,10,11"))
         font.SetDots(ChrW(200), Dots.Parse("11,00,01"))
+        font.SetDots(ChrW(&H20AC), Dots.Parse("10,01,10"))
 
         Dim loaded As New DotFont(1, 1)
         Using stream As New MemoryStream()
@@ -18,6 +19,7 @@ Public Class DotFontTests
 
         Assert.Equal("01,10,11", loaded.GetDots("A"c).ToString())
         Assert.Equal("11,00,01", loaded.GetDots(ChrW(200)).ToString())
+        Assert.Equal("10,01,10", loaded.GetDots(ChrW(&H20AC)).ToString())
         ' A character without an entry is blank, at the font's size.
         Assert.Equal("00,00,00", loaded.GetDots("B"c).ToString())
     End Sub
