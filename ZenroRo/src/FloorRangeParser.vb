@@ -76,13 +76,13 @@ Public NotInheritable Class FloorRangeParser
     End Property
 
     Private Sub OnRangeSeparatorChanged()
-        ' The separator goes into the pattern as regex text without escaping. The default "-"
-        ' matches only itself here.
-        numRangeExpr = New Regex("^(\d+)" & _rangeSeparator & "(\d+)$")
-        numAlphaRangeExpr = New Regex("^([A-Za-z]*)(\d+)" & _rangeSeparator & "(\d+)$")
+        ' The separator is escaped, so a regex metacharacter such as "+" or "(" matches only
+        ' itself.
+        numRangeExpr = New Regex("^(\d+)" & Regex.Escape(_rangeSeparator) & "(\d+)$")
+        numAlphaRangeExpr = New Regex("^([A-Za-z]*)(\d+)" & Regex.Escape(_rangeSeparator) & "(\d+)$")
         ' The \1 backreference makes the end repeat the start's prefix. "B2-B5" gives prefix
         ' "B", 2 and 5, while "B2-5" does not match.
-        matchingPrefixRangeExpr = New Regex("^([A-Za-z]*)(\d+)" & _rangeSeparator & "\1(\d+)$")
+        matchingPrefixRangeExpr = New Regex("^([A-Za-z]*)(\d+)" & Regex.Escape(_rangeSeparator) & "\1(\d+)$")
     End Sub
 
     Public Function Parse(ByVal range As String) As String()

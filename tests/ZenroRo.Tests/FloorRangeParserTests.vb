@@ -7,6 +7,8 @@ Public Class FloorRangeParserTests
         Assert.Equal({"1", "2", "3", "B2", "B3", "5", "4", "x"}, parser.Parse("1-3,B2-3,5-4,x"))
         Assert.Equal("1-3,B2-3,5-4,x", parser.ToRangeString({"1", "2", "3", "B2", "B3", "5", "4", "x"}))
         Assert.Equal("1-3,5-6,3,3", New FloorRangeParser().ToRangeString({1, 2, 3, 5, 6, 3, 3}))
+        ' A separator that means something in a pattern stands for itself.
+        Assert.Equal({"1", "2", "3"}, FloorRangeParser.Parse("1+3", FloorRangeOptions.None, ","c, "+"c))
     End Sub
 
     <Fact>
