@@ -115,7 +115,8 @@ Friend NotInheritable Class HandlableObservable(Of T)
 
             _inSubLock = True
 
-            For Each subscriber In _subscribers
+            ' A copy is enumerated, so a subscriber may subscribe another from within its callback.
+            For Each subscriber In _subscribers.ToArray()
 
                 ' True means the value is handled, so later subscribers do not see it.
                 If subscriber.OnNext(value) Then Exit For

@@ -72,6 +72,22 @@ Public Class TransceiverTests
         Assert.Equal({"command 1", "command 2"}, progress)
         Assert.Equal(New Byte() {1, 1, 2}, received)
         Assert.Equal(New Byte() {&H7E, 3, 2, 1, &H84}, replies.Last())
+
+        ' A packet left unhandled may lead its observer to subscribe another, as a command sent on it does.
+        Dim packets As New System.Reactive.Subjects.Subject(Of Integer), seen As New List(Of String)
+        Dim handlable = Rx.HandlableExtensions.AsHandlable(packets)
+        handlable.Connect()
+        handlable.SubscribeLast(HandlingObserver.Create(Of Integer)(Function(v)
+                                                                        seen.Add("a" & v)
+                                                                        If v = 1 Then handlable.SubscribeFirst(HandlingObserver.Create(Of Integer)(Function(w)
+                                                                                                                                               seen.Add("b" & w)
+                                                                                                                                               Return False
+                                                                                                                                           End Function))
+                                                                        Return False
+                                                                    End Function))
+        packets.OnNext(1)
+        packets.OnNext(2)
+        Assert.Equal({"a1", "b2", "a2"}, seen)
     End Sub
 
     <Fact>
