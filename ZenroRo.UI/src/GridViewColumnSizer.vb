@@ -142,6 +142,7 @@ Public Class GridViewColumnSizer
       If newMode = GridViewSizeMode.Normal Then
          ' Remove Handlers, we are no longer managing any of columns
          RemoveHandler lv.Loaded, AddressOf lv_Loaded
+         RemoveHandler lv.Unloaded, AddressOf lv_Unloaded
          RemoveHandler lv.SizeChanged, AddressOf lv_SizeChanged
          ViewDescriptor.RemoveValueChanged(lv, AddressOf lv_ViewChanged)
          ItemsSourceDescriptor.RemoveValueChanged(lv, AddressOf lv_ItemsSourceChanged)
@@ -155,13 +156,13 @@ Public Class GridViewColumnSizer
       ElseIf oldMode = GridViewSizeMode.Normal Then
          ' Add handlers, we now need to manage the coloumns sizes
          AddHandler lv.Loaded, AddressOf lv_Loaded
+         ' Unloaded releases what Loaded attaches, so the static descriptors do not keep the list.
+         AddHandler lv.Unloaded, AddressOf lv_Unloaded
          ' The presenter's ActualWidth is watched too, because it changes when the vertical
          ' scrollbar appears or disappears even if the ListView itself keeps its size.
          AddHandler lv.SizeChanged, AddressOf lv_SizeChanged
-         ' A new View invalidates the cached stretch columns, and a new ItemsSource can toggle the
-         ' scrollbar.
-         ViewDescriptor.AddValueChanged(lv, AddressOf lv_ViewChanged)
-         ItemsSourceDescriptor.AddValueChanged(lv, AddressOf lv_ItemsSourceChanged)
+         ' A list that has already loaded gets no further Loaded, so it is sized now.
+         If lv.IsLoaded Then lv_Loaded(lv, Nothing)
       End If
    End Sub
 
@@ -171,6 +172,11 @@ Public Class GridViewColumnSizer
    Private Shared Sub lv_Loaded(ByVal sender As Object, ByVal e As RoutedEventArgs)
       Dim lv = TryCast(sender, ListView)
       If lv Is Nothing Then Return
+
+      ' A new View invalidates the cached stretch columns, and a new ItemsSource can toggle the
+      ' scrollbar.
+      ViewDescriptor.AddValueChanged(lv, AddressOf lv_ViewChanged)
+      ItemsSourceDescriptor.AddValueChanged(lv, AddressOf lv_ItemsSourceChanged)
 
       ' The presenter exists only once the template is applied, which is why this waits for
       ' Loaded. If it is missing, no sizing happens here.
@@ -182,6 +188,19 @@ Public Class GridViewColumnSizer
          ' Update the sizes
          SetColumnWidths(lv)
       End If
+   End Sub
+
+   ''' <summary>
+   ''' Release what Loaded attached, so the static descriptors do not keep the listview alive
+   ''' </summary>
+   Private Shared Sub lv_Unloaded(ByVal sender As Object, ByVal e As RoutedEventArgs)
+      Dim lv = TryCast(sender, ListView)
+      If lv Is Nothing Then Return
+
+      ViewDescriptor.RemoveValueChanged(lv, AddressOf lv_ViewChanged)
+      ItemsSourceDescriptor.RemoveValueChanged(lv, AddressOf lv_ItemsSourceChanged)
+      Dim presenter = LocalVisualTreeHelper.FindVisualChild(Of ScrollContentPresenter)(lv)
+      If presenter IsNot Nothing Then ScrollWidthDescriptor.RemoveValueChanged(presenter, AddressOf ScrollContentPresenter_ActualWidthChanged)
    End Sub
 
 
