@@ -152,9 +152,9 @@ Namespace Reporting
 		''' <param name="pageNumber">Desired page number.</param>
 		''' <returns>Result of the call.</returns>
 		Public Overrides Function GetPage(pageNumber As Integer) As DocumentPage
-			' Page 0 must be requested before any other page, because only that request creates
-			' _headerFooterInfo. The date is captured once, so every page shows the same time.
-			If pageNumber = 0 Then
+			' Page 0, or whichever page is requested first, creates _headerFooterInfo. The date is
+			' captured then, so every page shows the same time.
+			If pageNumber = 0 OrElse _headerFooterInfo Is Nothing Then
 				If Not _basePaginator.IsPageCountValid Then
 					_basePaginator.ComputePageCount()
 				End If
