@@ -19,10 +19,11 @@ Public MustInherit Class TargetInfoConfigurator(Of I, F As Control, P As TargetD
 	Protected MustOverride Function CreateInfo() As Object
 
 	''' <summary>
-	''' A new target, not yet saved to the service, with a new info and no name.
+	''' A new target, not yet saved to the service, with a new info, no name and an empty Id,
+	''' which saving the targets window's changes takes for a target to create.
 	''' </summary>
 	Public Function CreateLocal() As Target Implements ITargetInfoConfigurator.CreateLocal
-		Return New Target(TargetType, CreateInfo())
+		Return New Target(TargetType, CreateInfo(), Guid.Empty)
 	End Function
 
 	Public MustOverride Function CreateControl() As ItemsControl Implements ITargetInfoConfigurator.CreateControl

@@ -328,11 +328,12 @@ Friend NotInheritable Class TargetsViewModel
         If list IsNot Nothing Then
             'The objects we care about are the selected targets
             'Non descripted ones are insignificant
-            Dim selectedIds = New HashSet(Of Guid)(From i In list.SelectedItems.OfType(Of EditingTarget)() Select i.Target.Id)
+            ' New targets all have an empty Id until saved, so the selection is kept by item.
+            Dim selectedTargets = New HashSet(Of EditingTarget)(list.SelectedItems.OfType(Of EditingTarget)())
 
-            If Not selectedIds.Count = 0 Then
+            If Not selectedTargets.Count = 0 Then
                 'Editing Targets -> filter to selected -> to list
-                Dim enumeratedTargets = (From et In list.Items.OfType(Of EditingTarget)() Where selectedIds.Contains(et.Target.Id)).ToList()
+                Dim enumeratedTargets = (From et In list.Items.OfType(Of EditingTarget)() Where selectedTargets.Contains(et)).ToList()
 
                 'Determine the current formatting. Differs between ending numeric or single character
                 Dim formatSample = enumeratedTargets(0).Target.Name.Split(" "c)
@@ -351,13 +352,13 @@ Friend NotInheritable Class TargetsViewModel
                     ' The pad width fits the highest number that will be produced, so a shorter
                     ' run can drop existing leading zeros: "Printer 07" with 3 selected becomes
                     ' "Printer 7" to "Printer 9".
-                    Dim formatPad = New String("0"c, CInt(Math.Floor(Math.Log10(Math.Max(1, startNumber + selectedIds.Count - 1)))) + 1)
+                    Dim formatPad = New String("0"c, CInt(Math.Floor(Math.Log10(Math.Max(1, startNumber + selectedTargets.Count - 1)))) + 1)
                     getNameEnd = Function(i) (startNumber + i).ToString(formatPad, CultureInfo.CurrentCulture)
                 ElseIf nameend.Length = 1 Then
                     Dim startLabel = nameend(0)
                     ' The first and last letters must both be A-Z or a-z. "Room C" with 4 selected
                     ' gives C, D, E and F, but "Room X" with 4 would go past Z, so it is rejected.
-                    If IsLabelChar(startLabel) AndAlso IsLabelChar(Convert.ToChar(Convert.ToInt32(startLabel) + selectedIds.Count - 1)) Then
+                    If IsLabelChar(startLabel) AndAlso IsLabelChar(Convert.ToChar(Convert.ToInt32(startLabel) + selectedTargets.Count - 1)) Then
                         getNameEnd = Function(i) Convert.ToChar(Convert.ToInt32(startLabel) + i)
                     Else
                         MessageBox.Show("Could not determine a pattern to fill names.", PathHelper.MessageBoxTitle, MessageBoxButton.OK, MessageBoxImage.Warning)
