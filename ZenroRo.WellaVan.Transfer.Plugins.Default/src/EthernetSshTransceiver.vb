@@ -246,7 +246,9 @@ Public MustInherit Class EthernetSshTransceiver
 
     Public Shared Function LoadKeys() As Boolean
         Dim currentDirectory = Environment.CurrentDirectory
-        Dim authorizedKeysFiles = Directory.GetFiles(currentDirectory, "Keys\*.pub")
+        ' A missing Keys folder loads no key, as an empty one does.
+        Dim hasKeys = Directory.Exists(Path.Combine(currentDirectory, "Keys"))
+        Dim authorizedKeysFiles = If(hasKeys, Directory.GetFiles(currentDirectory, "Keys\*.pub"), New String() {})
         Dim id As String
         _displayFingerPrint = "defaultstring goes here"
         For Each authorizedKeysFile In authorizedKeysFiles
@@ -259,7 +261,7 @@ Public MustInherit Class EthernetSshTransceiver
             Exit For
         Next
 
-        For Each PrivateKeyFile In Directory.GetFiles(currentDirectory, "Keys\*.pri")
+        For Each PrivateKeyFile In If(hasKeys, Directory.GetFiles(currentDirectory, "Keys\*.pri"), New String() {})
             id = Path.GetFileNameWithoutExtension(PrivateKeyFile)
             Try
                 If id.IndexOf("Standard-") = 0 And _standardPrivateKey Is Nothing Then

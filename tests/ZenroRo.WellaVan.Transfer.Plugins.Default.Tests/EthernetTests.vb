@@ -19,6 +19,17 @@ Public Class EthernetTests
 
     <Fact>
     Public Sub NetworksTargetsAndDiscovery()
+        ' A current directory without a Keys folder loads no key; the transceivers stay usable.
+        Dim noKeys = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())).FullName
+        Environment.CurrentDirectory = noKeys
+        Try
+            Assert.True(EthernetSshTransceiver.LoadKeys())
+        Finally
+            Environment.CurrentDirectory = _ssh.Displays.Root
+            Directory.Delete(noKeys)
+            EthernetSshTransceiver.LoadKeys()
+        End Try
+
         Dim provider As New SshNetTargetProvider(New TargetList())
         Dim network = _ssh.Network()
         provider.UpdateNetwork(network.Id, "Net", "127.0.0.1", network.StartPort, network.EndPort, 2, True)
