@@ -63,10 +63,10 @@ Partial Friend Class Application
     End Property
 
     Public Sub ForceSingleInstanceApplication()
-        Dim procCollection As Process() = Process.GetProcessesByName("Transfer")
+        Dim procCollection As Process() = Process.GetProcessesByName("Transfer").Where(Function(p) p.Id <> Process.GetCurrentProcess().Id).ToArray()
         If procCollection.Length > 0 Then
 
-            ' Only the first process with that name is checked, and only by its window title.
+            ' Only the first other process with that name is checked, and only by its window title.
             If procCollection(0).MainWindowTitle.IndexOf("WellaVan") > -1 Then
                 MessageBox.Show("Client Application is already running. Switching to the running application instead.", PathHelper.MessageBoxTitle, MessageBoxButton.OK, MessageBoxImage.Error)
                 Microsoft.VisualBasic.AppActivate(procCollection(0).Id)
