@@ -1,5 +1,8 @@
 Imports System.Net
+Imports System.Reflection
 Imports System.ServiceModel
+Imports System.ServiceModel.Channels
+Imports System.ServiceModel.Dispatcher
 Imports System.Threading
 Imports ZenroRo.WellaVan.Transfer.Core.Serialization
 
@@ -24,8 +27,25 @@ Friend Module Wire
             endpoint.ListenUri = New Uri(address)
         Next
         host.Open()
+        ' Mono's TcpChannelListener looks through the sessions it has accepted each time it takes a
+        ' connection, and throws there when one of them closes meanwhile, as the clients' one channel
+        ' per call does: the new connection is dropped unread and its call waits for good. The
+        ' stand-in's listener keeps no such list.
+        Dim flags = BindingFlags.NonPublic Or BindingFlags.Instance
+        For Each dispatcher As ChannelDispatcher In host.ChannelDispatchers
+            Dim listener As Object = dispatcher.Listener
+            listener = listener.GetType().GetField("inner_listener", flags).GetValue(listener)
+            listener.GetType().GetField("accepted_channels", flags).SetValue(listener, New NoSessions())
+        Next
         Return host
     End Function
+
+    Private NotInheritable Class NoSessions
+        Inherits SynchronizedCollection(Of IDuplexSessionChannel)
+
+        Protected Overrides Sub InsertItem(index As Integer, item As IDuplexSessionChannel)
+        End Sub
+    End Class
 
     Friend Function Contract(Of T)(path As String) As Tuple(Of Type, String)
         Return Tuple.Create(GetType(T), path)
